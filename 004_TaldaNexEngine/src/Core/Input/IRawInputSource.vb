@@ -1,0 +1,17 @@
+Namespace Core.Input
+    Public Interface IRawInputSource
+        ''' <summary>Reads the raw input packet for a device handle.</summary>
+        Function TryRead(handle As IntPtr, ByRef packet As RawInputPacket) As Boolean
+        ''' <summary>Whether the given key is held down.</summary>
+        Function IsKeyDown(key As Integer) As Boolean
+    End Interface
+
+    ''' <summary>Raw input device classification.</summary>
+    Public Enum RawInputKind
+        ''' <summary>
+        ''' Mouse is zero, the value an unset device kind takes.
+        ''' </summary>
+        Mouse
+        Keyboard
+    End Enum
+End Namespace
