@@ -108,7 +108,7 @@ Public Class ModelImporter
 
         Dim ib(indices.Count * 2 - 1) As Byte
         ' Raw UInt16 bytes are copied in host byte order, matching BitConverter above.
-        Buffer.BlockCopy(indices.ToArray(), 0, ib, 0, ib.Length)
+        System.Buffer.BlockCopy(indices.ToArray(), 0, ib, 0, ib.Length)
 
         Dim center = Vector3.Zero
         Dim radius As Single = 0.0F
@@ -138,14 +138,14 @@ Public Class ModelImporter
     End Function
 
     Private Shared Sub WriteVector2(dst As Byte(), offset As Integer, v As Vector2)
-        Buffer.BlockCopy(BitConverter.GetBytes(v.X), 0, dst, offset + 0, 4)
-        Buffer.BlockCopy(BitConverter.GetBytes(v.Y), 0, dst, offset + 4, 4)
+        System.Buffer.BlockCopy(BitConverter.GetBytes(v.X), 0, dst, offset + 0, 4)
+        System.Buffer.BlockCopy(BitConverter.GetBytes(v.Y), 0, dst, offset + 4, 4)
     End Sub
 
     Private Shared Sub WriteVector3(dst As Byte(), offset As Integer, v As Vector3)
-        Buffer.BlockCopy(BitConverter.GetBytes(v.X), 0, dst, offset + 0, 4)
-        Buffer.BlockCopy(BitConverter.GetBytes(v.Y), 0, dst, offset + 4, 4)
-        Buffer.BlockCopy(BitConverter.GetBytes(v.Z), 0, dst, offset + 8, 4)
+        System.Buffer.BlockCopy(BitConverter.GetBytes(v.X), 0, dst, offset + 0, 4)
+        System.Buffer.BlockCopy(BitConverter.GetBytes(v.Y), 0, dst, offset + 4, 4)
+        System.Buffer.BlockCopy(BitConverter.GetBytes(v.Z), 0, dst, offset + 8, 4)
     End Sub
 
     Private Shared Iterator Function WalkNodes(node As Node) As IEnumerable(Of Node)

@@ -13,13 +13,5 @@ Namespace Core.Assets
         Sub Add(path As String, asset As Object)
     End Interface
 
-    ''' <summary>Target format for KTX2 textures. RGBA8 stores raw pixels; the BC formats are block-compressed.</summary>
-    Public Enum Ktx2Encoding
-        Rgba8
-        Bc1
-        Bc3
-        Bc5
-        Bc7
-    End Enum
 
 End Namespace

@@ -20,5 +20,6 @@ Namespace Core.Components
         Checkpoint
         LevelComplete
         Footstep
+        SwitchComplete
     End Enum
 End Namespace

@@ -36,6 +36,7 @@ Public Class GameSoundsComponent
     Public Property [Checkpoint] As String = ""
     Public Property [LevelComplete] As String = ""
     Public Property [Footstep] As String = ""
+    Public Property [SwitchComplete] As String = ""
 
     ''' <summary>
     ''' Reads the property named like the cue, so each GameSoundCue member needs a String property

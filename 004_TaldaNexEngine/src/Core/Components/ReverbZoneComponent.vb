@@ -60,7 +60,7 @@ Namespace Core.Components
         ' The highest-priority zone containing the listener, preferring
         ' the smallest volume on ties. Nothing when no zone contains
         ' the listener.
-        Public Shared Function Resolve(world As World, listener As Vector3) As ReverbZoneComponent
+        Public Shared Function Resolve(world As ECS.World, listener As Vector3) As ReverbZoneComponent
             ' Ties on priority go to the smallest Width*Depth*Height volume, then to the lowest
             ' entity Id. That keeps the choice stable however the query orders the zones.
             Return world.Query(Of ReverbZoneComponent)() _

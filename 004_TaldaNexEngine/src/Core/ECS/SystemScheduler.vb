@@ -10,7 +10,7 @@ Public Class SystemPipeline
   ''' Systems run in the order they were added.
   ''' </summary>
   Public Sub Update(dt As Single)
-    For Each system In _systems
+    For Each system As ISystem In _systems
       system.Update(dt)
     Next
   End Sub

@@ -118,7 +118,7 @@ Public Class World
     ''' Iterate every entity that owns a T: Query(Of T)().
     ''' Each tuple is (Entity, T). Safe to mutate during iteration.
     ''' </summary>
-    Public Iterator Function Query(Of T)() As IEnumerable(Of (Entity, T))
+    Public Iterator Function Query(Of T)() As IEnumerable(Of (Entity As Entity, Component As T))
         Dim componentType = GetType(T)
         Dim bucket As ConcurrentDictionary(Of UInteger, Object) = Nothing
         If Not _components.TryGetValue(componentType, bucket) Then Exit Function

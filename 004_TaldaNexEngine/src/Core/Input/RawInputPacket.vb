@@ -1,9 +1,4 @@
 Namespace Core.Input
-Public Enum RawInputKind
-    Mouse = 0
-    Keyboard = 1
-End Enum
-
 ''' <summary>One bounded Win32 raw-input record copied before the message returns.</summary>
 Public Structure RawInputPacket
     Public Property Kind As RawInputKind

@@ -135,7 +135,7 @@ Namespace Core.Physics
         Dim requested As PhysicsActorKind =
           If(rigidBody.Item2.Motion = BodyMotion.Fixed,
              PhysicsActorKind.FixedBody,
-             PhysicsActorKind.DynamicBody)
+             PhysicsActorKind.Crate)
         If (kinds And requested) = 0 Then Continue For
 
         Dim transform As TransformComponent = Nothing
@@ -596,7 +596,7 @@ Namespace Core.Physics
       ' Empty cells flagged Blocked merge with cubes, and stair openings never do.
       Return Not GridCellGeometry.IsStairOpening(gridCell) AndAlso
              (gridCell.Primitive = CellPrimitiveType.Cube OrElse
-              (gridCell.Primitive = CellPrimitiveType.Empty AndAlso
+              (gridCell.Primitive = CellPrimitiveType.None AndAlso
                (gridCell.Flags And CellFlags.Blocked) <> 0))
     End Function
 
@@ -657,7 +657,7 @@ Namespace Core.Physics
                 New Vector3(x + width * 0.5F, layer.Z, y + depth * 0.5F), width, 1.0F, depth)
             ElseIf GridCellGeometry.IsStairOpening(gridCell) Then
               Continue For
-            ElseIf gridCell.Primitive <> CellPrimitiveType.Empty OrElse (gridCell.Flags And CellFlags.Blocked) <> 0 Then
+            ElseIf gridCell.Primitive <> CellPrimitiveType.None OrElse (gridCell.Flags And CellFlags.Blocked) <> 0 Then
               Dim origin As New Vector3(x + 0.5F, layer.Z, y + 0.5F)
               Dim angle As Single = CSng(gridCell.Rotation * Math.PI / 180.0)
               Dim orientation As Quaternion =

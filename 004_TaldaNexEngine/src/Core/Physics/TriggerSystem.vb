@@ -12,7 +12,7 @@ Namespace Core.Physics
     ''' engine can read them without exposing trigger component internals.
     ''' </summary>
     Public NotInheritable Class TriggerSystem
-        Private ReadOnly _world As World
+        Private ReadOnly _world As ECS.World
         Private ReadOnly _physics As PhysicsSession
         Private ReadOnly _actors As New List(Of PhysicsActor)()
         Private ReadOnly _previousBodies As New Dictionary(Of UInteger, ActorBody)()
@@ -27,7 +27,7 @@ Namespace Core.Physics
         ' it are caught by the sweep.
         Private ReadOnly _previousVolumes As New Dictionary(Of UInteger, ActorBody)()
 
-        Public Sub New(ByVal world As World, ByVal physics As PhysicsSession)
+        Public Sub New(ByVal world As ECS.World, ByVal physics As PhysicsSession)
             _world = world
             _physics = physics
             ' Capture the current overlaps as a baseline and don't fire retro

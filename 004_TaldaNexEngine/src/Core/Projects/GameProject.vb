@@ -73,7 +73,7 @@ Public Module GameplayPlacement
             End If
             ' A dynamic body resting on another platform may sit at a fractional height, so it
             ' skips the whole-elevation and host-floor checks.
-            Dim onPlatform = hasRigidBody AndAlso rigidBody.Motion = RigidBodyMotion.Dynamic AndAlso
+            Dim onPlatform = hasRigidBody AndAlso rigidBody.Motion = BodyMotion.Pushable AndAlso
                              Not hasMovingPlatform AndAlso
                              RigidBodyGeometry.OnPlatform(RigidBodyGeometry.Bounds(transform, rigidBody), world, entity.Id)
             ' The Integer range check runs before any CInt on Pz, so an out-of-range height raises
@@ -95,7 +95,7 @@ Public Module GameplayPlacement
                 ' The item must stand on a Cube cell. Moving platforms may also sit over an Empty
                 ' cell. A Blocked flag rejects the cell either way.
                 If (hostCell.Primitive <> CellPrimitiveType.Cube AndAlso
-                    (Not hasMovingPlatform OrElse hostCell.Primitive <> CellPrimitiveType.Empty)) OrElse
+                    (Not hasMovingPlatform OrElse hostCell.Primitive <> CellPrimitiveType.None)) OrElse
                    (hostCell.Flags And CellFlags.Blocked) <> 0 Then Throw New InvalidDataException(
                     $"{name}: place this item on a flat, unblocked floor.")
             End If

@@ -228,7 +228,7 @@ Namespace Core.Projects
                 Case GameplayItemKind.MovingPlatform
                     sprite = "platform" : entity.Components("RigidBodyComponent") = New RigidBodyComponent With {.Motion = BodyMotion.Fixed, .Width = 1.5F, .Depth = 1.5F, .Height = 0.25F} : entity.Components("MovingPlatformComponent") = New MovingPlatformComponent()
                 Case GameplayItemKind.PhysicsCrate, GameplayItemKind.SolidBlock
-                    sprite = If(kind = GameplayItemKind.PhysicsCrate, "crate", "block") : entity.Components("RigidBodyComponent") = New RigidBodyComponent With {.Motion = If(kind = GameplayItemKind.PhysicsCrate, BodyMotion.Dynamic, BodyMotion.Kinematic)} : entity.Components("RigidBodyStateComponent") = New RigidBodyStateComponent()
+                    sprite = If(kind = GameplayItemKind.PhysicsCrate, "crate", "block") : entity.Components("RigidBodyComponent") = New RigidBodyComponent With {.Motion = If(kind = GameplayItemKind.PhysicsCrate, BodyMotion.Pushable, BodyMotion.Fixed)} : entity.Components("RigidBodyStateComponent") = New RigidBodyStateComponent()
                 Case GameplayItemKind.Checkpoint
                     sprite = "checkpoint" : entity.Components(NameOf(CheckpointComponent)) = New CheckpointComponent()
                 Case GameplayItemKind.ExitTrigger

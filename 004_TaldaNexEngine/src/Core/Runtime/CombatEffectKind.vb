@@ -11,5 +11,6 @@ Namespace Core.Runtime
         EnemyMuzzle
         Projectile
         MeleeSwing
+        MeleeRecovery
     End Enum
 End Namespace

@@ -68,7 +68,7 @@ Public Class CombatPresentation
     Public Sub PlayerShot(start As Vector3, finish As Vector3, impact As Boolean, enemyHit As Boolean, killed As Boolean)
         If Not _settings.Enabled Then Return
         _muzzle = _settings.MuzzleFlashDuration : Add(CombatEffectKind.PlayerTracer, start, finish, _settings.TracerDuration, _settings.TracerWidth)
-        If impact Then Add(If(enemyHit, CombatEffectKind.EnemyImpact, CombatEffectKind.Impact), finish, finish, _settings.ImpactDuration, _settings.ImpactSize)
+        If impact Then Add(If(enemyHit, CombatEffectKind.EnemyImpact, CombatEffectKind.SurfaceImpact), finish, finish, _settings.ImpactDuration, _settings.ImpactSize)
         ' The kill flag changes only on an enemy hit. It persists after the hit marker fades and
         ' is reported regardless.
         If enemyHit Then _hit = _settings.HitMarkerDuration : _kill = killed
@@ -77,7 +77,7 @@ Public Class CombatPresentation
         If _settings.Enabled Then _muzzle = _settings.MuzzleFlashDuration
     End Sub
     Public Sub Impact(position As Vector3, enemyHit As Boolean, killed As Boolean)
-        Add(If(enemyHit, CombatEffectKind.EnemyImpact, CombatEffectKind.Impact), position, position, _settings.ImpactDuration, _settings.ImpactSize)
+        Add(If(enemyHit, CombatEffectKind.EnemyImpact, CombatEffectKind.SurfaceImpact), position, position, _settings.ImpactDuration, _settings.ImpactSize)
         If _settings.Enabled AndAlso enemyHit Then _hit = _settings.HitMarkerDuration : _kill = killed
     End Sub
     Public Sub Melee(origin As Vector3, forward As Vector3, impactHit As Boolean, enemyHit As Boolean, killed As Boolean, finish As Vector3)

@@ -236,7 +236,7 @@ Namespace Core.Runtime
                         If _pursuit.TryGetValue(change.Entity.Id, pursuit) Then
                             pursuit.Observe(_player)
                         End If
-                        EmitSound(If(change.After = 0F, GameSoundCue.EnemyDeath, GameSoundCue.EnemyHurt),
+                        EmitSound(If(change.After = 0F, GameSoundCue.EnemyDeath, GameSoundCue.EnemyHit),
                                   ScriptPosition(change.Entity.Id))
                     End If
                 End If
@@ -1516,7 +1516,7 @@ Namespace Core.Runtime
                     pursuit.Observe(_player)
                 End If
                 Dim killed = vitals.Current <= 0F
-                EmitSound(If(killed, GameSoundCue.EnemyDeath, GameSoundCue.EnemyHurt), origin + hit.Direction * hit.Distance)
+                EmitSound(If(killed, GameSoundCue.EnemyDeath, GameSoundCue.EnemyHit), origin + hit.Direction * hit.Distance)
                 _animations.Notify(victim, If(killed, "death", "hurt"))
                 _visualRevision += 1
                 Dim npc = _world.HasComponent(Of NpcComponent)(victim)

@@ -12,7 +12,7 @@ Imports TaldaNex.Engine.Core.Gameplay
 Namespace Core.Runtime
 ''' <summary>Clip names, validation, playback, notifications, and deterministic advancement.</summary>
 Public NotInheritable Class EntityAnimationSystem
-    Private ReadOnly _world As World
+    Private ReadOnly _world As ECS.World
     Private ReadOnly _resources As EntityVisualResources
     Private ReadOnly _positions As New Dictionary(Of UInteger, Vector2)
 
@@ -20,7 +20,7 @@ Public NotInheritable Class EntityAnimationSystem
     ''' Seeding the last positions here means the first Advance compares against the load-time
     ''' position, so an entity placed at spawn does not count as moving.
     ''' </summary>
-    Public Sub New(world As World, resources As EntityVisualResources)
+    Public Sub New(world As ECS.World, resources As EntityVisualResources)
         _world = world : _resources = resources
         For Each item In world.Query(Of AnimationComponent)()
             Dim tr = world.GetComponent(Of TransformComponent)(item.Item1)

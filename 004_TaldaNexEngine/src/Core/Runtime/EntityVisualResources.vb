@@ -22,7 +22,7 @@ Public NotInheritable Class EntityVisualResources
     Private ReadOnly _sheetSizes As New Dictionary(Of String, (Width As Integer, Height As Integer))(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Property WeaponSheets As IReadOnlyDictionary(Of String, (Width As Integer, Height As Integer))
 
-    Public Sub New(vfs As IVirtualFileSystem, world As World)
+    Public Sub New(vfs As IVirtualFileSystem, world As ECS.World)
         MaterialAssets.Validate(vfs, world) : WeaponSheets = WeaponViewAssets.Load(vfs, world)
         Dim vertexTotal As Long
         For Each item In world.Query(Of MeshComponent)()
@@ -69,7 +69,7 @@ Public NotInheritable Class EntityVisualResources
         Dim size = _sheetSizes(path) : Return New Vector2(0.5F / size.Width, 0.5F / size.Height)
     End Function
 
-    Public Function ClipNames(world As World, entity As Entity) As String()
+    Public Function ClipNames(world As ECS.World, entity As Entity) As String()
         Dim mesh As MeshComponent = Nothing, sprite As SpriteAnimationComponent = Nothing
         ' A mesh takes precedence over sprite clips when an entity has both.
         If world.TryGetComponent(entity, mesh) Then Return Model(mesh.ModelPath).Clips.Keys.ToArray()
@@ -77,13 +77,13 @@ Public NotInheritable Class EntityVisualResources
         Return Array.Empty(Of String)()
     End Function
 
-    Public Function Clip(world As World, entity As Entity, name As String) As (Duration As Single, [Loop] As Boolean)
+    Public Function Clip(world As ECS.World, entity As Entity, name As String) As (Duration As Single, [Loop] As Boolean)
         Dim mesh As MeshComponent = Nothing
         ' Mesh clips always report looping.
         If world.TryGetComponent(entity, mesh) Then Return (Model(mesh.ModelPath).Clips(name).Item2, True)
         Dim found = world.GetComponent(Of SpriteAnimationComponent)(entity).Clips.Single(Function(item) item.Name = name) : Return (found.Duration, found.Loop) : End Function
 
-    Public Sub ValidateState(world As World, entity As Entity)
+    Public Sub ValidateState(world As ECS.World, entity As Entity)
         Dim state = world.GetComponent(Of AnimationStateComponent)(entity) : state.Validate()
         ' Saved time may exceed the clip duration by at most 0.001 s.
         If state.Clip <> "" AndAlso (Not ClipNames(world, entity).Contains(state.Clip, StringComparer.Ordinal) OrElse state.Time > Clip(world, entity, state.Clip).Item1 + 0.001F) Then Throw New InvalidDataException($"Entity {entity.Id}: invalid saved animation name/time.")

@@ -937,7 +937,7 @@ Namespace Core.Runtime
                             ' Only dynamic bodies carry a velocity that may differ from the
                             ' authored value.
                             If probe.GetComponent(Of RigidBodyComponent)(New Entity(entity.Id)).Motion =
-                               RigidBodyMotion.Dynamic Then
+                               BodyMotion.Pushable Then
                                 dynamicFields = {"VelocityX", "VelocityY", "VelocityZ"}
                             End If
                         ' Each later branch replaces dynamicFields rather than adding to it, so
@@ -951,7 +951,7 @@ Namespace Core.Runtime
                                 dynamicFields = {"px", "py", "pz"}
                             End If
                             Dim rigid As RigidBodyComponent = Nothing
-                            If probe.TryGetComponent(New Entity(entity.Id), rigid) AndAlso rigid.Motion = RigidBodyMotion.Dynamic Then
+                            If probe.TryGetComponent(New Entity(entity.Id), rigid) AndAlso rigid.Motion = BodyMotion.Pushable Then
                                 dynamicFields = {"px", "py", "pz"}
                             End If
                             Dim platform As MovingPlatformComponent = Nothing
@@ -1097,7 +1097,7 @@ Namespace Core.Runtime
             ' Every pair of solids is checked: the player, closed doors, and living enemies and
             ' NPCs. Actors may overlap each other by at most 0.001.
             For first = 0 To solids.Count - 1
-                For second = first + 1 To solids.Count - 1
+                For second As Integer = first + 1 To solids.Count - 1
                     Dim left = solids(first), right = solids(second)
                     If Math.Abs(left.X - right.X) < left.ExtentX + right.ExtentX - 0.001F AndAlso
                        Math.Abs(left.Y - right.Y) < left.ExtentY + right.ExtentY - 0.001F AndAlso

@@ -23,4 +23,11 @@ Namespace Core.Runtime
         ''' <summary>Inline default ClientConfig.</summary>
         Public Property ClientDefaults As GameClientConfig
     End Class
+
+    ''' <summary>One packaged level: its id, display name and package-relative manifest path.</summary>
+    Public Class GamePackageLevel
+        Public Property Id As String
+        Public Property Name As String
+        Public Property Manifest As String
+    End Class
 End Namespace

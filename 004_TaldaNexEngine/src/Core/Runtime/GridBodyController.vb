@@ -180,7 +180,7 @@ Public Class GridBodyController
 		End If
 		Dim supportFeet As Single
 		Dim newLayer As Integer
-		For Each layerZ In _layersByZ.Keys.OrderBy(Function(z) Math.Abs(z + 0.5F - _feetHeight))
+		For Each layerZ As Integer In _layersByZ.Keys.OrderBy(Function(z) Math.Abs(z + 0.5F - _feetHeight))
 			If Not TryGetSupport(x, y, layerZ, supportFeet, _feetHeight, newLayer) OrElse Math.Abs(supportFeet - _feetHeight) > 0.251F Then Continue For
 			If Not HasClearance(x, y, supportFeet) Then
 				' ActorBlocked fires once for each overlapping obstacle and can fire again for

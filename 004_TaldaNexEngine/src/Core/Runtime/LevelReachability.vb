@@ -87,9 +87,9 @@ Public Module LevelReachability
         ' Fixed-point loop of at most 65 passes. Each pass refloods with only the doors whose keys
         ' are still unknown, then collects any keys that became reachable.
         For iteration = 0 To 64
-            ' Only closed Plate doors needing an unknown key block movement. Trigger doors and
+            ' Only closed Proximity doors needing an unknown key block movement. Trigger doors and
             ' keyless doors are never added, which matches the assumption reported above.
-            Dim locked = world.Query(Of DoorComponent)().Where(Function(pair) pair.Item2.Activation = DoorActivation.Plate AndAlso Not pair.Item2.IsOpen AndAlso Not String.IsNullOrWhiteSpace(pair.Item2.RequiredKey) AndAlso Not knownKeys.Contains(pair.Item2.RequiredKey)).Select(Function(pair) DoorBody(world, pair.Item1, pair.Item2)).ToArray()
+            Dim locked = world.Query(Of DoorComponent)().Where(Function(pair) pair.Item2.Activation = DoorActivation.Proximity AndAlso Not pair.Item2.IsOpen AndAlso Not String.IsNullOrWhiteSpace(pair.Item2.RequiredKey) AndAlso Not knownKeys.Contains(pair.Item2.RequiredKey)).Select(Function(pair) DoorBody(world, pair.Item1, pair.Item2)).ToArray()
             reachable = Flood(navigation, spawnTransform, locked, platforms)
             Dim beforeKeys = knownKeys.Count
             For Each pickup In pendingPickups.Where(Function(item) item.Item2.Kind = PickupKind.Key)
@@ -127,7 +127,7 @@ Public Module LevelReachability
             End If
             If reason IsNot Nothing Then report.Issues.Add(New ReachabilityIssue With {.EntityId = [exit].Item1.Id, .Name = Name(names, [exit].Item1.Id), .Message = reason})
         Next
-        For Each pair In world.Query(Of DoorComponent)().Where(Function(item) item.Item2.Activation = DoorActivation.Plate AndAlso Not String.IsNullOrWhiteSpace(item.Item2.RequiredKey))
+        For Each pair In world.Query(Of DoorComponent)().Where(Function(item) item.Item2.Activation = DoorActivation.Proximity AndAlso Not String.IsNullOrWhiteSpace(item.Item2.RequiredKey))
             If Not knownKeys.Contains(pair.Item2.RequiredKey) Then report.Issues.Add(New ReachabilityIssue With {.EntityId = pair.Item1.Id, .Name = Name(names, pair.Item1.Id), .Message = $"Door key '{pair.Item2.RequiredKey}' cannot be reached before this door."})
         Next
         Return report

@@ -86,10 +86,10 @@ Namespace Core.Runtime
 
             ' Distance is 3D and includes the difference in feet height.
             Dim distance = CSng(Math.Sqrt((player.X - _body.X) ^ 2 + (player.Y - _body.Y) ^ 2 + (player.FeetHeight - _body.FeetHeight) ^ 2))
-            Dim noticing = _npc.OnNotice <> NpcReaction.Nothing AndAlso playerVisible AndAlso distance <= _npc.NoticeRange
+            Dim noticing = _npc.OnNotice <> NpcReaction.Ignore AndAlso playerVisible AndAlso distance <= _npc.NoticeRange
 
             ' A damage reaction overrides noticing, and noticing never interrupts a flee.
-            If hurt AndAlso _npc.OnDamaged <> NpcReaction.Nothing Then
+            If hurt AndAlso _npc.OnDamaged <> NpcReaction.Ignore Then
                 React(_npc.OnDamaged, player, routeObstacles)
             ElseIf noticing AndAlso _state.Mode <> NpcMode.Flee Then
                 If _npc.OnNotice = NpcReaction.Flee Then

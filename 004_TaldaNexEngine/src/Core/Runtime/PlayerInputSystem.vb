@@ -55,9 +55,9 @@ Public NotInheritable Class PlayerInputSystem
         If frame("PreviousWeapon").Pressed Then _combat.CycleWeapon(-1)
         If frame("NextWeapon").Pressed Then _combat.CycleWeapon(1)
         ' This relies on the eight slot actions being consecutive GameAction values starting at
-        ' WeaponSlot1.
+        ' Weapon1.
         For slot = 0 To 7
-            If frame(CType(GameAction.WeaponSlot1 + slot, GameAction).ToString).Pressed Then _combat.TrySelectWeaponSlot(slot)
+            If frame(CType(GameAction.Weapon1 + slot, GameAction).ToString).Pressed Then _combat.TrySelectWeaponSlot(slot)
         Next
         If frame("Reload").Pressed Then _combat.TryReload()
 

@@ -10,7 +10,7 @@ Namespace Core.Runtime
 
 Public Module WeaponViewAssets
     ''' <summary>Return every weapon definition referenced by the world.</summary>
-    Public Function Definitions(world As World) As WeaponComponent()
+    Public Function Definitions(world As ECS.World) As WeaponComponent()
         ' Standalone weapons and loadout entries are merged without removing duplicates, so one
         ' definition can appear more than once.
         Return world.Query(Of WeaponComponent)().
@@ -21,7 +21,7 @@ Public Module WeaponViewAssets
     End Function
 
     ''' <summary>Return distinct texture atlases used by authored weapons.</summary>
-    Public Function Paths(world As World) As String()
+    Public Function Paths(world As ECS.World) As String()
         Return Definitions(world).
             Where(Function(weapon) weapon.View.TexturePath <> "").
             Select(Function(weapon) weapon.View.TexturePath).
@@ -30,7 +30,7 @@ Public Module WeaponViewAssets
     End Function
 
     ''' <summary>Load weapon atlases once and validate their grid dimensions.</summary>
-    Public Function Load(vfs As IVirtualFileSystem, world As World) As IReadOnlyDictionary(Of String, (Width As Integer, Height As Integer))
+    Public Function Load(vfs As IVirtualFileSystem, world As ECS.World) As IReadOnlyDictionary(Of String, (Width As Integer, Height As Integer))
         ' Case-insensitive keys mean paths that differ only in letter case share one decode and
         ' one cached size.
         Dim sizes As New Dictionary(Of String, (Width As Integer, Height As Integer))(StringComparer.OrdinalIgnoreCase)

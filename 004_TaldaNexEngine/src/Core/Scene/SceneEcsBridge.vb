@@ -12,7 +12,7 @@ Public Module SceneEcsBridge
     ''' InvalidDataException at the first invalid entity or rule. Entities and components added
     ''' before that point stay in the world.
     ''' </summary>
-    Public Function Instantiate(world As World, scene As Scene) As Dictionary(Of UInteger, Entity)
+    Public Function Instantiate(world As ECS.World, scene As Scene) As Dictionary(Of UInteger, Entity)
         Dim map As New Dictionary(Of UInteger, Entity)
         ' A null scene or entity list returns an empty map and leaves the world unchanged.
         If scene?.Entities Is Nothing Then Return map
@@ -396,7 +396,7 @@ Public Module SceneEcsBridge
     ''' <summary>
     ''' A mesh satisfies this as well as a sprite. The role text only shapes the error message.
     ''' </summary>
-    Private Sub RequireSprite(world As World, entity As Entity, role As String)
+    Private Sub RequireSprite(world As ECS.World, entity As Entity, role As String)
         If Not world.HasComponent(Of SpriteComponent)(entity) AndAlso Not world.HasComponent(Of MeshComponent)(entity) Then
             Throw New InvalidDataException($"{role} {entity.Id} requires a sprite or model.")
         End If
@@ -413,7 +413,7 @@ Public Module SceneEcsBridge
         Return typed
     End Function
 
-    Private Sub SnapshotTyped(Of T As Class)(world As World, entity As Entity, sceneEntity As SceneEntity)
+    Private Sub SnapshotTyped(Of T As Class)(world As ECS.World, entity As Entity, sceneEntity As SceneEntity)
         Dim value As T = Nothing
         If world.TryGetComponent(entity, value) Then
             ' An absent component removes its key, so data from an earlier save does not linger.
@@ -476,7 +476,7 @@ Public Module SceneEcsBridge
     ''' written, and scene entities missing from the world are dropped. Existing entities keep their
     ''' names, and new ones are named after their ID.
     ''' </summary>
-    Public Sub Snapshot(world As World, scene As Scene)
+    Public Sub Snapshot(world As ECS.World, scene As Scene)
         If scene Is Nothing Then Return
         If scene.Entities Is Nothing Then scene.Entities = New List(Of SceneEntity)()
         ' ToDictionary throws if the scene already holds duplicate IDs.

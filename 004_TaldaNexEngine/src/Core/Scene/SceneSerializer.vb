@@ -11,7 +11,7 @@ Namespace Core.Scene
         .WriteIndented = True,
         .PropertyNamingPolicy = JsonNamingPolicy.CamelCase,
         .PropertyNameCaseInsensitive = True,
-        .DefaultIgnoreCondition = Serialization.JsonIgnoreCondition.WhenWritingNull
+        .DefaultIgnoreCondition = Text.Json.Serialization.JsonIgnoreCondition.WhenWritingNull
         }
 
         ''' <summary>

@@ -8,7 +8,7 @@ Namespace Core.Scene
         Private ReadOnly _worlds As WorldManager
         Private _loadedName As String
         Private _loadedScene As Scene
-        Private _loadedWorld As World
+        Private _loadedWorld As ECS.World
 
         Public Sub New(worlds As WorldManager)
             _worlds = worlds

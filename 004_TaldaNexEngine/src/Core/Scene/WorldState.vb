@@ -5,11 +5,11 @@ Namespace Core.Scene
         ''' <summary>
         ''' Starts as an empty World, so World is never Nothing.
         ''' </summary>
-        Private _world As World
+        Private _world As ECS.World
 
         Public ReadOnly Property Name As String
         Public Property Scene As Scene
-        Public ReadOnly Property World As World
+        Public ReadOnly Property World As ECS.World
             Get
                 Return _world
             End Get
@@ -21,7 +21,7 @@ Namespace Core.Scene
 
         Public Sub New(name As String)
             Me.Name = name
-            _world = New World
+            _world = New ECS.World
         End Sub
 
         ''' <summary>
@@ -30,7 +30,7 @@ Namespace Core.Scene
         ''' its world always travel together, so a null World is never observable
         ''' while a scene is already present.
         ''' </summary>
-        Public Sub AssignScene(sceneValue As Scene, worldValue As World)
+        Public Sub AssignScene(sceneValue As Scene, worldValue As ECS.World)
             If worldValue Is Nothing Then Throw New ArgumentNullException(NameOf(worldValue))
             ' Setting Scene directly does not replace World; only this method swaps both together.
             Scene = sceneValue

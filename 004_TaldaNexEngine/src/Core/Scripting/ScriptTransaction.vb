@@ -276,7 +276,7 @@ Namespace Core.Scripting
         Public Function Apply() As ScriptChanges
             ' Ordered by entity id so the changes are applied and reported in the same order every
             ' time.
-            For Each edit In _edits.OrderBy(Function(item) item.Key)
+            For Each edit As KeyValuePair(Of UInteger, ScriptEntityEdit) In _edits.OrderBy(Function(item) item.Key)
                 Dim entity = New Entity(edit.Key)
                 Dim value = edit.Value
                 ' Changes is appended to and never cleared.

@@ -51,7 +51,7 @@ Namespace Core.Scripting
             End Using
         End Function
 
-        Public Sub ValidateOwner(graph As VisualScriptGraph, hasTrigger As Boolean, targetDoor As UInteger, Optional bindings As IReadOnlyDictionary(Of String, UInteger) = Nothing, Optional managedKeys As IEnumerable(Of String) = Nothing, Optional world As World = Nothing)
+        Public Sub ValidateOwner(graph As VisualScriptGraph, hasTrigger As Boolean, targetDoor As UInteger, Optional bindings As IReadOnlyDictionary(Of String, UInteger) = Nothing, Optional managedKeys As IEnumerable(Of String) = Nothing, Optional world As ECS.World = Nothing)
             If graph.Nodes.Any(Function(node) VisualScriptGraph.IsTrigger(node.Kind)) AndAlso Not hasTrigger Then Throw New InvalidDataException("Trigger event nodes need a Pressure Plate item. Use lifecycle events on other items.")
             ' Door nodes without a named binding fall back to targetDoor, so zero is rejected only
             ' when such a node exists.

@@ -60,7 +60,7 @@ Namespace Rendering.Lighting
                         world.HasComponent(Of DoorComponent)(entry.Item1) OrElse
                         world.HasComponent(Of MovingPlatformComponent)(entry.Item1) OrElse
                         world.TryGetComponent(Of RigidBodyComponent)(entry.Item1, body) AndAlso
-                        body.Motion = BodyMotion.Dynamic Then
+                        body.Motion = BodyMotion.Pushable Then
                     hiddenEntities.Add(entry.Item1.Id)
                 End If
             Next
