@@ -161,7 +161,7 @@ Public Module PackagedLevelLoader
                     ValidateAsset(vfs, mount, path, checked)
                     Try
                         Using stream = vfs.OpenRead(path)
-                            soundBytes += Audio.WaveClip.Read(stream).PcmBytes.Length
+                            soundBytes += Audio.WaveClip.Read(stream).Data.Length
                         End Using
                     Catch ex As Exception
                         Throw New InvalidDataException($"Sound '{path}': {ex.Message}", ex)
