@@ -129,14 +129,13 @@ public sealed class Simulation : IDisposable
 
     public void Dispose() => World.Dispose();
 
-    internal RigidBody CreateBody(TypedIndex shape, RigidPose pose, CollidableReference reference)
+    internal RigidBody CreateBody(TypedIndex shape, RigidPose pose)
     {
         var body = World.CreateRigidBody();
         body.AddShape(Shapes.Create(shape));
         body.Position = J(pose.Position);
         body.Orientation = J(pose.Orientation);
         body.Friction = Friction;
-        body.Tag = reference;
         return body;
     }
 
@@ -156,9 +155,7 @@ public sealed class Bodies
     public BodyHandle Add(in BodyDescription description)
     {
         var handle = new BodyHandle(_next++);
-        var body = _simulation.CreateBody(description.Collidable.Shape, description.Pose, new CollidableReference(
-            description.LocalInertia.InverseMass == 0f ? CollidableMobility.Kinematic : CollidableMobility.Dynamic, handle.Value));
-        _bodies.Add(handle.Value, (body, description));
+        _bodies.Add(handle.Value, (_simulation.CreateBody(description.Collidable.Shape, description.Pose), description));
         ApplyDescription(handle, description);
         return handle;
     }
@@ -212,9 +209,9 @@ public sealed class Statics
     public StaticHandle Add(in StaticDescription description)
     {
         var handle = new StaticHandle(_statics.Count);
-        var body = _simulation.CreateBody(description.Shape, description.Pose,
-            new CollidableReference(CollidableMobility.Static, handle.Value));
+        var body = _simulation.CreateBody(description.Shape, description.Pose);
         body.MotionType = MotionType.Static;
+        body.Tag = new CollidableReference(CollidableMobility.Static, handle.Value);
         _statics.Add(body);
         return handle;
     }
