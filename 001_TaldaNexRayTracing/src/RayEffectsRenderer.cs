@@ -93,7 +93,7 @@ public sealed class RayEffectsRenderer : IDisposable
         _filterRoot = initialization.Own(device.CreateRootSignature(new RootSignatureDescription1(RootSignatureFlags.None,
             Table(DescriptorRangeType.ShaderResourceView, 1), Table(DescriptorRangeType.ShaderResourceView, 1, 1),
             Table(DescriptorRangeType.ShaderResourceView, 1, 2), Table(DescriptorRangeType.ShaderResourceView, 1, 3),
-            Table(DescriptorRangeType.ShaderResourceView, 1, 4), Table(DescriptorRangeType.UnorderedAccessView),
+            Table(DescriptorRangeType.ShaderResourceView, 1, 4), Table(DescriptorRangeType.UnorderedAccessView, 1),
             Table(DescriptorRangeType.UnorderedAccessView, 1, 1), Table(DescriptorRangeType.UnorderedAccessView, 1, 2),
             Cbv(), new(new RootConstants(1, 0, 4), ShaderVisibility.All))));
         _pipeline = initialization.Own(_device5.CreateStateObject(new StateObjectDescription(StateObjectType.RaytracingPipeline,

@@ -1,5 +1,6 @@
 Imports TaldaNex.Engine.Rendering.FrameGraph
 Imports TaldaNex.Engine.Rendering.Grid
+Imports TaldaNex.Engine.Rendering.Geometry
 Imports TaldaNex.Engine.Core.Components
 Imports System.Runtime.InteropServices
 Imports Vortice.Direct3D
