@@ -99,7 +99,7 @@ Namespace Rendering.DX12
             For Each inst In _instances
                 ' Per-instance constant write. CB layout:
                 '   PosX, PosY, Size, _pad
-                Dim span As Span(Of Single) = _cb.Map(Of Single)(0, 64)
+                Dim span = _cb.Map(Of Single)(0, 64)
                 span(0) = inst.X
                 span(1) = inst.Y
                 span(2) = inst.Size

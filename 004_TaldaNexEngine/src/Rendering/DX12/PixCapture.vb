@@ -51,6 +51,21 @@ Public NotInheritable Class PixCapture
     End Function
 
     ''' <summary>
+    ''' Loads the capturer when capture was requested, or always when force is True. PIX needs it
+    ''' in the process before the D3D12 device is created. Status tells the outcome.
+    ''' </summary>
+    Public Shared Sub EnsureLoaded(force As Boolean)
+        If _module <> IntPtr.Zero OrElse Not (force OrElse Requested) Then Return
+        ' A process started from PIX already has the capturer.
+        _module = GetModuleHandleW("WinPixGpuCapturer.dll")
+        Dim capturer = If(_module = IntPtr.Zero, FindCapturer(), Nothing)
+        If capturer IsNot Nothing Then _module = LoadLibraryW(capturer)
+        _Status = If(_module <> IntPtr.Zero, "PIX capture attached.",
+                     If(capturer Is Nothing, "PIX capture requested, but Microsoft PIX is not installed.",
+                        "PIX capture requested, but WinPixGpuCapturer.dll could not be loaded."))
+    End Sub
+
+    ''' <summary>
     ''' Asks the capturer DLL to capture the next frames into <paramref name="fileName"/>,
     ''' which must end in .wpix.
     ''' </summary>

@@ -28,7 +28,7 @@ Namespace Rendering.Lighting
         Public Property BuildMilliseconds As Double
 
         Public Sub Build(lights() As SceneLight, view As Matrix4x4, projection As Matrix4x4)
-            Dim stopwatch = Stopwatch.StartNew()
+            Dim stopwatch = Diagnostics.Stopwatch.StartNew()
             Array.Clear(_counts)
 
             Dim assignments = 0

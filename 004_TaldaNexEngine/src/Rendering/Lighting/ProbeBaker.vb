@@ -47,7 +47,7 @@ Public Module ProbeBaker
                             Dim toLight As Vector3, lightRadiance = SceneLighting.Radiance(light, hit, toLight)
                             Dim facing = Math.Max(0.0F, Vector3.Dot(normal, toLight))
                             If facing <= 0.0F OrElse lightRadiance.LengthSquared() < 0.0000001F Then Continue For
-                            Dim limit = If(light.Kind = SceneLightKind.Directional, 512.0F, Vector3.Distance(hit, light.Position) - 0.03F), outNormal As Vector3, outAlbedo As Vector3
+                            Dim limit = If(light.Kind = Core.Components.LightKind.Directional, 512.0F, Vector3.Distance(hit, light.Position) - 0.03F), outNormal As Vector3, outAlbedo As Vector3
                             ' The shadow ray starts 0.03 off the surface so it misses its own hit,
                             ' and stops 0.03 short of a point light.
                             If Not geometry.Trace(hit + normal * 0.03F, toLight, limit, outNormal, outAlbedo) Then radiance += lightRadiance * (facing / MathF.PI)

@@ -304,7 +304,7 @@ Namespace Rendering.Lighting
                 If facing <= 0.0F OrElse radiance.LengthSquared() < 0.0000001F Then Continue For
                 ' A directional light is tested up to 512 units. Other lights stop 0.03 short of
                 ' the light position.
-                Dim toward = If(light.Kind = TaldaNex.RayTracing.LightKind.Directional,
+                Dim toward = If(light.Kind = LightKind.Directional,
                                 512.0F, Vector3.Distance(position, light.Position) - 0.03F)
                 Dim hitPosition As Vector3
                 Dim hitNormal As Vector3
