@@ -33,7 +33,7 @@ Public Class SpriteAnimationComponent
     Public Sub Validate()
         If Columns < 1 OrElse Columns > 32 OrElse Rows < 1 OrElse Rows > 32 OrElse Clips Is Nothing OrElse Clips.Count = 0 Then Throw New System.IO.InvalidDataException("Sprite sheets need 1-32 columns and rows and at least one clip.")
         For Each clip In Clips
-            If clip Is Nothing OrElse Not AnimationComponent.ValidClipName(clip.Name) OrElse Clips.Count(Function(item) item?.Name = clip.Name) > 1 OrElse
+            If clip Is Nothing OrElse Not AnimationComponent.ValidClipName(clip.Name) OrElse Clips.Where(Function(item) item?.Name = clip.Name).Count() > 1 OrElse
                clip.FirstFrame < 0 OrElse clip.FrameCount < 1 OrElse clip.FirstFrame + clip.FrameCount > Columns * Rows OrElse
                Not Single.IsFinite(clip.FramesPerSecond) OrElse clip.FramesPerSecond < 0.1F OrElse clip.FramesPerSecond > 60.0F Then
                 Throw New System.IO.InvalidDataException("Sprite clips need unique names, frames inside the sheet and 0.1-60 frames per second.")

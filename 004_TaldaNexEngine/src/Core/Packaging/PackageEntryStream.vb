@@ -40,9 +40,9 @@ Namespace Core.Packaging
             Dim available = CInt(Math.Max(0L, Math.Min(count, _length - _position)))
             If available = 0 Then Return 0
             _file.Seek(_offset + _position, IO.SeekOrigin.Begin)
-            Dim read = _file.Read(buffer, offset, available)
-            _position += read
-            Return read
+            Dim copied = _file.Read(buffer, offset, available)
+            _position += copied
+            Return copied
         End Function
 
         Public Overrides Function Seek(offset As Long, origin As IO.SeekOrigin) As Long

@@ -19,7 +19,7 @@ Public Module SceneEcsBridge
         ' Zero IDs are exempt from the duplicate check because they get fresh IDs below. For
         ' example, IDs {3, 3, 0, 0} give one distinct non-zero ID against two non-zero entries, so
         ' the scene is rejected, while two zeros alone pass.
-        If scene.Entities.Where(Function(item) item.Id <> 0UI).Select(Function(item) item.Id).Distinct().Count() <> scene.Entities.Count(Function(item) item.Id <> 0UI) Then
+        If scene.Entities.Where(Function(item) item.Id <> 0UI).Select(Function(item) item.Id).Distinct().Count() <> scene.Entities.Where(Function(item) item.Id <> 0UI).Count() Then
             Throw New InvalidDataException("Scene contains duplicate entity IDs.")
         End If
 
