@@ -18,12 +18,12 @@ Module AmmunitionChecks
         For row As Integer = 0 To 4
             For column As Integer = 0 To 4
                 floor.SetCell(column, row, New Cell() With {
-                    .Primitive = CellPrimitiveType.Floor})
+                    .Primitive = CellPrimitiveType.Cube})
             Next column
         Next row
 
         Dim ammoScene As New Scene("Ammunition")
-        Dim weaponEntity = GameplayAuthoring.CreateItem(GameplayItemKind.Weapon, 1, 2.5F, 2.5F, 0)
+        Dim weaponEntity = GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 2.5F, 2.5F, 0)
         ' Magazine 2 of 2, reserve 3 of at most 4, and a reload of 0.4, which four 0.1 ticks
         ' complete.
         weaponEntity.Components("WeaponComponent") = New WeaponComponent With {

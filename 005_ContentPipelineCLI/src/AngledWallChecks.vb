@@ -49,7 +49,7 @@ Module AngledWallChecks
         Dim rotations = New (Rotation As Integer, OpenX As Single, OpenY As Single)() {
             (0, 0.1F, 0.1F), (90, 0.1F, 0.9F), (180, 0.9F, 0.9F), (270, 0.9F, 0.1F)}
         For Each spec In rotations
-            Dim solidCell As New Cell() With {.Primitive = CellPrimitiveType.Wedge, .Rotation = spec.Rotation}
+            Dim solidCell As New Cell() With {.Primitive = CellPrimitiveType.AngledWall, .Rotation = spec.Rotation}
             Dim solidMin As Single, solidMax As Single
             ' A 0.02-wide box around (OpenX, OpenY) must report solid, spanning exactly 0.5 to
             ' 1.5.
@@ -77,7 +77,7 @@ Module AngledWallChecks
         ' (same culling side on every pass -- cross-winding faces vanish).
         For Each spec In rotations
             Dim oneWedge As New GridMap(1, 1)
-            oneWedge.AddLayer("Unit").SetCell(0, 0, New Cell() With {.Primitive = CellPrimitiveType.Wedge, .Rotation = spec.Rotation})
+            oneWedge.AddLayer("Unit").SetCell(0, 0, New Cell() With {.Primitive = CellPrimitiveType.AngledWall, .Rotation = spec.Rotation})
             Dim wedgeMesh = GridMeshGenerator.BuildFromGrid(oneWedge, 1, 1)
             Dim normal = GridCellGeometry.AngledWallNormal(spec.Rotation)
             Dim hasSlope = False
@@ -108,30 +108,30 @@ Module AngledWallChecks
         WorldBuilding.Apply(grid, 0, WorldBrush.Floor, 0, 0, 7, 7, Nothing, 0, Nothing, Nothing)
 
         ' Brush: paints an angle, rejects odd rotations, rotates in place.
-        Require(WorldBuilding.Apply(grid, 0, WorldBrush.Wedge, 3, 3, 3, 3, Nothing, 0, Nothing, Nothing), "brush did not paint")
+        Require(WorldBuilding.Apply(grid, 0, WorldBrush.AngledWall, 3, 3, 3, 3, Nothing, 0, Nothing, Nothing), "brush did not paint")
         ' One paint at layer 0 must have set the cell on both the Z 1 and Z 2 layers.
         For Each z In {1, 2}
             Dim cell = grid.Layers.Single(Function(l) l.Z = z).GetCell(3, 3)
-            Require(cell.Primitive = CellPrimitiveType.Wedge AndAlso cell.Rotation = 0 AndAlso cell.Flags = CellFlags.None,
+            Require(cell.Primitive = CellPrimitiveType.AngledWall AndAlso cell.Rotation = 0 AndAlso cell.Flags = CellFlags.None,
                     "brush painted the wrong cell")
         Next
         Try
             ' Require throws a plain Exception, which this ArgumentException catch does not take,
             ' so an accepted 45 still fails the run.
-            WorldBuilding.Apply(grid, 0, WorldBrush.Wedge, 3, 3, 3, 3, Nothing, 45, Nothing, Nothing)
+            WorldBuilding.Apply(grid, 0, WorldBrush.AngledWall, 3, 3, 3, 3, Nothing, 45, Nothing, Nothing)
             Require(False, "accepted a 45-degree rotation")
         Catch ex As ArgumentException
         End Try
 
-        Require(WorldBuilding.Apply(grid, 0, WorldBrush.Rotate, 3, 3, 3, 3, Nothing, 90, Nothing, Nothing), "rotate tool changed nothing")
+        Require(WorldBuilding.Apply(grid, 0, WorldBrush.RotateShape, 3, 3, 3, 3, Nothing, 90, Nothing, Nothing), "rotate tool changed nothing")
         Require(grid.Layers.Where(Function(layer) layer.Z > 0).All(Function(layer) layer.GetCell(3, 3).Rotation = 90), "rotate tool missed a course")
         ' 90 followed by 270 must return to 0, so rotations wrap at 360.
-        WorldBuilding.Apply(grid, 0, WorldBrush.Rotate, 3, 3, 3, 3, Nothing, 270, Nothing, Nothing)
+        WorldBuilding.Apply(grid, 0, WorldBrush.RotateShape, 3, 3, 3, 3, Nothing, 270, Nothing, Nothing)
         Require(grid.Layers.Where(Function(layer) layer.Z > 0).All(Function(layer) layer.GetCell(3, 3).Rotation = 0),
                 "anticlockwise rotation did not undo")
         Try
             ' Cell (1,1) holds only floor, so rotating it must throw.
-            WorldBuilding.Apply(grid, 0, WorldBrush.Rotate, 1, 1, 1, 1, Nothing, 90, Nothing, Nothing)
+            WorldBuilding.Apply(grid, 0, WorldBrush.RotateShape, 1, 1, 1, 1, Nothing, 90, Nothing, Nothing)
             Require(False, "rotated a plain floor cell")
         Catch ex As ArgumentException
         End Try
@@ -168,11 +168,11 @@ Module AngledWallChecks
                 $"shot normal {hitNormalDirection} is not diagonal")
 
         ' Serialization round trip keeps the enum and the rotation.
-        WorldBuilding.Apply(grid, 0, WorldBrush.Rotate, 3, 3, 3, 3, Nothing, 90, Nothing, Nothing)
+        WorldBuilding.Apply(grid, 0, WorldBrush.RotateShape, 3, 3, 3, 3, Nothing, 90, Nothing, Nothing)
         Dim restored = GridMapJson.Deserialize(GridMapJson.Serialize(grid))
         ' Only the Z 1 layer is compared after the round trip.
         Dim restoredCell = restored.Layers.Single(Function(layer) layer.Z = 1).GetCell(3, 3)
-        Require(restoredCell.Primitive = CellPrimitiveType.Wedge AndAlso restoredCell.Rotation = 90,
+        Require(restoredCell.Primitive = CellPrimitiveType.AngledWall AndAlso restoredCell.Rotation = 90,
                 "map round trip lost the angled wall")
 
         Console.WriteLine("Angled wall checks: OK (winding, collision per rotation, normals, mesh, brush, rotate tool, sliding, open half, shot normals, serialization)")

@@ -181,7 +181,7 @@ Friend Module AnimationChecks
     Private Sub TestScriptPlayback(source As Scene, resources As EntityVisualResources)
         Dim graph As New VisualScriptGraph()
         graph.Nodes = New List(Of VisualScriptNode) From {
-            New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.Sequence, .NextId = 2},
+            New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnStart, .NextId = 2},
             New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.PlayAnimation, .Entity = VisualEntity.Binding, .BindingName = "subject", .Key = "walk", .Number = 2R, .NextId = 3},
             New VisualScriptNode With {.Id = 3, .Kind = VisualNodeKind.PauseAnimation, .Entity = VisualEntity.Binding, .BindingName = "subject", .NextId = 4},
             New VisualScriptNode With {.Id = 4, .Kind = VisualNodeKind.SetState, .Entity = VisualEntity.Binding, .BindingName = "subject", .PropertyKind = VisualProperty.AnimationPlaying, .Key = "playing"}

@@ -62,7 +62,7 @@ Friend Module ArmorChecks
         Dim floorMap As New GridMap(8, 8)
         floorMap.AddLayer("Floor")
         ' The box spans cells 0 to 7 on both axes, the whole 8x8 grid.
-        WorldBuilding.Apply(floorMap, 0, WorldBrush.Box,
+        WorldBuilding.Apply(floorMap, 0, WorldBrush.Room,
                             0, 0, 7, 7, Nothing, 0, Nothing, Nothing)
         Dim armorScene As New TaldaNex.Engine.Core.Scene.Scene("Armor")
 
@@ -76,7 +76,7 @@ Friend Module ArmorChecks
         armorScene.Entities.Add(spawn)
 
         Dim armorPickup = GameplayAuthoring.CreateItem(
-            GameplayItemKind.Armor, 2UI, 2.5F, 1.5F, 0)
+            GameplayItemKind.ArmorPickup, 2UI, 2.5F, 1.5F, 0)
         Require(CType(armorPickup.Components("PickupComponent"),
                       PickupComponent).Kind = PickupKind.Armor,
                 "Armor pickup template kind")
@@ -156,11 +156,11 @@ Friend Module ArmorChecks
                 New Entity(spawn.Id))
             ' The armor pickup and key sit on the spawn, so the first frame collects them.
             levelScene.Entities.Add(GameplayAuthoring.CreateItem(
-                GameplayItemKind.Armor, 80UI, spawnTransform.Px, spawnTransform.Py, 0))
+                GameplayItemKind.ArmorPickup, 80UI, spawnTransform.Px, spawnTransform.Py, 0))
             levelScene.Entities.Add(GameplayAuthoring.CreateItem(
-                GameplayItemKind.Key, 81UI, spawnTransform.Px, spawnTransform.Py, 0))
+                GameplayItemKind.Checkpoint, 81UI, spawnTransform.Px, spawnTransform.Py, 0))
             Dim exitEntity = GameplayAuthoring.CreateItem(
-                GameplayItemKind.Exit, 82UI,
+                GameplayItemKind.ExitTrigger, 82UI,
                 spawnTransform.Px + 2.0F, spawnTransform.Py, 0)
             ' No key or enemy clearance is required, so only reaching the exit decides the level
             ' change.

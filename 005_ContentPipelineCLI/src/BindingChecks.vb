@@ -43,7 +43,7 @@ Friend Module BindingChecks
         Dim map As New GridMap(12, 8)
         Dim floor = map.AddLayer("Floor")
         For y = 0 To 7
-            For x = 0 To 11 : floor.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Floor}) : Next
+            For x = 0 To 11 : floor.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Cube}) : Next
         Next
         Return map
     End Function
@@ -55,9 +55,9 @@ Friend Module BindingChecks
     Private Function Scene() As Scene
         Dim value As New Scene("Armory")
         value.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 1.5F, 1.5F, 0))
-        value.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.ItemLauncher, 2, 1.5F, 5.5F, 0))
-        value.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.StarterCrate, 3, 4.5F, 4.5F, 0))
-        value.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.StarterBlocker, 4, 8.5F, 1.5F, 0))
+        value.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Entity, 2, 1.5F, 5.5F, 0))
+        value.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 3, 4.5F, 4.5F, 0))
+        value.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.SolidBlock, 4, 8.5F, 1.5F, 0))
         ' Index 1 is the item created with id 2, which is why the script state is later read from
         ' Entity(2).
         value.Entities(1).Components("ScriptComponent") = New ScriptComponent With {

@@ -19,16 +19,16 @@ Friend Module CampaignChecks
             Dim entryLevel = project.Project.Levels(0)
             Dim secondLevel = project.AddLevel("Second")
             project.Documents(entryLevel.Id).Scene.Entities.Add(
-                GameplayAuthoring.CreateItem(GameplayItemKind.StarterKey, 2, 4.5F, 2.5F, 0))
+                GameplayAuthoring.CreateItem(GameplayItemKind.KeyPickup, 2, 4.5F, 2.5F, 0))
             ' Only this exit names a destination; the second level's exit has none, so taking it
             ' must end the game.
-            Dim exitToSecond = GameplayAuthoring.CreateItem(GameplayItemKind.StarterExit, 3, 4.5F, 3.5F, 0)
+            Dim exitToSecond = GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 3, 4.5F, 3.5F, 0)
             exitToSecond.Components("ExitComponent") = New ExitComponent With {.DestinationLevelId = secondLevel.Id}
             project.Documents(entryLevel.Id).Scene.Entities.Add(exitToSecond)
             project.Documents(secondLevel.Id).Scene.Entities.Add(
-                GameplayAuthoring.CreateItem(GameplayItemKind.StarterDoor, 2, 4.5F, 4.5F, 0))
+                GameplayAuthoring.CreateItem(GameplayItemKind.Door, 2, 4.5F, 4.5F, 0))
             project.Documents(secondLevel.Id).Scene.Entities.Add(
-                GameplayAuthoring.CreateItem(GameplayItemKind.StarterExit, 3, 4.5F, 5.5F, 0))
+                GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 3, 4.5F, 5.5F, 0))
             ' A file nothing references; the package must not contain it.
             File.WriteAllText(Path.Combine(project.ContentRoot, "unused.txt"), "not runtime content")
 

@@ -20,8 +20,8 @@ Friend Module CheckpointChecks
             ' ahead, so a single frame handles them all and the snapshot must include that
             ' frame's pickups and door.
             levelScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 2, 4.5F, 2.5F, 0))
-            levelScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Health, 3, 4.5F, 2.5F, 0))
-            levelScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Key, 4, 4.5F, 2.5F, 0))
+            levelScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.HealthPickup, 3, 4.5F, 2.5F, 0))
+            levelScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.KeyPickup, 4, 4.5F, 2.5F, 0))
             levelScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Door, 5, 4.5F, 3.5F, 0))
             Dim enemy = GameplayAuthoring.CreateItem(GameplayItemKind.Enemy, 6, 6.5F, 5.5F, 0)
             ' The tiny attack range keeps the enemy from changing player health between the
@@ -31,7 +31,7 @@ Friend Module CheckpointChecks
             Dim checkpoint = GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 7, 4.5F, 4.5F, 0)
             checkpoint.Components("CheckpointComponent") = New CheckpointComponent() With {.Label = "Courtyard"}
             levelScene.Entities.Add(checkpoint)
-            Dim [exit] = GameplayAuthoring.CreateItem(GameplayItemKind.Exit, 8, 4.5F, 6.5F, 0)
+            Dim [exit] = GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 8, 4.5F, 6.5F, 0)
             [exit].Components("ExitComponent") = New ExitComponent() With {
                 .DestinationLevelId = secondLevel.Id,
                 .RequireEnemiesDefeated = False
@@ -198,19 +198,19 @@ Friend Module CheckpointChecks
         Dim floor = map.AddLayer("Floor")
         For z = 0 To 4
             For x = 0 To 4
-                floor.SetCell(x, z, New Cell() With {.Primitive = CellPrimitiveType.Floor})
+                floor.SetCell(x, z, New Cell() With {.Primitive = CellPrimitiveType.Cube})
             Next
         Next
         map.AddLayer("Wall").SetCell(2, 2, New Cell() With {
-            .Primitive = CellPrimitiveType.Floor,
-            .Flags = CellFlags.Solid
+            .Primitive = CellPrimitiveType.Cube,
+            .Flags = CellFlags.Blocked
         })
         map.AddLayer("Wall top").SetCell(2, 2, New Cell() With {
-            .Primitive = CellPrimitiveType.Floor,
-            .Flags = CellFlags.Solid
+            .Primitive = CellPrimitiveType.Cube,
+            .Flags = CellFlags.Blocked
         })
         Dim blockedScene = New Scene("Blocked checkpoint")
-        blockedScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Player, 1, 1.5F, 2.5F, 0))
+        blockedScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 1.5F, 2.5F, 0))
         Dim checkpoint = GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 2, 3.5F, 2.5F, 0)
         ' Radius 2 reaches the player exactly, so only the wall can stop activation.
         checkpoint.Components("CheckpointComponent") = New CheckpointComponent() With {.Radius = 2.0F}

@@ -18,7 +18,7 @@ Friend Module CombatEffectsChecks
         Dim map As New GridMap(7, 7), floor = map.AddLayer("Floor")
         For y = 0 To 6
             For x = 0 To 6
-                floor.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Unit})
+                floor.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Cube})
             Next
         Next
 
@@ -48,11 +48,11 @@ Friend Module CombatEffectsChecks
         ' of them of kind Hit.
         If visible.MuzzleFlash <> 1F OrElse visible.HitMarker <> 1F OrElse visible.KillMarker OrElse
             visible.WorldEffects.Count <> 2 OrElse
-            Not visible.WorldEffects.Any(Function(effect) effect.Kind = CombatEffectKind.Hit) Then Throw New Exception(
+            Not visible.WorldEffects.Any(Function(effect) effect.Kind = CombatEffectKind.EnemyImpact) Then Throw New Exception(
             "Confirmed hit did not produce muzzle/tracer/impact/hit-marker cues")
         ' The enemy stands at 3.5, so the accepted band [3.05, 3.15) rejects an impact placed at
         ' the enemy's position instead of on the surface the ray reached.
-        Dim impact = visible.WorldEffects.Single(Function(effect) effect.Kind = CombatEffectKind.Hit)
+        Dim impact = visible.WorldEffects.Single(Function(effect) effect.Kind = CombatEffectKind.EnemyImpact)
         If impact.Finish.Z >= 3.15F OrElse impact.Finish.Z < 3.05F Then Throw New Exception(
             "Enemy impact was not placed on the actual hit surface")
 
@@ -108,14 +108,14 @@ Friend Module CombatEffectsChecks
         Dim wall = map.AddLayer("Wall"), wallTop = map.AddLayer("Wall top")
         ' Cell (3, 2) lies between the player at 1.5 and the enemy at 3.5, so the impact must stop
         ' before 2.0.
-        wall.SetCell(3, 2, New Cell With {.Primitive = CellPrimitiveType.Unit, .Flags = CellFlags.Solid})
-        wallTop.SetCell(3, 2, New Cell With {.Primitive = CellPrimitiveType.Unit, .Flags = CellFlags.Solid})
+        wall.SetCell(3, 2, New Cell With {.Primitive = CellPrimitiveType.Cube, .Flags = CellFlags.Blocked})
+        wallTop.SetCell(3, 2, New Cell With {.Primitive = CellPrimitiveType.Cube, .Flags = CellFlags.Blocked})
         enemy.Components("HealthComponent") = New HealthComponent With {.Maximum = 50.0F, .Current = 50.0F}
         Dim blockedSession = Fresh(map, scene)
         blockedSession.TryFire()
         visible = blockedSession.CapturePresentation()
         If visible.HitMarker <> 0F OrElse blockedSession.LastHitEntity <> 0UL OrElse
-            Not visible.WorldEffects.Any(Function(effect) effect.Kind = CombatEffectKind.Impact AndAlso effect.Finish.Z < 2.0F) Then Throw New Exception(
+            Not visible.WorldEffects.Any(Function(effect) effect.Kind = CombatEffectKind.SurfaceImpact AndAlso effect.Finish.Z < 2.0F) Then Throw New Exception(
             "Impact or hit marker passed through a wall")
         ' Clear the wall so the later checks have an open line of fire.
         wall.SetCell(3, 2, Nothing) : wallTop.SetCell(3, 2, Nothing)
@@ -125,7 +125,7 @@ Friend Module CombatEffectsChecks
         Dim doorSession As CombatSession = Fresh(map, scene)
         doorSession.TryFire()
         If doorSession.LastHitEntity <> 0UL OrElse
-            doorSession.CapturePresentation().WorldEffects.Single(Function(effect) effect.Kind = CombatEffectKind.Impact).Finish.Z >= 2.4375F Then Throw New Exception(
+            doorSession.CapturePresentation().WorldEffects.Single(Function(effect) effect.Kind = CombatEffectKind.SurfaceImpact).Finish.Z >= 2.4375F Then Throw New Exception(
             "Shot effects ignored a closed door")
         ' The door was the last entity added.
         scene.Entities.RemoveAt(scene.Entities.Count - 1)
@@ -137,7 +137,7 @@ Friend Module CombatEffectsChecks
         Next
         visible = combatSession.CapturePresentation()
         If combatSession.Health <> 90.0F OrElse visible.DamageOpacity <= 0F OrElse
-            Not visible.WorldEffects.Any(Function(effect) effect.Kind = CombatEffectKind.DamageIndicator) Then Throw New Exception(
+            Not visible.WorldEffects.Any(Function(effect) effect.Kind = CombatEffectKind.EnemyTracer) Then Throw New Exception(
             "Enemy damage effects were absent")
 
         ' A completed encounter is a frozen snapshot and must discard transient shot effects.
@@ -153,7 +153,7 @@ Friend Module CombatEffectsChecks
         ' does.
         Dim rayTracingSession As New CombatSession(rayTracingRuntime, map, New GridPlayerController(map, 3.5F, 1.5F, 0, 180.0F, 0.0F))
         rayTracingSession.TryFire()
-        If rayTracingSession.CapturePresentation().WorldEffects.Any(Function(effect) effect.Kind = CombatEffectKind.Impact) Then Throw New Exception(
+        If rayTracingSession.CapturePresentation().WorldEffects.Any(Function(effect) effect.Kind = CombatEffectKind.SurfaceImpact) Then Throw New Exception(
             "A map boundary without geometry produced a surface impact")
 
         ' Zero durations must turn every cue off, so neither shot may add anything.
@@ -196,7 +196,7 @@ Friend Module CombatEffectsChecks
         Next
 
         ' A confirmed kill has already won, so optional completion conditions and late fire stay ended.
-        Dim [exit] = GameplayAuthoring.CreateItem(GameplayItemKind.Exit, 3, 3.5F, 1.5F, 0)
+        Dim [exit] = GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 3, 3.5F, 1.5F, 0)
         [exit].Components("ExitComponent") = New ExitComponent With {.RequiredKey = "", .RequireEnemiesDefeated = False}
         scene.Entities.Add([exit])
         Dim completed = Fresh(map, scene)

@@ -20,11 +20,11 @@ Friend Module ConsoleChecks
         Dim map As New GridMap(8, 8)
         Dim layer = map.AddLayer("Floor")
         For y As Integer = 0 To 7
-            For x As Integer = 0 To 7 : layer.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Floor}) : Next
+            For x As Integer = 0 To 7 : layer.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Cube}) : Next
         Next
         Dim liveScene = New Scene("Live")
-        liveScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Health, 1, 1.5F, 1.5F, 0))
-        liveScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Key, 2, 3.5F, 3.5F, 0))
+        liveScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 1.5F, 1.5F, 0))
+        liveScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.KeyPickup, 2, 3.5F, 3.5F, 0))
         liveScene.Entities(1).Components("ScriptComponent") = New ScriptComponent With {.Asset = Asset, .ManagedKeys = New List(Of String) From {"ruby"}}
         Dim ecsWorld As New TaldaNex.Engine.Core.ECS.World
         SceneEcsBridge.Instantiate(ecsWorld, liveScene)

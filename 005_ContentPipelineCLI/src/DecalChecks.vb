@@ -27,7 +27,7 @@ Friend Module DecalChecks
     Private Function MakeMap() As GridMap
         Dim map As New GridMap(10, 10)
         map.AddLayer("Floor")
-        WorldBuilding.Apply(map, 0, WorldBrush.Fill, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
+        WorldBuilding.Apply(map, 0, WorldBrush.Room, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
         Return map
     End Function
 
@@ -57,7 +57,7 @@ Friend Module DecalChecks
     Private Sub TestPlacement()
         Dim map = MakeMap()
         Dim decalScene As New Scene("Decals")
-        decalScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Health, 1, 5.5F, 5.5F, 0))
+        decalScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 5.5F, 5.5F, 0))
         Dim setup = Start(map, decalScene, 0, 0)
 
         ' Hitscan wall impact persists, renders, is idempotent, and faces the player.
@@ -90,8 +90,8 @@ Friend Module DecalChecks
 
         ' Movable props are not terrain: no impact stamp.
         decalScene = New Scene("Decals")
-        decalScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Health, 1, 5.5F, 5.5F, 0))
-        decalScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.MovableProp, 2, 5.5F, 7.5F, 0))
+        decalScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 5.5F, 5.5F, 0))
+        decalScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 2, 5.5F, 7.5F, 0))
         ' A pitch of -10 aims slightly down at the crate at Z 7.5. A hit on it must leave no
         ' decal.
         setup = Start(map, decalScene, 0, -10.0F)
@@ -100,7 +100,7 @@ Friend Module DecalChecks
 
         ' A real slow projectile stamps on its own shaped wall contact.
         decalScene = New Scene("Decals")
-        Dim launcher = GameplayAuthoring.CreateItem(GameplayItemKind.Health, 1, 5.5F, 5.5F, 0)
+        Dim launcher = GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 5.5F, 5.5F, 0)
         launcher.Components("WeaponComponent") = New WeaponComponent With {.AttackKind = WeaponAttackKind.Projectile, .ProjectileSpeed = 40}
         launcher.Components.Remove("WeaponLoadoutComponent")
         decalScene.Entities.Add(launcher)

@@ -135,14 +135,14 @@ Module GamepadChecks
 
             migrated.Gamepad.MoveDeadZone = 0.3F : migrated.Gamepad.LookDeadZone = 0.4F : migrated.Gamepad.TriggerThreshold = 0.25F
             migrated.Gamepad.LookSpeed = 210.0F : migrated.Gamepad.ControllerIndex = 2 : migrated.Gamepad.InvertY = True
-            migrated.Gamepad.Buttons(GameAction.Fire) = GamepadControl.LeftBumper : migrated.Gamepad.Buttons(GameAction.Jump) = GamepadControl.None
+            migrated.Gamepad.Buttons(GameAction.Fire) = GamepadControl.LeftShoulder : migrated.Gamepad.Buttons(GameAction.PreviousWeapon) = GamepadControl.None
             migrated.Save(filePath)
             Dim loaded = GameInputBindings.Load(filePath)
             ' The edit to Fire below must not reach the loaded settings.
             Dim edited = loaded.Copy()
-            Require(loaded.Gamepad.LookSpeed = 210.0F AndAlso loaded.Gamepad.MoveDeadZone = 0.3F AndAlso loaded.Gamepad.LookDeadZone = 0.4F AndAlso loaded.Gamepad.TriggerThreshold = 0.25F AndAlso loaded.Gamepad.ControllerIndex = 2 AndAlso loaded.Gamepad.InvertY AndAlso CInt(loaded.Gamepad.Buttons(GameAction.Fire)) = GamepadControl.LeftBumper, "Gamepad settings failed save/load")
+            Require(loaded.Gamepad.LookSpeed = 210.0F AndAlso loaded.Gamepad.MoveDeadZone = 0.3F AndAlso loaded.Gamepad.LookDeadZone = 0.4F AndAlso loaded.Gamepad.TriggerThreshold = 0.25F AndAlso loaded.Gamepad.ControllerIndex = 2 AndAlso loaded.Gamepad.InvertY AndAlso CInt(loaded.Gamepad.Buttons(GameAction.Fire)) = GamepadControl.LeftShoulder, "Gamepad settings failed save/load")
             edited.Gamepad.Buttons(GameAction.Fire) = GamepadControl.B
-            Require(CInt(loaded.Gamepad.Buttons(GameAction.Fire)) = GamepadControl.LeftBumper, "Edited gamepad settings mutated active assignments")
+            Require(CInt(loaded.Gamepad.Buttons(GameAction.Fire)) = GamepadControl.LeftShoulder, "Edited gamepad settings mutated active assignments")
 
             ' Each case breaks one limit: NaN, a zero look dead zone, look speed 361, slot 4 of
             ' 0-3, a full trigger threshold.

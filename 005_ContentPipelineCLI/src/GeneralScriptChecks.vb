@@ -36,7 +36,7 @@ Friend Module GeneralScriptChecks
         Dim floor = value.AddLayer("Floor")
         For y = 0 To 9
             For x = 0 To 9
-                floor.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Floor})
+                floor.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Cube})
             Next
         Next
         Return value
@@ -44,8 +44,8 @@ Friend Module GeneralScriptChecks
 
     Private Function Scene() As Scene
         Dim value = New Scene("General scripts")
-        value.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Health150, 1, 2.5F, 1.5F, 0))
-        value.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Decoration, 2, 2.5F, 3.5F, 0))
+        value.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 2.5F, 1.5F, 0))
+        value.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Entity, 2, 2.5F, 3.5F, 0))
         Dim marker = New SceneEntity With {.Id = 3, .Name = "Marker"}
         marker.Components("TransformComponent") = New Dictionary(Of String, Object) From {{"px", 5.5F}, {"py", 3.5F}, {"pz", 0}}
         marker.Components("SpriteComponent") = New Dictionary(Of String, Object) From {{"texturePath", "proj:/sprites/key.bmp"}, {"size", 1}}
@@ -207,7 +207,7 @@ Friend Module GeneralScriptChecks
             ' This splices node 10 between nodes 4 and 5. Node 10 removes the "spent" key from
             ' self when the graph runs.
             unsupportedGraph.Nodes.Single(Function(node) node.Id = 4).NextId = 10
-            unsupportedGraph.Nodes.Add(New VisualScriptNode With {.Id = 10, .Kind = VisualNodeKind.RemoveKey, .Entity = VisualEntity.Self, .Key = "spent", .NextId = 5})
+            unsupportedGraph.Nodes.Add(New VisualScriptNode With {.Id = 10, .Kind = VisualNodeKind.TakeKey, .Entity = VisualEntity.Self, .Key = "spent", .NextId = 5})
             VisualScriptAssets.Save(session.ContentRoot, "proj:/scripts/supplies.crgraph", unsupportedGraph)
             Dim output = GameProjectBuilder.Build(session, Nothing)
             Dim vfs = New SimpleVfs()
@@ -316,16 +316,16 @@ Friend Module GeneralScriptChecks
 
     Private Sub TestGeneratedActions()
         Dim graph As New VisualScriptGraph With {.Nodes = New List(Of VisualScriptNode) From {
-            New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnPlayerContact, .NextId = 2},
+            New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnTriggerEnter, .NextId = 2},
             New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.Damage, .Entity = VisualEntity.Player, .Number = 20, .NextId = 3},
             New VisualScriptNode With {.Id = 3, .Kind = VisualNodeKind.Heal, .Entity = VisualEntity.Self, .Number = 5, .NextId = 4},
             New VisualScriptNode With {.Id = 4, .Kind = VisualNodeKind.AddAmmo, .Number = 10, .NextId = 5},
-            New VisualScriptNode With {.Id = 5, .Kind = VisualNodeKind.SetKey, .Key = "ruby", .NextId = 6},
+            New VisualScriptNode With {.Id = 5, .Kind = VisualNodeKind.GiveKey, .Key = "ruby", .NextId = 6},
             New VisualScriptNode With {.Id = 6, .Kind = VisualNodeKind.ReadProperty, .PropertyKind = VisualProperty.Health, .Key = "observed", .NextId = 7},
             New VisualScriptNode With {.Id = 7, .Kind = VisualNodeKind.SetState, .Key = "observed", .Operation = VisualMath.Subtract, .Number = 5, .NextId = 8},
-            New VisualScriptNode With {.Id = 8, .Kind = VisualNodeKind.HideSprite, .Entity = VisualEntity.Named, .BindingName = "marker", .NextId = 9},
-            New VisualScriptNode With {.Id = 9, .Kind = VisualNodeKind.MoveEntity, .Entity = VisualEntity.Named, .BindingName = "marker", .OffsetX = 0.5, .OffsetZ = 0.3, .NextId = 10},
-            New VisualScriptNode With {.Id = 10, .Kind = VisualNodeKind.ShowMessage, .Value = "Generated reward"}}}
+            New VisualScriptNode With {.Id = 8, .Kind = VisualNodeKind.HideSprite, .Entity = VisualEntity.Binding, .BindingName = "marker", .NextId = 9},
+            New VisualScriptNode With {.Id = 9, .Kind = VisualNodeKind.MoveSprite, .Entity = VisualEntity.Binding, .BindingName = "marker", .OffsetX = 0.5, .OffsetZ = 0.3, .NextId = 10},
+            New VisualScriptNode With {.Id = 10, .Kind = VisualNodeKind.Message, .Value = "Generated reward"}}}
         Dim sceneValue = Scene()
         Dim worldValue = World(sceneValue)
         Using runtime As New ScriptRuntime(worldValue, sceneValue, New Dictionary(Of String, String) From {{Asset, VisualScriptCompiler.Compile(graph)}}, Nothing, 0UI, Map(), Nothing)

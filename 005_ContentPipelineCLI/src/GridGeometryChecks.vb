@@ -13,10 +13,10 @@ Friend Module GridGeometryChecks
     Public Sub Run()
         For Each primitive In {
             CellPrimitiveType.Cube,
-            CellPrimitiveType.Wedge,
+            CellPrimitiveType.AngledWall,
             CellPrimitiveType.Column,
-            CellPrimitiveType.Slab,
-            CellPrimitiveType.Ramp
+            CellPrimitiveType.Stair,
+            CellPrimitiveType.Wedge
         }
 
             For Each rotation In {0, 90, 180, 270}
@@ -24,7 +24,7 @@ Friend Module GridGeometryChecks
                 grid.AddLayer("Unit").SetCell(0, 0, New Cell With {
                     .Primitive = primitive,
                     .Rotation = rotation,
-                    .Flags = CellFlags.BlocksWalk Or CellFlags.BlocksView
+                    .Flags = CellFlags.Blocked
                 })
                 Dim mesh = GridMeshGenerator.BuildFromGrid(grid, 1, 1)
                 For Each p In Vertices(mesh)
@@ -43,11 +43,11 @@ Friend Module GridGeometryChecks
 
         ' Two cubes side by side show 12 faces less the 2 shared ones, so the area is 10.
         CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.Cube, 10)
-        CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.Slab, 10)
-        CheckPair(CellPrimitiveType.Slab, CellPrimitiveType.Slab, 9.25)
+        CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.Stair, 10)
+        CheckPair(CellPrimitiveType.Stair, CellPrimitiveType.Stair, 9.25)
         ' Nothing skips the area comparison; overlap and scaling are still checked for this pair.
-        CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.Wedge, Nothing)
-        CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.Ramp, 8 + Math.Sqrt(2) - 1)
+        CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.AngledWall, Nothing)
+        CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.Wedge, 8 + Math.Sqrt(2) - 1)
 
         Dim baseAndColumn = New GridMap(1, 1)
         baseAndColumn.AddLayer("Base").SetCell(0, 0, New Cell With {.Primitive = CellPrimitiveType.Cube})

@@ -218,7 +218,7 @@ Friend Module InputActionChecks
 			Next
 		Next
 		Dim itemScene As New Scene
-		Dim item = GameplayAuthoring.CreateItem(GameplayItemKind.Ammo, 1, 4.5F, 4.5F, 0)
+		Dim item = GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 4.5F, 4.5F, 0)
 		itemScene.Entities.Add(item)
 		Dim runtime As New EngineRuntime
 		runtime.CreateAndActivateWorld("Input", itemScene)

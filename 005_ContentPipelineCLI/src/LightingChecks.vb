@@ -230,12 +230,12 @@ Module LightingChecks
         Dim level = packageProject.Documents(packageProject.Project.StartingLevel)
         Dim map = New GridMap(16, 16) With {.Name = "Lighting Lab", .Camera = New GridCamera(8, -7, 13, 0, -42)}
         map.AddLayer("Floor")
-        WorldBuilding.Apply(map, 0, WorldBrush.Floor, 0, 0, 15, 15, Nothing, 0, Nothing, "proj:/Materials/floor.crmaterial")
+        WorldBuilding.Apply(map, 0, WorldBrush.Room, 0, 0, 15, 15, Nothing, 0, Nothing, "proj:/Materials/floor.crmaterial")
         ' Single throws unless exactly one layer has Z = 1.
         Dim floor = map.Layers.Single(Function(layer) layer.Z = 1)
         For Each x In {4, 8, 12}
             floor.SetCell(x, 8, New Cell() With {
-                    .Primitive = If(x = 8, CellPrimitiveType.Cube, CellPrimitiveType.Wall), ' solid obstructors create visible directional and spot shadows
+                    .Primitive = If(x = 8, CellPrimitiveType.Cube, CellPrimitiveType.Cube), ' solid obstructors create visible directional and spot shadows
                     .SurfaceMaterialPath = "proj:/Materials/floor.crmaterial"})
         Next
         level.Map = map
@@ -247,7 +247,7 @@ Module LightingChecks
         File.WriteAllText(IO.Path.Combine(packageProject.ContentRoot, "Materials/floor.crmaterial"), WorldMaterialAssets.Serialize(New WorldMaterialAsset() With {
                 .Name = "Lab floor",
                 .Settings = New MaterialComponent() With {
-                    .Shading = MaterialShading.Textured,
+                    .Shading = MaterialShading.Pbr,
                     .TexturePath = "proj:/Materials/floor.bmp",
                     .NormalPath = "proj:/Materials/normal.bmp",
                     .NormalStrength = 0.3F,
@@ -255,7 +255,7 @@ Module LightingChecks
                 }}))
         Dim player = level.Scene.Entities.Single(Function(actor) actor.Name = "Player Spawn")
         player.Components("TransformComponent") = New Dictionary(Of String, Object) From {{"px", 8.5F}, {"py", 2.5F}, {"pz", 0}}
-        player.Components("LightingSettingsComponent") = New LightingSettingsComponent() With {.AmbientRed = 0.025F, .AmbientGreen = 0.03F, .AmbientBlue = 0.045F, .IndirectLighting = True, .ProbeSpacing = 2.0F, .IndirectStrength = 0.8F, .ShadowFilter = ShadowFilter.Poisson, .ShadowDistance = 32.0F, .Exposure = 0.5F}
+        player.Components("LightingSettingsComponent") = New LightingSettingsComponent() With {.AmbientRed = 0.025F, .AmbientGreen = 0.03F, .AmbientBlue = 0.045F, .IndirectLighting = True, .ProbeSpacing = 2.0F, .IndirectStrength = 0.8F, .ShadowFilter = ShadowFilter.Pcss, .ShadowDistance = 32.0F, .Exposure = 0.5F}
         AddLight(level.Scene, 10, LightKind.Directional, 8.5F, 6.5F, New LightComponent() With {.Kind = LightKind.Directional, .Intensity = 3.0F, .Yaw = -25.0F, .Pitch = -55.0F, .CastShadows = True, .SourceRadius = 0.25F})
         AddLight(level.Scene, 11, LightKind.Point, 6.5F, 7.5F, New LightComponent() With {.Kind = LightKind.Point, .Red = 0.15F, .Green = 0.4F, .Blue = 1.0F, .Intensity = 30.0F, .Range = 8.0F, .Height = 3.0F, .CastShadows = True, .SourceRadius = 0.2F})
         AddLight(level.Scene, 12, LightKind.Spot, 12.5F, 5.5F, New LightComponent() With {.Kind = LightKind.Spot, .Red = 1.0F, .Green = 0.22F, .Blue = 0.1F, .Intensity = 55.0F, .Range = 12.0F, .Height = 4.0F, .Yaw = -20.0F, .Pitch = -65.0F, .InnerAngle = 15.0F, .OuterAngle = 30.0F, .CastShadows = True, .SourceRadius = 0.2F})
@@ -264,14 +264,14 @@ Module LightingChecks
         For i = 0 To 63
             AddLight(level.Scene, CUInt(100 + i), LightKind.Point, 1.5F + (i Mod 8) * 1.8F, 1.5F + (i \ 8) * 1.8F, New LightComponent() With {.Kind = LightKind.Point, .Intensity = 1.2F, .Range = 2.3F, .Height = 1.2F, .Red = If(i Mod 3 = 0, 1.0F, 0.2F), .Green = If(i Mod 3 = 1, 1.0F, 0.25F), .Blue = If(i Mod 3 = 2, 1.0F, 0.2F)})
         Next
-        Dim orb = GameplayAuthoring.CreateItem(GameplayItemKind.Collectible, 20, 4.5F, 4.5F)
-        orb.Components("MaterialComponent") = New MaterialComponent() With {.Shading = MaterialShading.Textured, .TexturePath = "proj:/Materials/checker.bmp", .Metallic = 0.5F, .Roughness = 0.3F}
+        Dim orb = GameplayAuthoring.CreateItem(GameplayItemKind.HealthPickup, 20, 4.5F, 4.5F, 0)
+        orb.Components("MaterialComponent") = New MaterialComponent() With {.Shading = MaterialShading.Pbr, .TexturePath = "proj:/Materials/checker.bmp", .Metallic = 0.5F, .Roughness = 0.3F}
         level.Scene.Entities.Add(orb)
-        Dim marker = GameplayAuthoring.CreateItem(GameplayItemKind.Decoration, 21, 10.5F, 10.5F)
-        marker.Components("MaterialComponent") = New MaterialComponent() With {.Shading = MaterialShading.Phong, .Red = 0.8F, .Green = 0.35F, .Blue = 0.2F}
+        Dim marker = GameplayAuthoring.CreateItem(GameplayItemKind.Entity, 21, 10.5F, 10.5F, 0)
+        marker.Components("MaterialComponent") = New MaterialComponent() With {.Shading = MaterialShading.Lambert, .Red = 0.8F, .Green = 0.35F, .Blue = 0.2F}
         level.Scene.Entities.Add(marker)
-        level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Vendor, 30, 8.5F, 4.5F))
-        level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 31, 13.5F, 13.5F))
+        level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 30, 8.5F, 4.5F, 0))
+        level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 31, 13.5F, 13.5F, 0))
         packageProject.Save()
         Return packageProject
     End Function

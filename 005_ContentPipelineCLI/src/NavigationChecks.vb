@@ -70,7 +70,7 @@ Friend Module NavigationChecks
         Optional elevation As Integer = 0,
         Optional targetElevation As Integer = 0) As Scene
         Dim scene = New Scene("Pursuit")
-        scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerStart, 1, targetX, targetY, targetElevation))
+        scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, targetX, targetY, targetElevation))
         Dim enemy = GameplayAuthoring.CreateItem(GameplayItemKind.Enemy, 2, x, y, elevation)
         enemy.Components("EnemyComponent") = New EnemyComponent With {
             .CanMove = True,
@@ -266,7 +266,7 @@ Friend Module NavigationChecks
             Dim map = Floor(10, 10)
             map.Layers.Add(New GridLayer("Upper", 10, 10, 3))
             WorldBuilding.Apply(map, 3, WorldBrush.Floor, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
-            WorldBuilding.Apply(map, 0, WorldBrush.Stair, 4, 4, 4, 4, Nothing, 0, Nothing, Nothing)
+            WorldBuilding.Apply(map, 0, WorldBrush.StairFlight, 4, 4, 4, 4, Nothing, 0, Nothing, Nothing)
             Dim scene = SceneWithEnemy(4.5F, 3.5F, 4.5F, 8.5F, targetElevation:=3)
             scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 3, 5.5F, 8.5F, 3))
             Dim document = session.Documents(session.Project.StartingLevel)
@@ -395,7 +395,7 @@ Friend Module NavigationChecks
         ' The JSON round trip checks that the link is stored on both decks at the same column.
         map = GridMapJson.Deserialize(GridMapJson.Serialize(map))
         For Each deck In {0, 3}
-            If (map.Layers.Single(Function(l) l.Z = deck).GetCell(2, 2).Flags And CellFlags.Ladder) = 0 Then
+            If (map.Layers.Single(Function(l) l.Z = deck).GetCell(2, 2).Flags And CellFlags.Portal) = 0 Then
                 Throw New Exception("Ladder link was not saved")
             End If
         Next
@@ -473,8 +473,8 @@ Friend Module NavigationChecks
             Throw New Exception($"Enemy did not descend the ladder: {enemy.Px}, {enemy.Py}, {enemy.Pz}")
         End If
 
-        If Not WorldBuilding.Apply(map, 0, WorldBrush.Erase, 2, 2, 2, 2, Nothing, 0, Nothing, Nothing) OrElse
-           map.Layers.Any(Function(l) (l.GetCell(2, 2).Flags And CellFlags.Ladder) <> 0) Then
+        If Not WorldBuilding.Apply(map, 0, WorldBrush.EraseLadder, 2, 2, 2, 2, Nothing, 0, Nothing, Nothing) OrElse
+           map.Layers.Any(Function(l) (l.GetCell(2, 2).Flags And CellFlags.Portal) <> 0) Then
             Throw New Exception("Ladder removal left a link")
         End If
 
@@ -483,7 +483,7 @@ Friend Module NavigationChecks
         Dim groundLayer = map.Layers.Single(Function(layer) layer.Z = 0)
         Dim groundCell = groundLayer.GetCell(2, 2)
         ' Only the ground end is flagged, which leaves a ladder with no matching upper end.
-        groundCell.Flags = CellFlags.Ladder
+        groundCell.Flags = CellFlags.Portal
         groundLayer.SetCell(2, 2, groundCell)
         Dim validate = GetType(PackagedLevelLoader).GetMethod(
             "ValidateLayerLinks", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
@@ -502,14 +502,14 @@ Friend Module NavigationChecks
     Private Function KeyLevel(keyX As Single, keyY As Single) As (Scene As Scene, Map As GridMap)
         Dim map = Floor(10, 10)
         WorldBuilding.Apply(map, 0, WorldBrush.Wall, 5, 0, 5, 9, Nothing, 0, Nothing, Nothing)
-        WorldBuilding.Apply(map, 0, WorldBrush.Door, 5, 5, 5, 5, Nothing, 0, Nothing, Nothing)
+        WorldBuilding.Apply(map, 0, WorldBrush.EraseWalls, 5, 5, 5, 5, Nothing, 0, Nothing, Nothing)
         Dim scene = New Scene("Keys")
-        scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerStart, 1, 1.5F, 1.5F, 0))
+        scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 1.5F, 1.5F, 0))
         Dim door = GameplayAuthoring.CreateItem(GameplayItemKind.Door, 2, 5.5F, 5.5F, 0)
         CType(door.Components("TransformComponent"), Dictionary(Of String, Object))("ry") = 90.0F
         scene.Entities.Add(door)
-        scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Key, 3, keyX, keyY, 0))
-        Dim exitEntity = GameplayAuthoring.CreateItem(GameplayItemKind.Exit, 4, 8.5F, 8.5F, 0)
+        scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.KeyPickup, 3, keyX, keyY, 0))
+        Dim exitEntity = GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 4, 8.5F, 8.5F, 0)
         exitEntity.Components("ExitComponent") = New ExitComponent With {
             .RequiredKey = "gold",
             .RequireEnemiesDefeated = False
@@ -544,8 +544,8 @@ Friend Module NavigationChecks
         ' Vertical reachability follows ladder connections.
         Dim upper = LadderMap()
         Dim floors = New Scene("Upper")
-        floors.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerStart, 1, 5.5F, 5.5F, 0))
-        floors.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Exit, 2, 8.5F, 8.5F, 3))
+        floors.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 5.5F, 5.5F, 0))
+        floors.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 2, 8.5F, 8.5F, 3))
         ' The exit is on deck 3 and there is no ladder yet, so it must be unreachable.
         If LevelReachability.Analyze(floors, upper, Nothing).IsValid Then Throw New Exception("Upper-floor exit without access was accepted")
         WorldBuilding.Apply(upper, 0, WorldBrush.Ladder, 2, 2, 2, 2, Nothing, 0, Nothing, Nothing)
@@ -571,7 +571,7 @@ Friend Module NavigationChecks
         Dim map = Floor(10, 10)
         map.Layers.Add(New GridLayer("Upper", 10, 10, 3))
         WorldBuilding.Apply(map, 3, WorldBrush.Floor, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
-        WorldBuilding.Apply(map, 0, WorldBrush.Stair, 4, 4, 4, 4, Nothing, rotation, Nothing, Nothing)
+        WorldBuilding.Apply(map, 0, WorldBrush.StairFlight, 4, 4, 4, 4, Nothing, rotation, Nothing, Nothing)
         ' Math.Round is needed because Math.Sin and Math.Cos of multiples of 90 degrees are not
         ' exact. For example, Sin(PI) is about 1.2e-16. Rounding gives exactly -1, 0 or 1. At
         ' rotation 180, s = 0 and c = -1, so the player stands at (4.5, 0.5) on deck 3 and the

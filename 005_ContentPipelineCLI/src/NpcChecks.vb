@@ -109,7 +109,7 @@ Friend Module NpcChecks
         Dim map = New GridMap(14, 14)
         map.AddLayer("Floor")
         ' Layer index 0 is the "Floor" layer just added; the rectangle spans the whole 14x14 grid.
-        WorldBuilding.Apply(map, 0, WorldBrush.Rectangle, 0, 0, 13, 13, Nothing, 0, Nothing, Nothing)
+        WorldBuilding.Apply(map, 0, WorldBrush.Room, 0, 0, 13, 13, Nothing, 0, Nothing, Nothing)
         Return map
     End Function
 
@@ -117,7 +117,7 @@ Friend Module NpcChecks
         Dim npcScene = New Scene("NPCs")
 
         ' A player keeps the world deterministic and provides the "I am leaving" state.
-        npcScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Player, 1UI, playerX, playerY, 0))
+        npcScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1UI, playerX, playerY, 0))
 
         Dim npc = GameplayAuthoring.CreateItem(GameplayItemKind.Npc, 2UI, 7.5F, 7.5F, 0)
         Dim component = CType(DirectCast(npc.Components, Dictionary(Of String, Object))("NpcComponent"), NpcComponent)
@@ -236,7 +236,7 @@ Friend Module NpcChecks
         Next
         ' Abs of Ry accepts both +180 and -180. The NPC must stay exactly on its home tile centre
         ' while turning.
-        Require(faceHarness.Combat.NpcMode(2UI).GetValueOrDefault() = NpcMode.Roam AndAlso
+        Require(faceHarness.Combat.NpcMode(2UI).GetValueOrDefault() = NpcMode.Watch AndAlso
                 Math.Abs(Math.Abs(faceTransform.Ry) - 180.0F) < 1.0F AndAlso
                 faceTransform.Px = 7.5F AndAlso faceTransform.Py = 7.5F,
             $"NPC did not face the player ({faceHarness.Combat.NpcMode(2UI)}, {faceTransform.Ry})")
@@ -280,7 +280,7 @@ Friend Module NpcChecks
 
         ' ---- The NPC's loot counts as reachable: using the key it carries. ----
         Dim analysisScene = MakeScene(1.5F, 1.5F)
-        Dim exitItem = GameplayAuthoring.CreateItem(GameplayItemKind.Exit, 3UI, 11.5F, 11.5F, 0)
+        Dim exitItem = GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 3UI, 11.5F, 11.5F, 0)
         DirectCast(exitItem.Components, Dictionary(Of String, Object))("ExitComponent") = New ExitComponent() With
             {.RequiredKey = "silver", .RequireEnemiesDefeated = False}
         analysisScene.Entities.Add(exitItem)

@@ -30,7 +30,7 @@ Friend Module PhysicsChecks
                     ' Layer 0 is a solid floor. Layers 1 and 2 only fill the border, leaving the
                     ' interior x and y 1..6 open above the floor.
                     If ground = 0 OrElse x = 0 OrElse y = 0 OrElse x = 7 OrElse y = 7 Then
-                        layer.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Full})
+                        layer.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Cube})
                     End If
                 Next
             Next
@@ -41,7 +41,7 @@ Friend Module PhysicsChecks
     Private Function Scene() As TaldaNex.Engine.Core.Scene.Scene
         Dim result As New TaldaNex.Engine.Core.Scene.Scene("Physics")
         ' The key takes entity id 1, so each check numbers its own entities from 2.
-        result.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Key, 1, 4.5F, 2.5F, 0))
+        result.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.KeyPickup, 1, 4.5F, 2.5F, 0))
         Return result
     End Function
 
@@ -59,8 +59,8 @@ Friend Module PhysicsChecks
     Private Sub TestPushingAndFixedBodies()
         Dim grid = Map()
         Dim testScene = Scene()
-        testScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Crate, 2, 4.5F, 3.5F, 0))
-        testScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Control, 3, 4.5F, 6.5F, 0))
+        testScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 2, 4.5F, 3.5F, 0))
+        testScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.SolidBlock, 3, 4.5F, 6.5F, 0))
         Using run = Start(grid, testScene)
             Dim gameWorld = run.Runtime.Worlds.ActiveWorld.World
             GameplayPlacement.ValidateActors(grid, testScene, gameWorld, 0)
@@ -100,7 +100,7 @@ Friend Module PhysicsChecks
     Private Sub TestShotsAndDoors()
         Dim grid = Map()
         Dim testScene = Scene()
-        Dim crate = GameplayAuthoring.CreateItem(GameplayItemKind.Crate, 2, 4.5F, 3.5F, 0)
+        Dim crate = GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 2, 4.5F, 3.5F, 0)
         ' The 2.0 height override makes the crate tall enough to stand in the line of fire between
         ' the player and the enemy.
         DirectCast(crate.Components, Dictionary(Of String, Object))("RigidBodyComponent") = New RigidBodyComponent With {.Height = 2.0F}
@@ -122,7 +122,7 @@ Friend Module PhysicsChecks
         testScene = Scene()
         Dim door = GameplayAuthoring.CreateItem(GameplayItemKind.Door, 3, 4.5F, 5.5F, 0)
         testScene.Entities.Add(door)
-        testScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Crate, 2, 4.5F, 4.5F, 0))
+        testScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 2, 4.5F, 4.5F, 0))
         Using run = Start(grid, testScene)
             Dim gameWorld = run.Runtime.Worlds.ActiveWorld.World
             Dim crateTransform = gameWorld.GetComponent(Of TransformComponent)(New Entity(2))
@@ -152,12 +152,12 @@ Friend Module PhysicsChecks
         For Each rotation In {0, 90, 180, 270}
             Dim grid = Map()
             Dim testScene = Scene()
-            grid.Layers(0).SetCell(3, 4, New Cell With {.Primitive = CellPrimitiveType.StairN, .Rotation = rotation})
+            grid.Layers(0).SetCell(3, 4, New Cell With {.Primitive = CellPrimitiveType.Stair, .Rotation = rotation})
             Dim radians = rotation * Math.PI / 180.0R
             ' Starts the crate 0.36 off the stair cell centre (3.5, 4.5), against the rotated
             ' direction. For example, 90° gives (3.14, 4.5) and 0° gives (3.5, 4.14). It is
             ' dropped from layer 2.
-            Dim crate = GameplayAuthoring.CreateItem(GameplayItemKind.Crate, 2, 3.5F - CSng(Math.Sin(radians)) * 0.36F, 4.5F - CSng(Math.Cos(radians)) * 0.36F, 2)
+            Dim crate = GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 2, 3.5F - CSng(Math.Sin(radians)) * 0.36F, 4.5F - CSng(Math.Cos(radians)) * 0.36F, 2)
             DirectCast(crate.Components, Dictionary(Of String, Object))("RigidBodyComponent") = New RigidBodyComponent With {.Width = 0.25F, .Depth = 0.25F, .Height = 0.5F}
             testScene.Entities.Add(crate)
             Using run = Start(grid, testScene)
@@ -179,9 +179,9 @@ Friend Module PhysicsChecks
             Dim project = GameProjectSession.Create(IO.Path.Combine(root, "Game.crproject"), "Physics save checks")
             GameplayAuthoring.EnsureStarterSprites(project.ContentRoot)
             Dim level = project.Documents(project.Project.Levels(0).Id)
-            level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Crate, 2, 4.5F, 3.5F, 0))
-            level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Pressure, 3, 4.5F, 4.5F, 0))
-            level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Control, 4, 2.5F, 5.5F, 0))
+            level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 2, 4.5F, 3.5F, 0))
+            level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 3, 4.5F, 4.5F, 0))
+            level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.SolidBlock, 4, 2.5F, 5.5F, 0))
             Dim packageDirectory = GameProjectBuilder.Build(project, Nothing)
             Dim vfs As New SimpleVfs()
             vfs.Mount("proj", packageDirectory)

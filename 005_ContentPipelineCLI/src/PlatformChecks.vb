@@ -30,12 +30,12 @@ Friend Module PlatformChecks
                 For x = 0 To 9
                     ' Layer 0 is a full floor. Layer 3 is a floor with a 3x3 hole over cells 3..5,
                     ' the lift shaft. Every layer has a border ring. Only the ring cells on layers
-                    ' 1, 2, 4 and 5 get Collide; floor cells carry no flags.
+                    ' 1, 2, 4 and 5 get Blocked; floor cells carry no flags.
                     If z = 0 OrElse (z = 3 AndAlso (x < 3 OrElse x > 5 OrElse y < 3 OrElse y > 5)) OrElse
                        x = 0 OrElse y = 0 OrElse x = 9 OrElse y = 9 Then
                         ground.SetCell(x, y, New Cell With {
-                            .Primitive = CellPrimitiveType.Box,
-                            .Flags = If(z = 0 OrElse z = 3, 0, CellFlags.Collide)})
+                            .Primitive = CellPrimitiveType.Cube,
+                            .Flags = If(z = 0 OrElse z = 3, 0, CellFlags.Blocked)})
                     End If
                 Next
             Next
@@ -50,12 +50,12 @@ Friend Module PlatformChecks
     Private Function Start(grid As GridMap, settings As MovingPlatformComponent,
                            Optional withCrate As Boolean = False) As GameLevelRun
         Dim stage As New Scene("Platforms")
-        stage.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.SpawnPoint, 1, 4.5F, 2.5F))
-        Dim lift = GameplayAuthoring.CreateItem(GameplayItemKind.MovingPlatform, 2, 4.5F, 4.5F)
+        stage.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 4.5F, 2.5F, 0))
+        Dim lift = GameplayAuthoring.CreateItem(GameplayItemKind.MovingPlatform, 2, 4.5F, 4.5F, 0)
         lift.Components("MovingPlatformComponent") = settings
         stage.Entities.Add(lift)
         If withCrate Then
-            Dim crate = GameplayAuthoring.CreateItem(GameplayItemKind.Obstacle, 3, 5, 5)
+            Dim crate = GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 3, 5, 5, 0)
             crate.Components("TransformComponent") = New Dictionary(Of String, Object) From {
                 {"px", 5.0F}, {"py", 5.0F}, {"pz", 0.25F}}
             crate.Components("RigidBodyComponent") = New RigidBodyComponent With {
@@ -65,7 +65,7 @@ Friend Module PlatformChecks
 
         Dim runtime As New EngineRuntime()
         runtime.CreateAndActivateWorld("Platforms", stage)
-        Dim controller As New GridPlayerController(grid, 4.5F, 2.5F)
+        Dim controller As New GridPlayerController(grid, 4.5F, 2.5F, 0)
         Dim level As New PackagedLevel(stage, grid, Nothing, Nothing)
         Dim combat As New CombatSession(runtime, grid, controller)
         Return New GameLevelRun(level, runtime, controller, combat)
@@ -140,7 +140,7 @@ Friend Module PlatformChecks
     Private Sub TestHorizontalAndObstruction()
         Dim clearMap = Map()
         clearMap.Layers.RemoveAll(Function(layer) layer.Z >= 3)
-        Dim horizontal As New MovingPlatformComponent With {.Axis = PlatformAxis.X, .Distance = 2.0F}
+        Dim horizontal As New MovingPlatformComponent With {.Axis = PlatformAxis.GridX, .Distance = 2.0F}
         Using levelRun = Start(clearMap, horizontal)
             Dim soundCues = 0
             Board(levelRun)
@@ -148,7 +148,7 @@ Friend Module PlatformChecks
             ' the 200 input-free riding frames are.
             AddHandler levelRun.Combat.SoundRequested,
                 Sub(cue)
-                    If cue = GameSoundCue.Platform Then soundCues += 1
+                    If cue = GameSoundCue.Footstep Then soundCues += 1
                 End Sub
             For frame = 1 To 200
                 levelRun.Combat.Advance(1.0F / 60)
@@ -171,7 +171,7 @@ Friend Module PlatformChecks
         ' This adds a cell in the shaft on layer 3, directly above the deck. 350 frames is the
         ' budget TestLift allows to reach the top, so Progress < 0.1 and feet of at most about 1.0
         ' show the deck stayed low instead of pushing the rider up into the block.
-        blockedMap.Layers(3).SetCell(4, 4, New Cell With {.Primitive = CellPrimitiveType.Box})
+        blockedMap.Layers(3).SetCell(4, 4, New Cell With {.Primitive = CellPrimitiveType.Cube})
         Using levelRun = Start(blockedMap, New MovingPlatformComponent())
             Board(levelRun)
             For frame = 1 To 350
@@ -245,12 +245,12 @@ Friend Module PlatformChecks
             Dim session = GameProjectSession.Create(IO.Path.Combine(root, "Game.crproject"), "Platform saves")
             GameplayAuthoring.EnsureStarterSprites(session.ContentRoot)
             Dim levelScene = session.Documents(session.Project.Levels(0).Id).Scene
-            Dim lift = GameplayAuthoring.CreateItem(GameplayItemKind.MovingPlatform, 2, 4.5F, 4.5F)
+            Dim lift = GameplayAuthoring.CreateItem(GameplayItemKind.MovingPlatform, 2, 4.5F, 4.5F, 0)
             lift.Components("MovingPlatformComponent") = New MovingPlatformComponent With {
-                .Axis = PlatformAxis.X, .Distance = 1.5F}
+                .Axis = PlatformAxis.GridX, .Distance = 1.5F}
             levelScene.Entities.Add(lift)
             ' Entity 3 sits at x 5.5, inside the deck's X travel from 4.5 to 6.0.
-            levelScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Score, 3, 5.5F, 4.5F))
+            levelScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 3, 5.5F, 4.5F, 0))
             Dim buildDir = GameProjectBuilder.Build(session)
             Dim vfs As New SimpleVfs()
             vfs.Mount("proj", buildDir)
@@ -358,12 +358,12 @@ Friend Module PlatformChecks
             Dim ground = grid.AddLayer("Ground")
             For y = 0 To 9
                 For x = 0 To 9
-                    ground.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Box})
+                    ground.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Cube})
                 Next
             Next
             grid.Layers.Add(New GridLayer("Upper", 10, 10, 3))
-            WorldBuilding.Apply(grid, 3, WorldBrush.Fill, 0, 0, 9, 9)
-            WorldBuilding.Apply(grid, 0, WorldBrush.Stair, 4, 4, 4, 4, Nothing, rotation)
+            WorldBuilding.Apply(grid, 3, WorldBrush.Room, 0, 0, 9, 9)
+            WorldBuilding.Apply(grid, 0, WorldBrush.StairFlight, 4, 4, 4, 4, Nothing, rotation)
 
             ' Rounded sine and cosine give the stair's unit direction: 0 gives (0, 1), 90 gives
             ' (1, 0), 180 gives (0, -1) and 270 gives (-1, 0). The player starts two cells behind
@@ -400,19 +400,19 @@ Friend Module PlatformChecks
     Private Sub TestOpposingPlatforms()
         Dim grid = Map()
         Dim stage As New Scene("Opposing decks")
-        stage.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.SpawnPoint, 1, 4.5F, 2.5F))
+        stage.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 4.5F, 2.5F, 0))
         For index = 0 To 1
             ' The decks start at x 2.5 and 7.5, and each travels 3 toward the other. Unobstructed,
             ' they would end at 5.5 and 4.5 and pass through each other. The check requires their
             ' centres to stay about 1.5 apart, with 1.498 allowing float slack.
-            Dim platform = GameplayAuthoring.CreateItem(GameplayItemKind.MovingPlatform, CUInt(2 + index), If(index = 0, 2.5F, 7.5F), 4.5F)
+            Dim platform = GameplayAuthoring.CreateItem(GameplayItemKind.MovingPlatform, CUInt(2 + index), If(index = 0, 2.5F, 7.5F), 4.5F, 0)
             platform.Components("MovingPlatformComponent") = New MovingPlatformComponent With {
-                .Axis = PlatformAxis.X, .Distance = If(index = 0, 3, -3), .Speed = 3, .WaitAtEnds = 0}
+                .Axis = PlatformAxis.GridX, .Distance = If(index = 0, 3, -3), .Speed = 3, .WaitAtEnds = 0}
             stage.Entities.Add(platform)
         Next
         Dim runtime = New EngineRuntime()
         runtime.CreateAndActivateWorld("Opposing", stage)
-        Dim player = New GridPlayerController(grid, 4.5F, 2.5F)
+        Dim player = New GridPlayerController(grid, 4.5F, 2.5F, 0)
         Using combat = New CombatSession(runtime, grid, player)
             For frame = 1 To 180
                 combat.Advance(1.0F / 60)

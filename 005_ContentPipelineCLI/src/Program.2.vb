@@ -2,6 +2,7 @@ Imports System.Text.Json
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.IO
+Imports IO = System.IO
 Imports TaldaNex.Engine.Core.Packaging
 Imports TaldaNex.Engine.Core.VFS
 Imports TaldaNex.Engine.Core.Runtime

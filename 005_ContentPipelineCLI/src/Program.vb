@@ -13,14 +13,14 @@ Module InteractionChecks
         Dim ground = map.AddLayer("Ground")
         For y As Integer = 0 To 6
             For x As Integer = 0 To 6
-                ground.SetCell(x, y, New Cell() With {.Primitive = CellPrimitiveType.Block})
+                ground.SetCell(x, y, New Cell() With {.Primitive = CellPrimitiveType.Cube})
             Next
         Next
         ' Intentionally leave a doorway in the wall for the door.
         For layerIndex As Integer = 1 To 2
             Dim wall = map.AddLayer("Wall")
             For x As Integer = 0 To 6
-                If x <> 3 Then wall.SetCell(x, 3, New Cell() With {.Primitive = CellPrimitiveType.Block})
+                If x <> 3 Then wall.SetCell(x, 3, New Cell() With {.Primitive = CellPrimitiveType.Cube})
             Next
         Next
 
@@ -43,7 +43,7 @@ Module InteractionChecks
         Dim initialSceneJson = System.Text.Json.JsonSerializer.Serialize(scene)
         Dim runtime As New EngineRuntime
         runtime.CreateAndActivateWorld("Interactions", scene)
-        Dim player As New GridPlayerController(map, 3.5F, 2.5F)
+        Dim player As New GridPlayerController(map, 3.5F, 2.5F, 0)
         Dim combat As New CombatSession(runtime, map, player)
 
         ' Collision stops the player at the closed door.
@@ -125,7 +125,7 @@ Module InteractionChecks
         Dim restartRuntime As New EngineRuntime
         restartRuntime.CreateAndActivateWorld("Restart", SceneSerializer.Deserialize(initialSceneJson))
         ' Starts on top of the key, so only the pause keeps it from being collected.
-        Dim restartPlayer As New GridPlayerController(map, 2.5F, 2.5F)
+        Dim restartPlayer As New GridPlayerController(map, 2.5F, 2.5F, 0)
         Dim restartCombat As New CombatSession(restartRuntime, map, restartPlayer)
         restartRuntime.IsPaused = True
         restartCombat.Advance(0.1F)
@@ -139,7 +139,7 @@ Module InteractionChecks
         Dim exitRuntime As New EngineRuntime
         exitRuntime.CreateAndActivateWorld("Exit gate", SceneSerializer.Deserialize(initialSceneJson))
         ' Placed directly on the exit; completion must still wait for the key and the guard.
-        Dim exitPlayer As New GridPlayerController(map, 3.5F, 5.5F)
+        Dim exitPlayer As New GridPlayerController(map, 3.5F, 5.5F, 0)
         Dim exitCombat As New CombatSession(exitRuntime, map, exitPlayer)
         exitCombat.Advance(0.1F)
         If exitCombat.IsComplete Then Throw New Exception("Exit accepted a player without its required key")
@@ -192,12 +192,12 @@ Module InteractionChecks
         Dim ground = map.AddLayer("Ground")
         For y As Integer = 0 To 2
             For x As Integer = 0 To 2
-                ground.SetCell(x, y, New Cell() With {.Primitive = CellPrimitiveType.Block})
+                ground.SetCell(x, y, New Cell() With {.Primitive = CellPrimitiveType.Cube})
             Next
         Next
         Dim walls = map.AddLayer("Wall")
         ' The hidden key at X = 1.25 lies in this wall cell, next to the player in cell 0.
-        walls.SetCell(1, 1, New Cell() With {.Primitive = CellPrimitiveType.Block})
+        walls.SetCell(1, 1, New Cell() With {.Primitive = CellPrimitiveType.Cube})
 
         ' A wall separates one pickup from the player's start, and a floor
         ' separation keeps the other pickup out of reach.
@@ -210,7 +210,7 @@ Module InteractionChecks
         CType(scene.Entities(2).Components("TransformComponent"), Dictionary(Of String, Object))("pz") = 3
         Dim runtime As New EngineRuntime
         runtime.CreateAndActivateWorld("Occluded", scene)
-        Dim combat As New CombatSession(runtime, map, New GridPlayerController(map, 0.75F, 1.5F))
+        Dim combat As New CombatSession(runtime, map, New GridPlayerController(map, 0.75F, 1.5F, 0))
         combat.Advance(0.1F)
         If combat.Keys.Length <> 0 Then Throw New Exception("Pickup crossed a wall or floor separation")
     End Sub

@@ -24,17 +24,17 @@ Friend Module ProgressChecks
             ' Checkpoint, key and pickup share one position. After loading, all three are expected
             ' to be triggered, and the door opened, by the single Advance below.
             firstScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 2UI, 4.5F, 2.5F, 0))
-            firstScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Key, 3UI, 4.5F, 2.5F, 0))
-            firstScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Pickup, 4UI, 4.5F, 2.5F, 0))
+            firstScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.KeyPickup, 3UI, 4.5F, 2.5F, 0))
+            firstScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.HealthPickup, 4UI, 4.5F, 2.5F, 0))
             firstScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Door, 5UI, 4.5F, 3.5F, 0))
-            Dim patrol = GameplayAuthoring.CreateItem(GameplayItemKind.Patrol, 6UI, 6.5F, 5.5F, 0)
+            Dim patrol = GameplayAuthoring.CreateItem(GameplayItemKind.Enemy, 6UI, 6.5F, 5.5F, 0)
             ' This is the authored value the tamper checks compare against. Changing it to 99 in a
             ' save must be rejected.
             patrol.Components("EnemyComponent") = New EnemyComponent With {
                 .AttackRange = 0.1F
             }
             firstScene.Entities.Add(patrol)
-            Dim nextExit = GameplayAuthoring.CreateItem(GameplayItemKind.Exit, 7UI, 4.5F, 5.5F, 0)
+            Dim nextExit = GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 7UI, 4.5F, 5.5F, 0)
             nextExit.Components("ExitComponent") = New ExitComponent With {
                 .DestinationLevelId = nextLevel.Id,
                 .RequireEnemiesDefeated = False
@@ -42,7 +42,7 @@ Friend Module ProgressChecks
             firstScene.Entities.Add(nextExit)
             ' Entity id 2 is reused here because this exit belongs to the other level's scene.
             ' With no DestinationLevelId, taking it finishes the campaign.
-            Dim finalExit = GameplayAuthoring.CreateItem(GameplayItemKind.Exit, 2UI, 4.5F, 2.5F, 0)
+            Dim finalExit = GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 2UI, 4.5F, 2.5F, 0)
             finalExit.Components("ExitComponent") = New ExitComponent With {
                 .RequireEnemiesDefeated = False
             }
@@ -361,14 +361,14 @@ Friend Module ProgressChecks
         GameplayAuthoring.EnsureStarterSprites(session.ContentRoot)
         Dim map = New GridMap(10, 10)
         map.AddLayer("Floor")
-        WorldBuilding.Apply(map, 0, WorldBrush.Walkable, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
+        WorldBuilding.Apply(map, 0, WorldBrush.Floor, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
         map.Layers.Add(New GridLayer("Upper", 10, 10, 3))
-        WorldBuilding.Apply(map, 3, WorldBrush.Walkable, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
-        WorldBuilding.Apply(map, 0, WorldBrush.Ramp, 4, 4, 4, 4, Nothing, 0, Nothing, Nothing)
+        WorldBuilding.Apply(map, 3, WorldBrush.Floor, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
+        WorldBuilding.Apply(map, 0, WorldBrush.StairFlight, 4, 4, 4, 4, Nothing, 0, Nothing, Nothing)
         Dim stairScene = New Scene("Stair checkpoint")
         ' The spawn is one cell before the ramp cell at 4,4. Moving 0.35 puts the centre at 3.85,
         ' still before the stair cell.
-        stairScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.SpawnPoint, 1UI, 4.5F, 3.5F, 0))
+        stairScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1UI, 4.5F, 3.5F, 0))
         Dim starter = GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 2UI, 4.5F, 3.5F, 0)
         ' A radius of 1 covers the player's position after the small move, so the checkpoint
         ' activates.

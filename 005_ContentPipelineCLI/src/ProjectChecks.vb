@@ -25,7 +25,7 @@ Friend Module ProjectChecks
             ' forward-compatibility contract as the on-disk readers.
             Dim firstDocument = session.Documents(first.Id)
             firstDocument.Map.Layers(0).SetCell(2, 3, New Cell With {
-                .Primitive = CellPrimitiveType.Trigger
+                .Primitive = CellPrimitiveType.Column
             })
             firstDocument.Scene.Entities(0).Components("FutureComponent") =
                 New Dictionary(Of String, Object) From {{"value", 42}}
@@ -35,9 +35,9 @@ Friend Module ProjectChecks
             Dim copyX = 2
             Dim copyY = 3
             copiedLayer.SetCell(copyX, copyY, New Cell())
-            ' The copy's cell was cleared, so the original must still hold the Trigger set
+            ' The copy's cell was cleared, so the original must still hold the Column set
             ' above, or the duplicate shares map storage.
-            If firstDocument.Map.Layers(0).GetCell(2, 3).Primitive <> CellPrimitiveType.Trigger Then Throw New Exception("Duplicated level shares mutable map data")
+            If firstDocument.Map.Layers(0).GetCell(2, 3).Primitive <> CellPrimitiveType.Column Then Throw New Exception("Duplicated level shares mutable map data")
             If session.Documents(duplicate.Id).Scene.Id = firstDocument.Scene.Id Then Throw New Exception("Duplicated level shares scene identity")
 
             session.RenameLevel(first.Id, "Renamed")
@@ -55,7 +55,7 @@ Friend Module ProjectChecks
                 ' Three levels are expected: the created one, "Second" and "Duplicate".
                 If session.Project.Levels.Count <> 3 OrElse
                    session.Project.StartingLevel <> second.Id OrElse
-                   session.Documents(first.Id).Map.Layers(0).GetCell(2, 3).Primitive <> CellPrimitiveType.Trigger OrElse
+                   session.Documents(first.Id).Map.Layers(0).GetCell(2, 3).Primitive <> CellPrimitiveType.Column OrElse
                    Not session.Documents(first.Id).Scene.Entities(0).Components.ContainsKey("FutureComponent") Then
                     Throw New Exception("Project reopen lost level data")
                 End If
@@ -68,7 +68,7 @@ Friend Module ProjectChecks
             Dim spawnTransform = ecs.GetComponent(Of TransformComponent)(New Entity(1))
             Dim spawnController = New GridPlayerController(session.Documents(second.Id).Map,
                                                            spawnTransform.Px,
-                                                           spawnTransform.Py)
+                                                           spawnTransform.Py, CInt(spawnTransform.Pz))
             spawnController.StepMovement(1.0F, 0, 0, 0, 0.1F, False)
             ' The spawn counts as playable only if Y rises above the spawn's Py after one
             ' step.
@@ -77,7 +77,7 @@ Friend Module ProjectChecks
             ' Package through the real pack/mount/catalogue path so every
             ' distributable level has a file-backed path matching its manifest ID.
             Dim packagePath = Path.Combine(temp, "content.crpak")
-            CrPak.Pack(session.ContentRoot, packagePath, CompressionKind.Stored)
+            CrPak.Pack(session.ContentRoot, packagePath, CompressionKind.None)
             Dim vfs As New SimpleVfs()
             vfs.Mount("proj", packagePath)
             Try
@@ -144,7 +144,7 @@ Friend Module ProjectChecks
         GameplayAuthoring.EnsureStarterSprites(session.ContentRoot)
         Dim document = session.Documents(session.Project.Levels(0).Id)
 
-        Dim exitItem = GameplayAuthoring.CreateItem(GameplayItemKind.Exit, 2, 4.5F, 5.5F)
+        Dim exitItem = GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 2, 4.5F, 5.5F, 0)
         document.Scene.Entities.Add(exitItem)
         Dim ecs As New World()
         SceneEcsBridge.Instantiate(ecs, document.Scene)
@@ -157,7 +157,7 @@ Friend Module ProjectChecks
         Dim packagePath = GameProjectBuilder.Build(session)
         Dim validPackage = File.ReadAllBytes(packagePath)
         ' The exit at 4.5, 5.5 lies in cell 4, 5, so a solid blocker there buries it.
-        document.Map.Layers.Single(Function(layer) layer.Z = 1).SetCell(4, 5, New Cell With {.Primitive = CellPrimitiveType.Solid, .Flags = CellFlags.Blocker})
+        document.Map.Layers.Single(Function(layer) layer.Z = 1).SetCell(4, 5, New Cell With {.Primitive = CellPrimitiveType.Cube, .Flags = CellFlags.Blocked})
         Try
             GameProjectBuilder.Build(session)
             Throw New Exception("An exit buried in a wall was packaged")
@@ -171,7 +171,7 @@ Friend Module ProjectChecks
         document.Map.Layers.Single(Function(layer) layer.Z = 1).SetCell(4, 5, New Cell())
 
         ' The point 4.5, 2.5 is taken to be the player spawn.
-        document.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Enemy, 3, 4.5F, 2.5F))
+        document.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Enemy, 3, 4.5F, 2.5F, 0))
         Try
             GameProjectBuilder.Build(session)
             Throw New Exception("An enemy overlapping the player spawn was packaged")
@@ -225,7 +225,7 @@ Friend Module ProjectChecks
 
         Dim first = session.Project.Levels(0)
         Dim second = session.AddLevel("Unsaved second")
-        Dim exitItem = GameplayAuthoring.CreateItem(GameplayItemKind.Exit, 2, 4.5F, 5.5F)
+        Dim exitItem = GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 2, 4.5F, 5.5F, 0)
         ' Pointing the exit at the second level must block that level's removal.
         exitItem.Components("ExitComponent") = New ExitComponent() With {.DestinationLevelId = second.Id, .RequiredKey = "", .RequireEnemiesDefeated = False}
         session.Documents(first.Id).Scene.Entities.Add(exitItem)
@@ -256,7 +256,7 @@ Friend Module ProjectChecks
             Throw New Exception("Asset usage missed unsaved references")
         End If
 
-        session.Documents(second.Id).Map.Layers(0).SetCell(2, 3, New Cell() With {.Primitive = CellPrimitiveType.Trigger})
+        session.Documents(second.Id).Map.Layers(0).SetCell(2, 3, New Cell() With {.Primitive = CellPrimitiveType.Column})
         ' 17.125 is 17 + 1/8, exact in binary, so the equality test after restore is reliable.
         session.Documents(second.Id).Map.Camera.Yaw = 17.125F
         session.Documents(first.Id).Scene.Entities(0).Components("FutureComponent") =
@@ -277,7 +277,7 @@ Friend Module ProjectChecks
         If restored.Project.Levels.Count <> 3 OrElse
            restored.Project.StartingLevel <> second.Id OrElse
            restored.Project.Levels(0).Name <> "Level 1" OrElse
-           restored.Documents(second.Id).Map.Layers(0).GetCell(2, 3).Primitive <> CellPrimitiveType.Trigger OrElse
+           restored.Documents(second.Id).Map.Layers(0).GetCell(2, 3).Primitive <> CellPrimitiveType.Column OrElse
            restored.Documents(second.Id).Map.Camera.Yaw <> 17.125F OrElse
            Not restored.Documents(first.Id).Scene.Entities(0).Components.ContainsKey("FutureComponent") Then
             Throw New Exception("Recovery lost unsaved levels, maps or scene properties")

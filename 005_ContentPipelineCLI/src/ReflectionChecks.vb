@@ -35,7 +35,7 @@ Friend Module ReflectionChecks
         ' shrunk onto the walls so nothing of a neighbouring room is enclosed.
         Dim map = New GridMap(20, 8)
         map.AddLayer("Ground")
-        WorldBuilding.Apply(map, 0, WorldBrush.Fill, 0, 0, 19, 7, Nothing)
+        WorldBuilding.Apply(map, 0, WorldBrush.Room, 0, 0, 19, 7, Nothing)
         ' A full-height wall in column 10 splits the 20×8 floor into two rooms. Capture points are
         ' split by the sign of X.
         WorldBuilding.Apply(map, 0, WorldBrush.Wall, 10, 0, 10, 7, Nothing)

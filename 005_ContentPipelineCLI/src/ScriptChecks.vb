@@ -49,7 +49,7 @@ Friend Module ScriptChecks
     End Sub
 
     ''' <summary>
-    ''' Layer 0 fills all 10x10 cells; layers 1 and 2 hold only the border ring, flagged Elevated.
+    ''' Layer 0 fills all 10x10 cells; layers 1 and 2 hold only the border ring, flagged Blocked.
     ''' </summary>
     Private Function Map() As GridMap
         Dim result As New GridMap(10, 10)
@@ -58,7 +58,7 @@ Friend Module ScriptChecks
             For y = 0 To 9
                 For x = 0 To 9
                     If level = 0 OrElse x = 0 OrElse y = 0 OrElse x = 9 OrElse y = 9 Then
-                        grid.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Wall, .Flags = If(level = 0, CellFlags.None, CellFlags.Elevated)})
+                        grid.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Cube, .Flags = If(level = 0, CellFlags.None, CellFlags.Blocked)})
                     End If
                 Next
             Next
@@ -73,11 +73,11 @@ Friend Module ScriptChecks
     Private Function Scene() As Scene
         Dim result As New Scene("Lua checks")
         result.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1UI, 2.5F, 1.5F, 0))
-        Dim observer = GameplayAuthoring.CreateItem(GameplayItemKind.ScriptObserver, 2UI, 2.5F, 3.5F, 0)
+        Dim observer = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 2UI, 2.5F, 3.5F, 0)
         DirectCast(observer.Components, Dictionary(Of String, Object))("ScriptComponent") = New ScriptComponent With {.Asset = Asset, .TargetDoorId = 3UI}
         result.Entities.Add(observer)
         Dim door = GameplayAuthoring.CreateItem(GameplayItemKind.Door, 3UI, 2.5F, 4.25F, 0)
-        DirectCast(door.Components, Dictionary(Of String, Object))("DoorComponent") = New DoorComponent With {.Activation = DoorActivation.Scripted}
+        DirectCast(door.Components, Dictionary(Of String, Object))("DoorComponent") = New DoorComponent With {.Activation = DoorActivation.Trigger}
         result.Entities.Add(door)
         Return result
     End Function
@@ -201,7 +201,7 @@ Friend Module ScriptChecks
         End Using
 
         Dim failureScene = Scene()
-        Dim second = GameplayAuthoring.CreateItem(GameplayItemKind.ScriptObserver, 4UI, 5.5F, 3.5F, 0)
+        Dim second = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 4UI, 5.5F, 3.5F, 0)
         DirectCast(second.Components, Dictionary(Of String, Object))("ScriptComponent") = New ScriptComponent With {.Asset = Asset, .TargetDoorId = 3UI}
         failureScene.Entities.Add(second)
         ' self equals the entity id, so only instance 2 loops; instance 4 must still run and
@@ -250,7 +250,7 @@ Friend Module ScriptChecks
             Dim document = session.Documents(session.Project.Levels(0).Id)
             document.Map = Map()
             document.Scene = Scene()
-            document.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Chest, 4UI, 2.5F, 5.5F, 0))
+            document.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 4UI, 2.5F, 5.5F, 0))
             ' The scene references the asset only through the observer, so exactly one usage is
             ' found.
             Require(session.FindAssetUsage(Asset).Length = 1, "Referenced Lua asset was not protected")

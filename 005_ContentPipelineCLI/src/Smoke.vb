@@ -185,7 +185,7 @@ Module Smoke
             File.WriteAllText(settingsPath, JsonSerializer.Serialize(preRun))
             Dim withRun As GameInputBindings = GameInputBindings.Load(settingsPath)
             If withRun.Version <> 6 OrElse withRun.Keys(GameAction.Run) <> 16 OrElse
-               withRun.Gamepad.Buttons(GameAction.Run) <> GamepadControl.LeftThumb Then
+               withRun.Gamepad.Buttons(GameAction.Run) <> GamepadControl.LeftStick Then
                 Throw New Exception("Run migration did not default to Shift / left stick click")
             End If
         Finally
@@ -293,8 +293,8 @@ Module Smoke
         ' restart session at the end sees the open map.
         Dim lowerWall As GridLayer = map.AddLayer("Wall lower")
         Dim upperWall As GridLayer = map.AddLayer("Wall upper")
-        lowerWall.SetCell(3, 2, New Cell() With {.Primitive = CellPrimitiveType.Square, .Flags = CellFlags.Collision})
-        upperWall.SetCell(3, 2, New Cell() With {.Primitive = CellPrimitiveType.Square, .Flags = CellFlags.Collision})
+        lowerWall.SetCell(3, 2, New Cell() With {.Primitive = CellPrimitiveType.Cube, .Flags = CellFlags.Blocked})
+        upperWall.SetCell(3, 2, New Cell() With {.Primitive = CellPrimitiveType.Cube, .Flags = CellFlags.Blocked})
         Dim walledCombat As CombatSession = New CombatSession(secondRuntime, map, walledController)
         ' Over 6 s the shot must not land and the guard must not hurt the player through the wall.
         walledCombat.TryFire()
@@ -349,16 +349,16 @@ Module Smoke
         Dim upper As GridLayer = map.AddLayer("Upper")
         FillFloor(ground)
         ground.SetCell(2, 1, New Cell() With {
-            .Flags = CellFlags.Collision,
-            .Primitive = CellPrimitiveType.Square
+            .Flags = CellFlags.Blocked,
+            .Primitive = CellPrimitiveType.Cube
         })
         upper.SetCell(1, 1, New Cell() With {.Primitive = CellPrimitiveType.Stair})
         upper.SetCell(2, 1, New Cell() With {
-            .Primitive = CellPrimitiveType.Square,
-            .Flags = CellFlags.Collision
+            .Primitive = CellPrimitiveType.Cube,
+            .Flags = CellFlags.Blocked
         })
-        upper.SetCell(1, 2, New Cell() With {.Primitive = CellPrimitiveType.Square})
-        ' The controller starts on layer 1 facing yaw 90, which moves along +X. The Collision
+        upper.SetCell(1, 2, New Cell() With {.Primitive = CellPrimitiveType.Cube})
+        ' The controller starts on layer 1 facing yaw 90, which moves along +X. The Blocked
         ' cells at x = 2 must hold X below 1.8.
         Dim controller As New GridPlayerController(map, 1.5F, 1.5F, 1, 90.0F, 0.0F)
 
@@ -385,7 +385,7 @@ Module Smoke
         End If
 
         Try
-            ' (2.5, 1.5) lies in the ground cell (2,1) that has Collision. The constructor itself
+            ' (2.5, 1.5) lies in the ground cell (2,1) that is Blocked. The constructor itself
             ' must throw ArgumentException.
             Dim blockedSpawn As New GridPlayerController(map, 2.5F, 1.5F, 0, 0.0F, 0.0F)
             Throw New Exception("Blocked spawn was accepted")
@@ -436,12 +436,12 @@ Module Smoke
     End Sub
 
     ''' <summary>
-    ''' Fills every cell with a plain Square and no flags, giving a walkable floor.
+    ''' Fills every cell with a plain Cube and no flags, giving a walkable floor.
     ''' </summary>
     Private Sub FillFloor(layer As GridLayer)
         For y As Integer = 0 To layer.Height - 1
             For x As Integer = 0 To layer.Width - 1
-                layer.SetCell(x, y, New Cell() With {.Primitive = CellPrimitiveType.Square})
+                layer.SetCell(x, y, New Cell() With {.Primitive = CellPrimitiveType.Cube})
             Next
         Next
     End Sub
@@ -451,9 +451,9 @@ Module Smoke
         Dim lower As GridLayer = geometryMap.AddLayer("Ground")
         Dim upper As GridLayer = geometryMap.AddLayer("Upper")
         FillFloor(lower)
-        ' This upper-layer square has no Collision flag, yet it must still block the walker
+        ' This upper-layer square has no Blocked flag, yet it must still block the walker
         ' heading +X at yaw 90.
-        upper.SetCell(5, 1, New Cell() With {.Primitive = CellPrimitiveType.Square})
+        upper.SetCell(5, 1, New Cell() With {.Primitive = CellPrimitiveType.Cube})
         Dim walker As GridPlayerController = New GridPlayerController(geometryMap, 4.5F, 1.5F, 0, 90.0F, 0.0F)
         For index As Integer = 1 To 20
             walker.StepMovement(1.0F, 0.0F, 0.0F, 0.0F, 0.1F)
@@ -490,7 +490,7 @@ Module Smoke
             ' The landing square sits one cell beyond the stair in the climb direction. For
             ' rotation 0 that is cell (3,4).
             upperLayer.SetCell(3 + CInt(forward), 3 + CInt(right),
-                               New Cell() With {.Primitive = CellPrimitiveType.Square})
+                               New Cell() With {.Primitive = CellPrimitiveType.Cube})
             ' The player starts one cell before the stair, facing up it. For rotation 0 the start
             ' is (3.5, 2.5) at yaw 0, which walks along +Y.
             Dim traversing As GridPlayerController = New GridPlayerController(
@@ -530,13 +530,13 @@ Module Smoke
 
         ground.SetCell(2, 1, New Cell() With {
             .Primitive = CellPrimitiveType.Stair,
-            .Flags = CellFlags.Stair,
+            .Flags = CellFlags.StairUp,
             .Material = 4,
             .TexturePath = "proj:/stone.png"
         })
         upper.SetCell(2, 1, New Cell() With {
-            .Primitive = CellPrimitiveType.Square,
-            .Flags = CellFlags.Door,
+            .Primitive = CellPrimitiveType.Cube,
+            .Flags = CellFlags.StairDown,
             .Material = 9
         })
 
@@ -596,17 +596,17 @@ Module Smoke
             assetMap.AddLayer("Ground")
             assetMap.Layers(0).SetCell(0, 0, New Cell() With {
                 .TexturePath = "proj:/asset.txt",
-                .Primitive = CellPrimitiveType.Square
+                .Primitive = CellPrimitiveType.Cube
             })
             GridMapIO.SaveToFile(assetMap, Path.Combine(source, "map.crmap"))
             File.WriteAllText(Path.Combine(source, "level.crlevel.json"),
                               "{""version"":1,""scene"":""scene.crscene"",""map"":""map.crmap""}")
             Dim pak As String = Path.Combine(source, "content.crpak")
-            CrPak.Pack(source, pak, CompressionKind.Deflate)
+            CrPak.Pack(source, pak, CompressionKind.Lz4)
             Dim firstBytes As Byte() = File.ReadAllBytes(pak)
             ' The output file sits inside the source directory. Repacking must skip the previous
             ' content.crpak and still produce identical bytes.
-            CrPak.Pack(source, pak, CompressionKind.Deflate)
+            CrPak.Pack(source, pak, CompressionKind.Lz4)
             If Not firstBytes.SequenceEqual(File.ReadAllBytes(pak)) Then
                 Throw New Exception("Package build was not deterministic")
             End If
@@ -645,7 +645,7 @@ Module Smoke
             End Try
             assetMap.Layers(0).SetCell(0, 0, New Cell() With {
                 .TexturePath = "proj:/missing.png",
-                .Primitive = CellPrimitiveType.Square
+                .Primitive = CellPrimitiveType.Cube
             })
             ' Mounting the source directory instead of the package makes the rewritten map
             ' visible. The loader must reject the texture reference that no file backs.
@@ -660,7 +660,7 @@ Module Smoke
             End Try
             ' A single stair cell with no matching cell must be rejected on load.
             assetMap.Layers(0).SetCell(0, 0, New Cell() With {
-                .Flags = CellFlags.Stair,
+                .Flags = CellFlags.StairUp,
                 .Primitive = CellPrimitiveType.Stair
             })
             GridMapIO.SaveToFile(assetMap, Path.Combine(source, "map.crmap"))

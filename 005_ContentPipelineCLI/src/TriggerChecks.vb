@@ -35,7 +35,7 @@ Friend Module TriggerChecks
 
     ''' <summary>
     ''' 10x10 grid with three layers. Every cell of layer 0 is a wall with no flags, while layers 1
-    ''' and 2 get walls only on the border ring, flagged DoorTransparent.
+    ''' and 2 get walls only on the border ring, flagged Blocked.
     ''' </summary>
     Private Function Map() As GridMap
         Dim grid As New GridMap(10, 10)
@@ -43,7 +43,7 @@ Friend Module TriggerChecks
             Dim layer = grid.AddLayer("Course " & level)
             For y As Integer = 0 To 9
                 For x As Integer = 0 To 9
-                    If level = 0 OrElse x = 0 OrElse y = 0 OrElse x = 9 OrElse y = 9 Then layer.SetCell(x, y, New Cell() With {.Primitive = CellPrimitiveType.Wall, .Flags = If(level = 0, CellFlags.None, CellFlags.DoorTransparent)})
+                    If level = 0 OrElse x = 0 OrElse y = 0 OrElse x = 9 OrElse y = 9 Then layer.SetCell(x, y, New Cell() With {.Primitive = CellPrimitiveType.Cube, .Flags = If(level = 0, CellFlags.None, CellFlags.Blocked)})
                 Next
             Next
         Next
@@ -55,14 +55,14 @@ Friend Module TriggerChecks
     ''' walking +Y crosses the plate and then the door. Callers reach the plate as Entities(1) and
     ''' the door as Entities(2), so keep this insertion order.
     ''' </summary>
-    Private Function Scene(Optional mode As TriggerMode = TriggerMode.Proximity) As Scene
+    Private Function Scene(Optional mode As TriggerMode = TriggerMode.HoldOpen) As Scene
         Dim s As New Scene("Trigger checks")
-        s.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerStart, 1UI, 2.5F, 1.5F, 0))
+        s.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1UI, 2.5F, 1.5F, 0))
         Dim plate = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 2UI, 2.5F, 3.5F, 0)
         DirectCast(plate.Components, Dictionary(Of String, Object))("TriggerVolumeComponent") = New TriggerVolumeComponent With {.DoorId = 3UI, .Mode = mode}
         s.Entities.Add(plate)
         Dim door = GameplayAuthoring.CreateItem(GameplayItemKind.Door, 3UI, 2.5F, 4.25F, 0)
-        DirectCast(door.Components, Dictionary(Of String, Object))("DoorComponent") = New DoorComponent With {.Activation = DoorActivation.Volume}
+        DirectCast(door.Components, Dictionary(Of String, Object))("DoorComponent") = New DoorComponent With {.Activation = DoorActivation.Trigger}
         s.Entities.Add(door)
         Return s
     End Function
@@ -137,7 +137,7 @@ Friend Module TriggerChecks
                 levelRun.Combat.Advance(StepTime)
                 Require(events.Count = 0 AndAlso Not door.IsOpen, "A trigger door opened by proximity")
                 Move(levelRun, 1.0F, 0, 48)
-                Require(door.IsOpen AndAlso events.Where(Function(evt) evt.Phase = TriggerPhase.Entered).Count() = 1 AndAlso events.Any(Function(evt) evt.Phase = TriggerPhase.Stayed), "Player did not enter/stay in the plate")
+                Require(door.IsOpen AndAlso events.Where(Function(evt) evt.Phase = TriggerPhase.Enter).Count() = 1 AndAlso events.Any(Function(evt) evt.Phase = TriggerPhase.Stay), "Player did not enter/stay in the plate")
 
                 Dim count = events.Count
                 levelRun.Runtime.IsPaused = True
@@ -151,16 +151,16 @@ Friend Module TriggerChecks
                 Move(levelRun, 1.0F, 0, 18)
                 Require(DirectCast(levelRun.Player, GridBodyController).Y > 4.2F AndAlso door.IsOpen AndAlso activeWorld.GetComponent(Of TriggerStateComponent)(New Entity(2UI)).OccupantCount = 0, "Door closed across its departing player")
                 Move(levelRun, 1.0F, 0, 14)
-                Require(DirectCast(levelRun.Player, GridBodyController).Y > 4.7F AndAlso Not door.IsOpen AndAlso events.Where(Function(evt) evt.Phase = TriggerPhase.Exited).Count() = 1, "Door failed to close when clear")
+                Require(DirectCast(levelRun.Player, GridBodyController).Y > 4.7F AndAlso Not door.IsOpen AndAlso events.Where(Function(evt) evt.Phase = TriggerPhase.[Exit]).Count() = 1, "Door failed to close when clear")
 
                 Dim hits As New List(Of PhysicsActor)()
                 ' A one-unit box at the player's feet must return only the player, not the plate
                 ' sensor, the door or walls.
-                levelRun.Combat.PhysicsQueries.QueryActors(New ActorBody With {.X = DirectCast(levelRun.Player, GridBodyController).X, .Y = DirectCast(levelRun.Player, GridBodyController).Y, .Feet = 0.5F, .Width = 1.0F, .Depth = 1.0F, .Height = 1.0F}, PhysicsActorKind.Any, hits)
+                levelRun.Combat.PhysicsQueries.QueryActors(New ActorBody With {.X = DirectCast(levelRun.Player, GridBodyController).X, .Y = DirectCast(levelRun.Player, GridBodyController).Y, .Feet = 0.5F, .Width = 1.0F, .Depth = 1.0F, .Height = 1.0F}, PhysicsActorKind.All, hits)
                 Require(hits.Count = 1 AndAlso hits(0).Entity.Id = 1UL AndAlso hits(0).Kind = PhysicsActorKind.Player, "Actor query returned a sensor/door/terrain or missed the player")
                 ' The same list is passed again, so the floor check expects it back empty for a
                 ' box starting at height 3.5.
-                levelRun.Combat.PhysicsQueries.QueryActors(New ActorBody With {.X = DirectCast(levelRun.Player, GridBodyController).X, .Y = DirectCast(levelRun.Player, GridBodyController).Y, .Feet = 3.5F, .Width = 1.0F, .Depth = 1.0F, .Height = 1.0F}, PhysicsActorKind.Any, hits)
+                levelRun.Combat.PhysicsQueries.QueryActors(New ActorBody With {.X = DirectCast(levelRun.Player, GridBodyController).X, .Y = DirectCast(levelRun.Player, GridBodyController).Y, .Feet = 3.5F, .Width = 1.0F, .Depth = 1.0F, .Height = 1.0F}, PhysicsActorKind.All, hits)
                 Require(hits.Count = 0, "A query leaked onto another floor")
             End Using
         End Using
@@ -169,8 +169,8 @@ Friend Module TriggerChecks
     Private Sub TestDoorCargoSafety()
         Dim layout = Scene()
         ' The plate is limited to items, so only the crate placed on it (id 4) can hold it.
-        DirectCast(DirectCast(layout.Entities(1).Components, Dictionary(Of String, Object))("TriggerVolumeComponent"), TriggerVolumeComponent).Actors = TriggerActors.Item
-        layout.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Crate, 4UI, 2.5F, 3.5F, 0))
+        DirectCast(DirectCast(layout.Entities(1).Components, Dictionary(Of String, Object))("TriggerVolumeComponent"), TriggerVolumeComponent).Actors = TriggerActors.Crates
+        layout.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 4UI, 2.5F, 3.5F, 0))
         Using levelRun = Start(layout)
             Dim activeWorld = levelRun.Runtime.Worlds.ActiveWorld.World
             Dim door = activeWorld.GetComponent(Of DoorComponent)(New Entity(3UI))
@@ -198,16 +198,16 @@ Friend Module TriggerChecks
     Private Sub TestFiltersAndRemoval()
         Dim layout = Scene()
         Dim itemPlate = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 4UI, 5.5F, 3.5F, 0)
-        DirectCast(itemPlate.Components, Dictionary(Of String, Object))("TriggerVolumeComponent") = New TriggerVolumeComponent With {.DoorId = 3UI, .Actors = TriggerActors.Item}
+        DirectCast(itemPlate.Components, Dictionary(Of String, Object))("TriggerVolumeComponent") = New TriggerVolumeComponent With {.DoorId = 3UI, .Actors = TriggerActors.Crates}
         layout.Entities.Add(itemPlate)
-        layout.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Crate, 5UI, 5.5F, 3.5F, 0))
+        layout.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 5UI, 5.5F, 3.5F, 0))
         ' The slime cannot move and sits on plate 7, which accepts items and enemies and links no
         ' door.
-        Dim sentry = GameplayAuthoring.CreateItem(GameplayItemKind.Slime, 6UI, 7.5F, 3.5F, 0)
+        Dim sentry = GameplayAuthoring.CreateItem(GameplayItemKind.Enemy, 6UI, 7.5F, 3.5F, 0)
         DirectCast(sentry.Components, Dictionary(Of String, Object))("EnemyComponent") = New EnemyComponent With {.CanMove = False, .AttackRange = 0.5F}
         layout.Entities.Add(sentry)
         Dim mobPlate = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 7UI, 7.5F, 3.5F, 0)
-        DirectCast(mobPlate.Components, Dictionary(Of String, Object))("TriggerVolumeComponent") = New TriggerVolumeComponent With {.Actors = TriggerActors.Item Or TriggerActors.Enemy}
+        DirectCast(mobPlate.Components, Dictionary(Of String, Object))("TriggerVolumeComponent") = New TriggerVolumeComponent With {.Actors = TriggerActors.AnyActor}
         layout.Entities.Add(mobPlate)
 
         Using levelRun = Start(layout)
@@ -229,14 +229,14 @@ Friend Module TriggerChecks
                 levelRun.Combat.Advance(StepTime)
                 ' Removing the crate and zeroing the slime's health must each yield one Exited,
                 ' and with no plate held the door closes.
-                Require(events.Count = 2 AndAlso events.All(Function(evt) evt.Phase = TriggerPhase.Exited) AndAlso Not activeWorld.GetComponent(Of DoorComponent)(New Entity(3UI)).IsOpen, "Removed bodies/dead enemies retained overlaps or door activation")
+                Require(events.Count = 2 AndAlso events.All(Function(evt) evt.Phase = TriggerPhase.[Exit]) AndAlso Not activeWorld.GetComponent(Of DoorComponent)(New Entity(3UI)).IsOpen, "Removed bodies/dead enemies retained overlaps or door activation")
                 Move(levelRun, 1.0F, 0, 48)
                 events.Clear()
                 ' The player is back on plate 2, so removing its volume must end that overlap once
                 ' and never again.
                 activeWorld.RemoveComponent(Of TriggerVolumeComponent)(New Entity(2UI))
                 levelRun.Combat.Advance(StepTime)
-                Require(events.Count = 1 AndAlso events(0).Phase = TriggerPhase.Exited, "Removing a volume did not end its overlap")
+                Require(events.Count = 1 AndAlso events(0).Phase = TriggerPhase.[Exit], "Removing a volume did not end its overlap")
                 events.Clear()
                 levelRun.Combat.Advance(StepTime)
                 Require(events.Count = 0, "Removed volume repeatedly emitted exit")
@@ -262,7 +262,7 @@ Friend Module TriggerChecks
     End Sub
 
     Private Sub TestCrossing()
-        Dim layout = Scene(TriggerMode.Crossing)
+        Dim layout = Scene(TriggerMode.OpenOnce)
         ' A thin 0.25 sensor, with the door moved out of the path to (6.5, 4.5).
         DirectCast(DirectCast(layout.Entities(1).Components, Dictionary(Of String, Object))("TriggerVolumeComponent"), TriggerVolumeComponent).Depth = 0.25F
         DirectCast(layout.Entities(2).Components, Dictionary(Of String, Object))("TransformComponent") =
@@ -278,7 +278,7 @@ Friend Module TriggerChecks
                     levelRun.Player.StepMovement(1.0F, 0F, 0F, 0F, StepTime, False)
                 Next
                 levelRun.Combat.Advance(0.1F)
-                Require(events.Select(Function(evt) evt.Phase).SequenceEqual(New TriggerPhase() {TriggerPhase.Entered, TriggerPhase.Exited}), "A fast crossing skipped the sensor or produced out-of-order events")
+                Require(events.Select(Function(evt) evt.Phase).SequenceEqual(New TriggerPhase() {TriggerPhase.Enter, TriggerPhase.[Exit]}), "A fast crossing skipped the sensor or produced out-of-order events")
                 Require(activeWorld.GetComponent(Of TriggerStateComponent)(New Entity(2UI)).Latched AndAlso activeWorld.GetComponent(Of DoorComponent)(New Entity(3UI)).IsOpen, "One-shot activation did not latch after crossing")
             End Using
         End Using
@@ -293,8 +293,8 @@ Friend Module TriggerChecks
             GameplayAuthoring.EnsureStarterSprites(session.ContentRoot)
             Dim level = session.Documents(session.Project.Levels(0).Id)
             level.Map = Map()
-            level.Scene = Scene(TriggerMode.Crossing)
-            level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Pickup, 4UI, 2.5F, 3.5F, 0))
+            level.Scene = Scene(TriggerMode.OpenOnce)
+            level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 4UI, 2.5F, 3.5F, 0))
             Dim project = GameProjectBuilder.Build(session, Nothing)
             Dim vfs As New SimpleVfs()
             vfs.Mount("proj", project)

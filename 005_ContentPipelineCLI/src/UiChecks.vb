@@ -241,7 +241,7 @@ Friend Module UiChecks
         Next
         ' NextId links OnStart to the ShowUiScreen node. Without it the action would not be
         ' reached.
-        Dim compiled = VisualScriptCompiler.Compile(New VisualScriptGraph With {.Nodes = New List(Of VisualScriptNode) From {New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnStart, .NextId = 2}, New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.ShowUiScreen, .Value = "Intro"}}})
+        Dim compiled = VisualScriptCompiler.Compile(New VisualScriptGraph With {.Nodes = New List(Of VisualScriptNode) From {New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnStart, .NextId = 2}, New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.ShowScreen, .Value = "Intro"}}})
         Require(compiled.Contains("game.show_screen(""Intro"")"), "Visual screen action did not compile")
     End Sub
 

@@ -44,16 +44,16 @@ Friend Module VisualScriptChecks
     End Sub
 
     ''' <summary>
-    ''' Entity 1 is the player, entity 2 is the exit and carries the script, and entity 3 is a
-    ''' TargetLatch door. Entities(1) is the exit (ID 2), and TargetDoorId 3 points the script at
+    ''' Entity 1 is the player, entity 2 is the pressure plate and carries the script, and entity 3 is a
+    ''' Trigger door. Entities(1) is the plate (ID 2), and TargetDoorId 3 points the script at
     ''' the door.
     ''' </summary>
     Private Function Scene() As Scene
         Dim s As New Scene("Visual gate")
-        s.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Player, 1, 2.5F, 1.5F, 0))
-        s.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Exit, 2, 2.5F, 3.5F, 0))
+        s.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 2.5F, 1.5F, 0))
+        s.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 2, 2.5F, 3.5F, 0))
         Dim door = GameplayAuthoring.CreateItem(GameplayItemKind.Door, 3, 2.5F, 4.25F, 0)
-        door.Components("DoorComponent") = New DoorComponent() With {.Activation = DoorActivation.TargetLatch}
+        door.Components("DoorComponent") = New DoorComponent() With {.Activation = DoorActivation.Trigger}
         s.Entities.Add(door)
         s.Entities(1).Components("ScriptComponent") = New ScriptComponent() With {
             .Asset = LuaPath, .GraphAsset = GraphPath, .TargetDoorId = 3UI}
@@ -96,7 +96,7 @@ Friend Module VisualScriptChecks
             r.Advance(0.01F)
             Require(Not r.WantsDoorOpen(3UI), "A fresh graph opened its target before entry")
             w.Events.Publish(New TriggerOverlapEvent(New Entity(2UI), New Entity(1UI),
-                PhysicsActorKind.Player, TriggerPhase.Entered))
+                PhysicsActorKind.Player, TriggerPhase.Enter))
             Require(r.WantsDoorOpen(3UI) AndAlso
                     w.GetComponent(Of ScriptStateComponent)(New Entity(2UI)).Values(
                         "opened").GetBoolean(),
@@ -133,7 +133,7 @@ Friend Module VisualScriptChecks
                "An incoming event connection compiled")
 
         broken = graph.Copy()
-        broken.Nodes.Add(New VisualScriptNode With {.Id = 8, .Kind = VisualNodeKind.OpenTargetLatch})
+        broken.Nodes.Add(New VisualScriptNode With {.Id = 8, .Kind = VisualNodeKind.OpenDoor})
         Reject(Sub() VisualScriptCompiler.Compile(broken), "A disconnected action compiled")
 
         broken = graph.Copy()
@@ -141,29 +141,29 @@ Friend Module VisualScriptChecks
         Reject(Sub() VisualScriptCompiler.Compile(broken), "An invalid boolean compiled")
 
         broken = graph.Copy()
-        broken.Nodes(1).ValueKind = VisualValueKind.Number
+        broken.Nodes(1).ValueKind = VisualValueKind.NumberValue
         broken.Nodes(1).Value = "NaN"
         Reject(Sub() VisualScriptCompiler.Compile(broken), "A non-finite literal compiled")
 
         broken = graph.Copy()
-        broken.Nodes(1).Kind = VisualNodeKind.ConditionActorKind
+        broken.Nodes(1).Kind = VisualNodeKind.ActorKind
         Reject(Sub() VisualScriptCompiler.Compile(broken),
                "An actor condition accepted a startup event")
 
         broken = graph.Copy()
-        broken.Nodes(5).Kind = VisualNodeKind.UpdateActorNumber
+        broken.Nodes(5).Kind = VisualNodeKind.AddToState
         broken.Nodes(5).PerSecond = True
         Reject(Sub() VisualScriptCompiler.Compile(broken),
                "A per-second action accepted a trigger event")
 
         broken = graph.Copy()
-        broken.Nodes(1).Kind = VisualNodeKind.ConditionInventoryKey
+        broken.Nodes(1).Kind = VisualNodeKind.HasKey
         broken.Nodes(1).Entity = VisualEntity.OtherActor
         Reject(Sub() VisualScriptCompiler.Compile(broken),
                "OtherActor accepted a startup event")
 
         broken = graph.Copy()
-        broken.Nodes(4).Kind = VisualNodeKind.StartupEventEntry
+        broken.Nodes(4).Kind = VisualNodeKind.OnStart
         Reject(Sub() VisualScriptCompiler.Compile(broken),
                "Duplicate event nodes compiled")
 
@@ -182,10 +182,10 @@ Friend Module VisualScriptChecks
         broken = New VisualScriptGraph() With {
             .Nodes = New List(Of VisualScriptNode) From {
                 New VisualScriptNode() With {
-                    .Id = 1, .Kind = VisualNodeKind.StartupEventEntry, .NextId = 2}}}
+                    .Id = 1, .Kind = VisualNodeKind.OnStart, .NextId = 2}}}
         For i = 2 To 34
             broken.Nodes.Add(New VisualScriptNode() With {
-                .Id = i, .Kind = VisualNodeKind.CreateActorCustomVariable,
+                .Id = i, .Kind = VisualNodeKind.SetState,
                 .Key = "state" & i, .NextId = If(i = 34, 0, i + 1)})
         Next
         Reject(Sub() VisualScriptCompiler.Compile(broken),
@@ -200,29 +200,28 @@ Friend Module VisualScriptChecks
         Dim value = "café ""\" & vbLf & "end; game.open_door(target, false) --"
         Dim graph As New VisualScriptGraph() With {
             .Nodes = New List(Of VisualScriptNode) From {
-                New VisualScriptNode() With {.Id = 1, .Kind = VisualNodeKind.TriggerEventEntry,
+                New VisualScriptNode() With {.Id = 1, .Kind = VisualNodeKind.OnTriggerEnter,
                                              .NextId = 2},
                 New VisualScriptNode() With {
-                    .Id = 2, .Kind = VisualNodeKind.ConditionActorKind,
-                    .Actor = VisualActor.Player, .TrueId = 3, .FalseId = 7},
+                    .Id = 2, .Kind = VisualNodeKind.ActorKind,
+                    .Actor = VisualActor.Player, .TrueId = 3},
                 New VisualScriptNode() With {
-                    .Id = 3, .Kind = VisualNodeKind.ConditionInventoryKey,
-                    .Entity = VisualEntity.OtherActor, .Key = "gold", .TrueId = 4, .FalseId = 7},
+                    .Id = 3, .Kind = VisualNodeKind.HasKey,
+                    .Entity = VisualEntity.OtherActor, .Key = "gold", .TrueId = 4},
                 New VisualScriptNode() With {
-                    .Id = 4, .Kind = VisualNodeKind.ConditionHealthBelow,
-                    .Entity = VisualEntity.Player, .Number = 50, .TrueId = 5, .FalseId = 7},
+                    .Id = 4, .Kind = VisualNodeKind.HealthBelow,
+                    .Entity = VisualEntity.Player, .Number = 50, .TrueId = 5},
                 New VisualScriptNode() With {
-                    .Id = 5, .Kind = VisualNodeKind.CreateActorCustomVariable,
-                    .Key = key, .ValueKind = VisualValueKind.String,
+                    .Id = 5, .Kind = VisualNodeKind.SetState,
+                    .Key = key, .ValueKind = VisualValueKind.TextValue,
                     .Value = value, .NextId = 6},
-                New VisualScriptNode() With {.Id = 6, .Kind = VisualNodeKind.OpenTargetLatch},
-                New VisualScriptNode() With {.Id = 7, .Kind = VisualNodeKind.EndFlow}}}
+                New VisualScriptNode() With {.Id = 6, .Kind = VisualNodeKind.OpenDoor}}}
         Dim s = Scene()
         Dim w = MakeWorld(s)
         Using r = Runtime(w, s, graph)
             r.Advance(0.01F)
             Dim evt As New TriggerOverlapEvent(New Entity(2UI), New Entity(1UI),
-                                               PhysicsActorKind.Player, TriggerPhase.Entered)
+                                               PhysicsActorKind.Player, TriggerPhase.Enter)
             ' The conditions fail one at a time: first no "gold" key, then full health. Health is
             ' then set to 40, below the threshold of 50, so only the third publish passes.
             w.Events.Publish(evt)
@@ -240,10 +239,10 @@ Friend Module VisualScriptChecks
                 w.GetComponent(Of ScriptStateComponent)(
                     New Entity(2UI)).Values(key).GetString() = value,
                 "Quoted/Unicode/control text changed or injected Lua")
-            ' An Enemy overlap sends node 2 to its FalseId, which is EndFlow (node 7).
+            ' An Enemy overlap leaves node 2 by its unconnected No output, which ends the flow.
             w.Events.Publish(New TriggerOverlapEvent(
                 New Entity(2UI), New Entity(1UI), PhysicsActorKind.Enemy,
-                TriggerPhase.Entered))
+                TriggerPhase.Enter))
             Require(Not r.WantsDoorOpen(3UI), "Generated actor-kind No branch failed")
         End Using
     End Sub
@@ -251,15 +250,15 @@ Friend Module VisualScriptChecks
     Private Sub TestUpdate()
         Dim graph As New VisualScriptGraph() With {
             .Nodes = New List(Of VisualScriptNode) From {
-                New VisualScriptNode() With {.Id = 1, .Kind = VisualNodeKind.AlwaysUpdateEntry,
+                New VisualScriptNode() With {.Id = 1, .Kind = VisualNodeKind.OnUpdate,
                                              .NextId = 2},
                 New VisualScriptNode() With {
-                    .Id = 2, .Kind = VisualNodeKind.UpdateActorNumber,
+                    .Id = 2, .Kind = VisualNodeKind.AddToState,
                     .Key = "seconds", .Number = 1, .PerSecond = True, .NextId = 3},
                 New VisualScriptNode() With {
-                    .Id = 3, .Kind = VisualNodeKind.ConditionUpdateElapsed,
+                    .Id = 3, .Kind = VisualNodeKind.StateAtLeast,
                     .Key = "seconds", .Number = 0.19, .TrueId = 4},
-                New VisualScriptNode() With {.Id = 4, .Kind = VisualNodeKind.OpenTargetLatch}}}
+                New VisualScriptNode() With {.Id = 4, .Kind = VisualNodeKind.OpenDoor}}}
         Dim s = Scene()
         Dim w = MakeWorld(s)
         Using r = Runtime(w, s, graph)
@@ -271,7 +270,7 @@ Friend Module VisualScriptChecks
 
         ' Replaces the latch node (ID 4) with a clear of the same key. After two advances the
         ' threshold has passed, so the clear must have removed "seconds".
-        graph.Nodes(3).Kind = VisualNodeKind.ClearActorCustomVariable
+        graph.Nodes(3).Kind = VisualNodeKind.ClearState
         graph.Nodes(3).Key = "seconds"
         ' A fresh world, so state from the previous runtime cannot satisfy the check.
         w = MakeWorld(s)
@@ -292,11 +291,11 @@ Friend Module VisualScriptChecks
             For y = 0 To 9
                 For x = 0 To 9
                     ' Layer 0 is a full solid floor with no flags. Layers 1 and 2 are solid only
-                    ' on the border and are flagged Occupied.
+                    ' on the border and are flagged Blocked.
                     If layer = 0 OrElse x = 0 OrElse y = 0 OrElse x = 9 OrElse y = 9 Then
                         page.SetCell(x, y, New Cell() With {
-                            .Primitive = CellPrimitiveType.Solid,
-                            .Flags = If(layer = 0, CellFlags.None, CellFlags.Occupied)})
+                            .Primitive = CellPrimitiveType.Cube,
+                            .Flags = If(layer = 0, CellFlags.None, CellFlags.Blocked)})
                     End If
                 Next
             Next
@@ -339,7 +338,7 @@ Friend Module VisualScriptChecks
             Dim level = session.Documents(session.Project.Levels(0).Id)
             level.Map = Map()
             level.Scene = Scene()
-            level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Key, 4, 2.5F, 5.5F, 0))
+            level.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 4, 2.5F, 5.5F, 0))
             ' Each of the two paths must have exactly one usage, which blocks deleting either
             ' asset.
             Require(session.FindAssetUsage(GraphPath).Length = 1 AndAlso

@@ -123,7 +123,7 @@ Friend Module WeaponChecks
             enemyTransform.Py = 3.5F
             combat.World.GetComponent(Of WeaponLoadoutComponent)(New Entity(1)).Weapons(0).Range = 3.0F
             For index = 1 To 2
-                combat.Map.AddLayer("Wall").SetCell(5, 2, New Cell With {.Primitive = CellPrimitiveType.Wall})
+                combat.Map.AddLayer("Wall").SetCell(5, 2, New Cell With {.Primitive = CellPrimitiveType.Cube})
             Next
             combat.Combat.TryFire()
             Require(enemy.Current = 60, "Melee hit through a wall.")
@@ -290,8 +290,8 @@ Friend Module WeaponChecks
             Dim scene = session.Documents(level.Id).Scene
             scene.Entities.Add(WeaponPickup(2, "launcher", 12, 4.5F, 2.5F))
             scene.Entities.Add(WeaponPickup(3, "blade", 1, 4.5F, 2.5F))
-            scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.MedKit, 4, 4.5F, 3.5F, 0))
-            Dim [exit] = GameplayAuthoring.CreateItem(GameplayItemKind.ExitPortal, 5, 4.5F, 4.5F, 0)
+            scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Checkpoint, 4, 4.5F, 3.5F, 0))
+            Dim [exit] = GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 5, 4.5F, 4.5F, 0)
             [exit].Components("ExitComponent") = New ExitComponent With {.RequiredKey = String.Empty, .RequireEnemiesDefeated = False, .DestinationLevelId = second.Id}
             scene.Entities.Add([exit])
             Dim packagePath = GameProjectBuilder.Build(session, Nothing)
@@ -406,8 +406,8 @@ Friend Module WeaponChecks
                 bindings.Keys.Remove(action)
                 bindings.Gamepad.Buttons.Remove(action)
             Next
-            bindings.Keys(GameAction.UseAttach) = 219
-            bindings.Gamepad.Buttons(GameAction.Bomb) = GamepadControl.A
+            bindings.Keys(GameAction.StairUp) = 219
+            bindings.Gamepad.Buttons(GameAction.Fire) = GamepadControl.A
             Dim options As New JsonSerializerOptions()
             ' Enums are written by name, as the bindings file stores them.
             options.Converters.Add(New JsonStringEnumConverter())
@@ -416,8 +416,8 @@ Friend Module WeaponChecks
             ' Migration to version 6 keeps the user's key 219 and gamepad A. The new
             ' PreviousWeapon action must not take key 219, and its gamepad slot stays unbound
             ' (0).
-            Require(loaded.Version = 6 AndAlso loaded.Keys(GameAction.UseAttach) = 219 AndAlso
-                loaded.Keys(GameAction.PreviousWeapon) <> 219 AndAlso loaded.Gamepad.Buttons(GameAction.Bomb) = GamepadControl.A AndAlso
+            Require(loaded.Version = 6 AndAlso loaded.Keys(GameAction.StairUp) = 219 AndAlso
+                loaded.Keys(GameAction.PreviousWeapon) <> 219 AndAlso loaded.Gamepad.Buttons(GameAction.Fire) = GamepadControl.A AndAlso
                 loaded.Gamepad.Buttons(GameAction.PreviousWeapon) = CType(0, GamepadControl), "Weapon controls migration overwrote existing bindings.")
             loaded.Validate()
         Finally
@@ -479,10 +479,10 @@ Friend Module WeaponChecks
             Dim floor = Map.AddLayer("Floor")
             For y = 0 To 11
                 For x = 0 To 11
-                    floor.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Wall})
+                    floor.SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Cube})
                 Next
             Next
-            Dim playerEntity = GameplayAuthoring.CreateItem(GameplayItemKind.PlayerStart, 1, 5.5F, 1.5F, 0)
+            Dim playerEntity = GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1, 5.5F, 1.5F, 0)
             Dim loadout = WeaponLoadoutComponent.Starter()
             For Each weapon In loadout.Weapons
                 weapon.Owned = True

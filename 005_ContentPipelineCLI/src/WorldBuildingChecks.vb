@@ -14,7 +14,7 @@ Friend Module WorldBuildingChecks
         WorldBuilding.Apply(map, 0, WorldBrush.Room, 0, 0, 8, 8, Nothing, 0, Nothing, Nothing)
         ' The room brush must leave three layers: the floor plus two stacked wall layers. Flags is
         ' compared for equality, so any extra flag on this wall cell also fails.
-        If map.Layers.Count <> 3 OrElse map.Layers.Single(Function(layer) layer.Z = 1).GetCell(0, 4).Flags <> CellFlags.WallNorth Then
+        If map.Layers.Count <> 3 OrElse map.Layers.Single(Function(layer) layer.Z = 1).GetCell(0, 4).Flags <> CellFlags.Blocked Then
             Throw New Exception("Room brush did not build stacked unit walls")
         End If
         ' A repeat of the same room must return False and never run the callback. OrElse evaluates
@@ -25,7 +25,7 @@ Friend Module WorldBuildingChecks
         Dim material = map.Layers(0).GetCell(2, 2)
         material.Material = 42
         map.Layers(0).SetCell(2, 2, material)
-        WorldBuilding.Apply(map, 0, WorldBrush.Select, 2, 2, 2, 2, Nothing, 0, Nothing, Nothing)
+        WorldBuilding.Apply(map, 0, WorldBrush.Floor, 2, 2, 2, 2, Nothing, 0, Nothing, Nothing)
         If map.Layers(0).GetCell(2, 2).Material <> 42 Then Throw New Exception("World building silently reset an existing material")
         ' Yaw 270 points toward -X by the sin/cos convention used in the stair loop. Twenty steps
         ' of 0.1 could move X from 2.5 to 0.5 without a wall, so X below about 1.2 means the wall
@@ -35,8 +35,8 @@ Friend Module WorldBuildingChecks
         If controller.X < 1.199! Then
             Throw New Exception("Room brush walls do not collide")
         End If
-        WorldBuilding.Apply(map, 0, WorldBrush.Erase, 0, 4, 0, 4, Nothing, 0, Nothing, Nothing)
-        If map.Layers(0).GetCell(0, 4).Primitive <> CellPrimitiveType.Floor OrElse map.Layers.Single(Function(layer) layer.Z = 1).GetCell(0, 4).Primitive <> CellPrimitiveType.Empty Then
+        WorldBuilding.Apply(map, 0, WorldBrush.EraseWalls, 0, 4, 0, 4, Nothing, 0, Nothing, Nothing)
+        If map.Layers(0).GetCell(0, 4).Primitive <> CellPrimitiveType.Cube OrElse map.Layers.Single(Function(layer) layer.Z = 1).GetCell(0, 4).Primitive <> CellPrimitiveType.None Then
             Throw New Exception("Wall eraser damaged the floor or retained a wall")
         End If
         ' A stair is built at every right-angle rotation, so one correct orientation cannot hide
@@ -44,10 +44,10 @@ Friend Module WorldBuildingChecks
         For Each yaw In {0, 90, 180, 270}
             Dim slope As New GridMap(10, 10)
             slope.AddLayer("Floor")
-            WorldBuilding.Apply(slope, 0, WorldBrush.Select, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
+            WorldBuilding.Apply(slope, 0, WorldBrush.Floor, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
             slope.Layers.Add(New GridLayer("Upper floor", 10, 10, 3))
-            WorldBuilding.Apply(slope, 3, WorldBrush.Select, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
-            WorldBuilding.Apply(slope, 0, WorldBrush.Stairs, 4, 4, 4, 4, Nothing, yaw, Nothing, Nothing)
+            WorldBuilding.Apply(slope, 3, WorldBrush.Floor, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
+            WorldBuilding.Apply(slope, 0, WorldBrush.StairFlight, 4, 4, 4, 4, Nothing, yaw, Nothing, Nothing)
             ' Rounding removes floating-point noise such as sin(180°) ≈ 1.2e-16. This gives exact
             ' unit offsets: 0→(0,1), 90→(1,0), 180→(0,-1), 270→(-1,0).
             Dim outgoingX = CSng(Math.Round(Math.Sin(yaw * Math.PI / 180)))

@@ -53,7 +53,7 @@ Friend Module WorldMaterialChecks
             Dim savedMap = GridMapJson.Serialize(map)
             WorldBuilding.Apply(map, 0, WorldBrush.Room, 0, 0, 7, 7, Nothing, 0, Nothing, materialPath)
             Require(map.Layers.Where(Function(item) item.Z <= 2).All(Function(layer) layer.GetCell(0, 0).SurfaceMaterialPath = materialPath), "Room brush omitted material on floors/walls")
-            WorldBuilding.Apply(map, 0, WorldBrush.Stairs, 4, 3, 4, 3, Nothing, 0, Nothing, materialPath)
+            WorldBuilding.Apply(map, 0, WorldBrush.StairFlight, 4, 3, 4, 3, Nothing, 0, Nothing, materialPath)
             Require(map.Layers.Single(Function(item) item.Z = 3).GetCell(4, 6).SurfaceMaterialPath = materialPath, "Stair flight lost the material at its landing")
             ' SequenceEqual against one entry also requires that repeated references collapse to a
             ' single path.
@@ -81,7 +81,7 @@ Friend Module WorldMaterialChecks
             }
             Dim shapeEditor As New GridEditor(shapes)
             shapeEditor.PaintCell(0, 1, 1, 1, CellPrimitiveType.Column, CellFlags.None, Nothing, materialPath)
-            shapeEditor.PaintCell(0, 2, 2, 1, CellPrimitiveType.Prism, CellFlags.None, Nothing, secondMaterialPath)
+            shapeEditor.PaintCell(0, 2, 2, 1, CellPrimitiveType.Wedge, CellFlags.None, Nothing, secondMaterialPath)
             Require(GridMeshGenerator.BuildGroupedByTexture(shapes, 1.0F, 1.0F, sharedTexture, True).Count = 2, "World batches merged materials sharing a base texture")
             Dim shapeIndexCount = GridMeshGenerator.BuildFromGrid(shapes, 1.0F, 1.0F).IndexCount
             ' The index total must match the ungrouped mesh, so grouping neither drops nor
@@ -90,14 +90,14 @@ Friend Module WorldMaterialChecks
 
             ' This covers the whole 4x4 map, including empty cells, which must stay empty.
             WorldBuilding.Apply(shapes, 0, WorldBrush.Surface, 0, 0, 3, 3, Nothing, 0, Nothing, materialPath)
-            Require(shapeLayer.GetCell(1, 1).Primitive = CellPrimitiveType.Column AndAlso shapeLayer.GetCell(2, 2).Primitive = CellPrimitiveType.Prism AndAlso shapeLayer.GetCell(2, 2).SurfaceMaterialPath = materialPath AndAlso shapeLayer.GetCell(0, 0).Primitive = CellPrimitiveType.Empty, "Surface brush rebuilt geometry or filled empty cells")
+            Require(shapeLayer.GetCell(1, 1).Primitive = CellPrimitiveType.Column AndAlso shapeLayer.GetCell(2, 2).Primitive = CellPrimitiveType.Wedge AndAlso shapeLayer.GetCell(2, 2).SurfaceMaterialPath = materialPath AndAlso shapeLayer.GetCell(0, 0).Primitive = CellPrimitiveType.None, "Surface brush rebuilt geometry or filled empty cells")
             ' Empty strings, unlike Nothing, clear the surface material.
             WorldBuilding.Apply(shapes, 0, WorldBrush.Surface, 0, 0, 3, 3, "", 0, Nothing, "")
             Require(String.IsNullOrEmpty(shapeLayer.GetCell(1, 1).SurfaceMaterialPath) AndAlso shapeLayer.GetCell(1, 1).Primitive = CellPrimitiveType.Column, "Clearing a surface erased its geometry")
-            WorldBuilding.Apply(map, 0, WorldBrush.Select, 2, 2, 2, 2, Nothing, 0, Nothing, Nothing)
+            WorldBuilding.Apply(map, 0, WorldBrush.Floor, 2, 2, 2, 2, Nothing, 0, Nothing, Nothing)
             Require(map.Layers(0).GetCell(2, 2).SurfaceMaterialPath = materialPath, "Building without a selected surface discarded a material")
             ' Painting a plain texture replaces the PBR material rather than keeping both.
-            WorldBuilding.Apply(map, 0, WorldBrush.Select, 2, 2, 2, 2, "proj:/Materials/checker.bmp", 0, Nothing, Nothing)
+            WorldBuilding.Apply(map, 0, WorldBrush.Floor, 2, 2, 2, 2, "proj:/Materials/checker.bmp", 0, Nothing, Nothing)
             Require(String.IsNullOrEmpty(map.Layers(0).GetCell(2, 2).SurfaceMaterialPath), "Texture repaint failed to clear the PBR material")
 
             ' The normal map is found only through the material, so usage lookups must follow

@@ -220,7 +220,7 @@ Public Module WorldBuilding
                     Continue For
                 End If
                 ' Room floors are cubes across the whole rectangle at elevation.
-                If brush = WorldBrush.Surface OrElse brush = WorldBrush.Room Then _
+                If brush = WorldBrush.Floor OrElse brush = WorldBrush.Room Then _
                     changed = SetCell(map, elevation, x, y, CellPrimitiveType.Cube, CellFlags.None, texture, 0, beforeChange, surfaceMaterialPath) OrElse changed
                 Select Case brush
                     Case WorldBrush.Wall, WorldBrush.EraseWalls
