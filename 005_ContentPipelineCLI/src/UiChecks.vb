@@ -170,7 +170,7 @@ Friend Module UiChecks
     Private Sub CheckBorders()
         ' The JSON has no border fields, so every border value comes from the type's defaults.
         ' Buttons get a 1.0 effective border and other kinds get 0.
-        Dim legacy = System.Text.Json.JsonSerializer.Deserialize(Of GameUiWidget)("{""Kind"":""Button""}", Nothing)
+        Dim legacy = System.Text.Json.JsonSerializer.Deserialize(Of GameUiWidget)("{""Kind"":""Button""}")
         Require(legacy.BorderStyle = "Default" AndAlso legacy.EffectiveBorderWidth() = 1.0 AndAlso legacy.BorderColor = "" AndAlso legacy.CornerRadius = 0, "Legacy button defaults changed")
         For Each kind In {"Panel", "Text", "Image", "Progress"}
             Dim legacyDecoration As New GameUiWidget With {.Kind = kind}
