@@ -204,18 +204,19 @@ Friend Module VisualScriptChecks
                                              .NextId = 2},
                 New VisualScriptNode() With {
                     .Id = 2, .Kind = VisualNodeKind.ActorKind,
-                    .Actor = VisualActor.Player, .TrueId = 3},
+                    .Actor = VisualActor.Player, .TrueId = 3, .FalseId = 7},
                 New VisualScriptNode() With {
                     .Id = 3, .Kind = VisualNodeKind.HasKey,
-                    .Entity = VisualEntity.OtherActor, .Key = "gold", .TrueId = 4},
+                    .Entity = VisualEntity.OtherActor, .Key = "gold", .TrueId = 4, .FalseId = 7},
                 New VisualScriptNode() With {
                     .Id = 4, .Kind = VisualNodeKind.HealthBelow,
-                    .Entity = VisualEntity.Player, .Number = 50, .TrueId = 5},
+                    .Entity = VisualEntity.Player, .Number = 50, .TrueId = 5, .FalseId = 7},
                 New VisualScriptNode() With {
                     .Id = 5, .Kind = VisualNodeKind.SetState,
                     .Key = key, .ValueKind = VisualValueKind.TextValue,
                     .Value = value, .NextId = 6},
-                New VisualScriptNode() With {.Id = 6, .Kind = VisualNodeKind.OpenDoor}}}
+                New VisualScriptNode() With {.Id = 6, .Kind = VisualNodeKind.OpenDoor},
+                New VisualScriptNode() With {.Id = 7, .Kind = VisualNodeKind.CloseDoor}}}
         Dim s = Scene()
         Dim w = MakeWorld(s)
         Using r = Runtime(w, s, graph)
@@ -239,7 +240,7 @@ Friend Module VisualScriptChecks
                 w.GetComponent(Of ScriptStateComponent)(
                     New Entity(2UI)).Values(key).GetString() = value,
                 "Quoted/Unicode/control text changed or injected Lua")
-            ' An Enemy overlap leaves node 2 by its unconnected No output, which ends the flow.
+            ' An Enemy overlap sends node 2 to its FalseId, which releases the door (node 7).
             w.Events.Publish(New TriggerOverlapEvent(
                 New Entity(2UI), New Entity(1UI), PhysicsActorKind.Enemy,
                 TriggerPhase.Enter))
