@@ -205,9 +205,9 @@ Friend Module GeneralScriptChecks
             SceneEcsBridge.Snapshot(editorWorld, level.Scene)
             Dim unsupportedGraph = VisualScriptGraph.Deserialize(File.ReadAllText(Path.Combine(session.ContentRoot, "scripts/supplies.crgraph")))
             ' This splices node 10 between nodes 4 and 5. Node 10 removes the "spent" key from
-            ' self when the graph runs.
+            ' the player when the graph runs.
             unsupportedGraph.Nodes.Single(Function(node) node.Id = 4).NextId = 10
-            unsupportedGraph.Nodes.Add(New VisualScriptNode With {.Id = 10, .Kind = VisualNodeKind.TakeKey, .Entity = VisualEntity.Self, .Key = "spent", .NextId = 5})
+            unsupportedGraph.Nodes.Add(New VisualScriptNode With {.Id = 10, .Kind = VisualNodeKind.TakeKey, .Entity = VisualEntity.Player, .Key = "spent", .NextId = 5})
             VisualScriptAssets.Save(session.ContentRoot, "proj:/scripts/supplies.crgraph", unsupportedGraph)
             Dim output = GameProjectBuilder.Build(session, Nothing)
             Dim vfs = New SimpleVfs()
@@ -318,11 +318,11 @@ Friend Module GeneralScriptChecks
         Dim graph As New VisualScriptGraph With {.Nodes = New List(Of VisualScriptNode) From {
             New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnTriggerEnter, .NextId = 2},
             New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.Damage, .Entity = VisualEntity.Player, .Number = 20, .NextId = 3},
-            New VisualScriptNode With {.Id = 3, .Kind = VisualNodeKind.Heal, .Entity = VisualEntity.Self, .Number = 5, .NextId = 4},
+            New VisualScriptNode With {.Id = 3, .Kind = VisualNodeKind.Heal, .Entity = VisualEntity.Player, .Number = 5, .NextId = 4},
             New VisualScriptNode With {.Id = 4, .Kind = VisualNodeKind.AddAmmo, .Number = 10, .NextId = 5},
             New VisualScriptNode With {.Id = 5, .Kind = VisualNodeKind.GiveKey, .Key = "ruby", .NextId = 6},
             New VisualScriptNode With {.Id = 6, .Kind = VisualNodeKind.ReadProperty, .PropertyKind = VisualProperty.Health, .Key = "observed", .NextId = 7},
-            New VisualScriptNode With {.Id = 7, .Kind = VisualNodeKind.SetState, .Key = "observed", .Operation = VisualMath.Subtract, .Number = 5, .NextId = 8},
+            New VisualScriptNode With {.Id = 7, .Kind = VisualNodeKind.CalculateState, .Key = "observed", .Operation = VisualMath.Subtract, .Number = 5, .NextId = 8},
             New VisualScriptNode With {.Id = 8, .Kind = VisualNodeKind.HideSprite, .Entity = VisualEntity.Binding, .BindingName = "marker", .NextId = 9},
             New VisualScriptNode With {.Id = 9, .Kind = VisualNodeKind.MoveSprite, .Entity = VisualEntity.Binding, .BindingName = "marker", .OffsetX = 0.5, .OffsetZ = 0.3, .NextId = 10},
             New VisualScriptNode With {.Id = 10, .Kind = VisualNodeKind.Message, .Value = "Generated reward"}}}
@@ -330,10 +330,10 @@ Friend Module GeneralScriptChecks
         Dim worldValue = World(sceneValue)
         Using runtime As New ScriptRuntime(worldValue, sceneValue, New Dictionary(Of String, String) From {{Asset, VisualScriptCompiler.Compile(graph)}}, Nothing, 0UI, Map(), Nothing)
             runtime.Advance(0.01F)
-            ' This publishes a player entering entity 2's trigger, which fires the OnPlayerContact
+            ' This publishes a player entering entity 2's trigger, which fires the OnTriggerEnter
             ' node. The earlier Advance has already run the compiled script.
             worldValue.Events.Publish(New TriggerOverlapEvent(New Entity(2UI), New Entity(1UI), PhysicsActorKind.Player, TriggerPhase.Enter))
-            ' "observed" is written by ReadProperty and then reduced by 5 in SetState, so 80.0
+            ' "observed" is written by ReadProperty and then reduced by 5 in CalculateState, so 80.0
             ' depends on both nodes running in order.
             Require(runtime.Diagnostics.Length = 0 AndAlso State(worldValue)("observed").GetDouble() = 80.0R AndAlso worldValue.GetComponent(Of InventoryComponent)(New Entity(1UI)).HasKey("ruby"), "Generated gameplay/read/arithmetic nodes failed: " & String.Join("; ", runtime.Diagnostics))
             ' The marker moves from 5.5 by 0.5 to 6.0 through its named binding.
