@@ -40,6 +40,19 @@ Namespace Core.Scripting
         ''' output. Used by the console client process.
         ''' </summary>
         Public Shared Function Send(name As String, code As String, Optional timeoutMilliseconds As Integer = 3000) As String
+            ' On Unix the pipe is a socket whose listener closes between two exchanges, so a client
+            ' that connected in that gap is reset before its request is read. It connects again while
+            ' the timeout lasts, as a Windows client waits for the next pipe instance.
+            Dim clock = Stopwatch.StartNew()
+            Do
+                Try
+                    Return Exchange(name, code, timeoutMilliseconds)
+                Catch ex As IOException When clock.ElapsedMilliseconds < timeoutMilliseconds
+                End Try
+            Loop
+        End Function
+
+        Private Shared Function Exchange(name As String, code As String, timeoutMilliseconds As Integer) As String
             Using pipe As New NamedPipeClientStream(".", name, PipeDirection.InOut, PipeOptions.CurrentUserOnly)
                 pipe.Connect(timeoutMilliseconds)
                 Using writer As New StreamWriter(pipe, New UTF8Encoding(False), 1024, leaveOpen:=True) With {.AutoFlush = True},
