@@ -48,6 +48,31 @@ Partial Public Class GameViewportHost
         Return True
     End Function
 
+    ''' <summary>
+    ''' Unpauses and gives the viewport the play focus: keyboard focus, raw input and, for
+    ''' keyboard and mouse play, mouse look. A dead or completed run stays paused.
+    ''' </summary>
+    Public Sub ResumePlay(useGamepad As Boolean)
+        If _destroying Then Return
+        _gamepadInUse = useGamepad
+        SetPaused(False, False)
+        If IsPaused Then Return
+        If Not _hasPlayFocus Then
+            _hasPlayFocus = True
+            If _windowHandle <> IntPtr.Zero Then SetFocus(_windowHandle) : _raw.Start(_windowHandle)
+            ' Keys and the button held while resuming act only after a fresh press.
+            BlockPhysicalHolds()
+        End If
+        If Not useGamepad AndAlso _captureMouseOnClick Then BeginMouseLook()
+    End Sub
+
+    Private Sub FilterInputMessage(ByRef msg As MSG, ByRef handled As Boolean)
+        ' Key messages for the viewport window are taken before WPF's keyboard handling
+        ' (navigation, the window's PreviewKeyDown) sees them.
+        If handled OrElse _windowHandle = IntPtr.Zero OrElse msg.hwnd <> _windowHandle Then Return
+        handled = HandleKeyMessage(msg.message, msg.wParam)
+    End Sub
+
     Private Function HandleKeyMessage(message As Integer, keyParameter As IntPtr) As Boolean
         Select Case message
             ' Only WM_KEYDOWN and WM_KEYUP are handled; wParam carries the virtual-key code.

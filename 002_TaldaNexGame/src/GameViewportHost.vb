@@ -272,6 +272,21 @@ Partial Public Class GameViewportHost
         End Try
     End Function
 
+    Protected Overrides Sub DestroyWindowCore(hwnd As HandleRef)
+        ' Set first, so pausing, loading and input stop acting on a host that is going away.
+        _destroying = True
+        RemoveHandler ComponentDispatcher.ThreadFilterMessage, AddressOf FilterInputMessage
+        _inputTimer?.Stop()
+        _renderer?.Stop()
+        ReleaseMouse()
+        _raw.Dispose()
+        _device?.Dispose()
+        _device = Nothing
+        _audio.Dispose()
+        DestroyWindow(hwnd.Handle)
+        _windowHandle = IntPtr.Zero
+    End Sub
+
     Public Sub UpdateBindings(bindings As GameInputBindings)
         ' Validated before anything is replaced, so an invalid set throws and the current bindings
         ' stay in use.

@@ -70,7 +70,7 @@ Public Partial Class InputSettingsWindow
             _gamepadButtons.Clear()
             Dim preferredActions() As GameAction = {
                 GameAction.Fire, GameAction.Run, GameAction.Reload, GameAction.PreviousWeapon,
-                GameAction.NextWeapon, GameAction.StairUpShortcut, GameAction.StairDownShortcut
+                GameAction.NextWeapon, GameAction.StairUp, GameAction.StairDown
             }
             ' Preferred actions come first, then the remaining actions in enum order; Except keeps
             ' any action from appearing twice.
@@ -150,18 +150,18 @@ Public Partial Class InputSettingsWindow
             Case GameAction.TurnRight : Return "Turn right"
             Case GameAction.LookUp : Return "Look up"
             Case GameAction.LookDown : Return "Look down"
-            Case GameAction.StairUpShortcut : Return "Stair up shortcut"
-            Case GameAction.StairDownShortcut : Return "Stair down shortcut"
+            Case GameAction.StairUp : Return "Stair up shortcut"
+            Case GameAction.StairDown : Return "Stair down shortcut"
             Case GameAction.Fire : Return "Fire"
             Case GameAction.Reload : Return "Reload"
             Case GameAction.Run : Return "Run (hold)"
             Case GameAction.PreviousWeapon : Return "Previous weapon"
             Case GameAction.NextWeapon : Return "Next weapon"
-            Case GameAction.WeaponSlot1, GameAction.WeaponSlot2, GameAction.WeaponSlot3, GameAction.WeaponSlot4,
-                    GameAction.WeaponSlot5, GameAction.WeaponSlot6, GameAction.WeaponSlot7, GameAction.WeaponSlot8
-                ' The number is the offset from WeaponSlot1 plus one, so the slot values must stay
-                ' consecutive; WeaponSlot3 yields 3 only if it sits two above WeaponSlot1.
-                Return "Weapon slot " & (CInt(action) - CInt(GameAction.WeaponSlot1) + 1).ToString()
+            Case GameAction.Weapon1, GameAction.Weapon2, GameAction.Weapon3, GameAction.Weapon4,
+                    GameAction.Weapon5, GameAction.Weapon6, GameAction.Weapon7, GameAction.Weapon8
+                ' The number is the offset from Weapon1 plus one, so the slot values must stay
+                ' consecutive; Weapon3 yields 3 only if it sits two above Weapon1.
+                Return "Weapon slot " & (CInt(action) - CInt(GameAction.Weapon1) + 1).ToString()
             Case Else : Return action.ToString()
         End Select
     End Function
