@@ -184,7 +184,7 @@ Friend Module AnimationChecks
             New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnStart, .NextId = 2},
             New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.PlayAnimation, .Entity = VisualEntity.Binding, .BindingName = "subject", .Key = "walk", .Number = 2R, .NextId = 3},
             New VisualScriptNode With {.Id = 3, .Kind = VisualNodeKind.PauseAnimation, .Entity = VisualEntity.Binding, .BindingName = "subject", .NextId = 4},
-            New VisualScriptNode With {.Id = 4, .Kind = VisualNodeKind.SetState, .Entity = VisualEntity.Binding, .BindingName = "subject", .PropertyKind = VisualProperty.AnimationPlaying, .Key = "playing"}
+            New VisualScriptNode With {.Id = 4, .Kind = VisualNodeKind.ReadProperty, .Entity = VisualEntity.Binding, .BindingName = "subject", .PropertyKind = VisualProperty.AnimationPlaying, .Key = "playing"}
         }
         Dim generated = VisualScriptCompiler.Compile(graph)
         ' The first script is the compiled graph; the second plays a clip and writes state, then
@@ -203,7 +203,7 @@ Friend Module AnimationChecks
                 If code.Contains("rollback") Then
                     Require(scripts.Diagnostics.Length = 1 AndAlso playback.Clip = "" AndAlso state.Count = 0, "Failed playback commands partially committed")
                 Else
-                    ' The SetState node reads AnimationPlaying after the pause in the same run, so
+                    ' The ReadProperty node reads AnimationPlaying after the pause in the same run, so
                     ' it must see false.
                     Require(scripts.Diagnostics.Length = 0 AndAlso playback.Clip = "walk" AndAlso playback.Speed = 2 AndAlso Not playback.Playing AndAlso Not state("playing").GetBoolean(), "Generated playback/read-your-writes failed")
                 End If
