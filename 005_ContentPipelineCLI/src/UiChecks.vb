@@ -170,7 +170,7 @@ Friend Module UiChecks
     Private Sub CheckBorders()
         ' The JSON has no border fields, so every border value comes from the type's defaults.
         ' Buttons get a 1.0 effective border and other kinds get 0.
-        Dim legacy = System.Text.Json.JsonSerializer.Deserialize(Of GameUiWidget)("{""Kind"":""Button""}", Nothing)
+        Dim legacy = System.Text.Json.JsonSerializer.Deserialize(Of GameUiWidget)("{""Kind"":""Button""}")
         Require(legacy.BorderStyle = "Default" AndAlso legacy.EffectiveBorderWidth() = 1.0 AndAlso legacy.BorderColor = "" AndAlso legacy.CornerRadius = 0, "Legacy button defaults changed")
         For Each kind In {"Panel", "Text", "Image", "Progress"}
             Dim legacyDecoration As New GameUiWidget With {.Kind = kind}
@@ -241,7 +241,7 @@ Friend Module UiChecks
         Next
         ' NextId links OnStart to the ShowUiScreen node. Without it the action would not be
         ' reached.
-        Dim compiled = VisualScriptCompiler.Compile(New VisualScriptGraph With {.Nodes = New List(Of VisualScriptNode) From {New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnStart, .NextId = 2}, New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.ShowUiScreen, .Value = "Intro"}}})
+        Dim compiled = VisualScriptCompiler.Compile(New VisualScriptGraph With {.Nodes = New List(Of VisualScriptNode) From {New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnStart, .NextId = 2}, New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.ShowScreen, .Value = "Intro"}}})
         Require(compiled.Contains("game.show_screen(""Intro"")"), "Visual screen action did not compile")
     End Sub
 
