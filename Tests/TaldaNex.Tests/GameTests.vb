@@ -130,6 +130,10 @@ Public Class GameTests
     <Fact>
     Public Sub AudioAndControlsSettingsSaveAndLoad()
         Dim folder = Path.Combine(_game.Root, "Settings-" & Guid.NewGuid().ToString("N"))
+        ' The audio window's test sound.
+        Using sound = GameplayAuthoring.StarterSound(GameSoundCue.SwitchComplete)
+            Assert.True(WaveClip.Read(sound).Duration > 0)
+        End Using
         Dim audio As New AudioSettings With {.MasterVolume = 0.4F, .Muted = True}
         audio.Save(Path.Combine(folder, "audio.settings.json"))
         Dim loadedAudio = AudioSettings.Load(Path.Combine(folder, "audio.settings.json"))
