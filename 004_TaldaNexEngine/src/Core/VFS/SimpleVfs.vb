@@ -99,6 +99,15 @@ Public Class SimpleVfs
         If Not path.StartsWith(rootWithSeparator, StringComparison.OrdinalIgnoreCase) Then
             Throw New ArgumentException("VFS path escapes its mount.")
         End If
+        ' Project paths compare without case, as in packages, on a case-sensitive disk as well.
+        If Not System.IO.File.Exists(path) Then
+            path = root
+            For Each part In rel.Replace("\", "/").Split("/"c)
+                Dim folder = path
+                path = If(System.IO.Directory.Exists(folder), System.IO.Directory.EnumerateFileSystemEntries(folder).FirstOrDefault(Function(entry) String.Equals(System.IO.Path.GetFileName(entry), part, StringComparison.OrdinalIgnoreCase)), Nothing)
+                path = If(path, System.IO.Path.Combine(folder, part))
+            Next
+        End If
         Return path
     End Function
 End Class
