@@ -46,8 +46,8 @@ Friend Module GridGeometryChecks
         CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.Stair, 10)
         CheckPair(CellPrimitiveType.Stair, CellPrimitiveType.Stair, 9.25)
         ' Nothing skips the area comparison; overlap and scaling are still checked for this pair.
-        CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.AngledWall, Nothing)
-        CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.Wedge, 8 + Math.Sqrt(2) - 1)
+        CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.Wedge, Nothing)
+        CheckPair(CellPrimitiveType.Cube, CellPrimitiveType.AngledWall, 8 + Math.Sqrt(2) - 1)
 
         Dim baseAndColumn = New GridMap(1, 1)
         baseAndColumn.AddLayer("Base").SetCell(0, 0, New Cell With {.Primitive = CellPrimitiveType.Cube})
