@@ -206,6 +206,10 @@ Namespace Core.Runtime
                     End If
                     ' When preserveBackup is set, no backup name is passed, so an existing .bak is
                     ' left as it was.
+                    ' Unix replaces a file another handle holds open; opening it unshared first
+                    ' refuses the save there, as Windows does.
+                    Using probe As New FileStream(absolute, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                    End Using
                     File.Replace(temporary, absolute, If(backupEligible, absolute & ".bak", Nothing), True)
                 Else
                     File.Move(temporary, absolute)
