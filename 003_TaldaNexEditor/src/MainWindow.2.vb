@@ -41,8 +41,6 @@ Partial Public Class MainWindow
     Private _soundPreview As GameAudioPlayer
     Private _soundPreviewTimer As DispatcherTimer
 
-    Friend WithEvents WorldMaterialList As ComboBox
-    Friend WithEvents TextureList As ListBox
 
 
     Private Sub OnAppearanceClick(sender As Object, e As Windows.RoutedEventArgs)

@@ -29,16 +29,6 @@ Imports System.Windows.Threading
 Partial Public Class MainWindow
     Inherits Window
 
-#Region "Fields"
-
-    Friend WithEvents ToolboxTabs As TabControl
-    Friend WithEvents ItemsTab As TabItem
-    Friend WithEvents GameplayPalette As ListBox
-    Friend WithEvents ScriptConsoleInput As TextBox
-    Friend WithEvents ScriptConsoleOutput As TextBox
-
-#End Region
-
 #Region "Project Levels"
 
     Private Sub OnRemoveLevelClick(sender As Object, e As RoutedEventArgs)

@@ -22,7 +22,7 @@ Partial Public Class MainWindow
 
 #Region "Fields"
 
-    Private ReadOnly _gameplayFields As Dictionary(Of String, (Control As Control, Component As String, [Property] As Reflection.PropertyInfo))
+    Private ReadOnly _gameplayFields As New Dictionary(Of String, (Control As Control, Component As String, [Property] As Reflection.PropertyInfo))
 
 
     Private Const MountName As String = "proj"

@@ -31,10 +31,8 @@ Partial Public Class MainWindow
     Private ReadOnly _scriptConsoleHistory As New List(Of String)
     Private ReadOnly _undoLevels As New Dictionary(Of String, List(Of EditorSnapshot))
     Private ReadOnly _redoLevels As New Dictionary(Of String, List(Of EditorSnapshot))
-    Private ReadOnly _gameplayFields As New Dictionary(Of String, (Control, String, PropertyInfo))
     Private ReadOnly _pendingAssetChanges As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly _environmentCache As New EnvironmentMapCache()
-    Public Property LastBakeSummary As String = ""
     Private _runtime As New EngineRuntime()
     Private _selectedEntityId As UInteger = 0
     Private ReadOnly _recent As New List(Of String)
@@ -42,10 +40,6 @@ Partial Public Class MainWindow
     Private _overlayVisible As Boolean = False
     Private ReadOnly _textureItems As New ObservableCollection(Of TextureListItem)
 
-    Friend WithEvents BuildProjectButton As Button
-    Friend WithEvents LicenseButton As Button
-    Friend WithEvents ProjectBuildStatus As TextBlock
-    Friend WithEvents ConsoleList As ListBox
 
     ''' <summary>Persist the active project level's visual script, entity bindings and door targets.</summary>
     Public Sub SaveVisualScript(entityId As UInteger, graph As VisualScriptGraph, graphAsset As String,

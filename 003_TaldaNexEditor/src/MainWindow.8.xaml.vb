@@ -24,15 +24,7 @@ Imports TaldaNex.Engine.Core.Projects
 Partial Public Class MainWindow
     Inherits Window
 
-    '''<summary>
-    '''AssetTree name field.
-    '''</summary>
-    Friend WithEvents AssetTree As Global.System.Windows.Controls.TreeView
 
-    '''<summary>
-    '''OutlinerList name field.
-    '''</summary>
-    Friend WithEvents OutlinerList As Global.System.Windows.Controls.ListBox
 
     Private Sub ImportTextureFromDialog()
         Dim dlg As New OpenFileDialog()

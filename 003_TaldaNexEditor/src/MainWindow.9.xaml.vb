@@ -21,47 +21,7 @@ Imports TaldaNex.Engine.Core.Scripting
 
 Partial Public Class MainWindow
     Inherits System.Windows.Window
-    Implements System.Windows.Markup.IComponentConnector
 
-    Friend WithEvents SaveProjectMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents SceneToolsMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents RecentScenesMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents PlayGameButton As System.Windows.Controls.Button
-    Friend WithEvents PlayLevelButton As System.Windows.Controls.Button
-    Friend WithEvents UiBuilderButton As System.Windows.Controls.Button
-    Friend WithEvents ClientConfigButton As System.Windows.Controls.Button
-    Friend WithEvents LevelsTab As System.Windows.Controls.TabItem
-    Friend WithEvents ProjectWelcome As System.Windows.Controls.StackPanel
-    Friend WithEvents ProjectPanel As System.Windows.Controls.StackPanel
-    Friend WithEvents ProjectTitle As System.Windows.Controls.TextBlock
-    Friend WithEvents ProjectLevels As System.Windows.Controls.ListBox
-    Friend WithEvents StartingLevelText As System.Windows.Controls.TextBlock
-    Friend WithEvents ItemsPanel As System.Windows.Controls.StackPanel
-    Friend WithEvents DuplicateItemButton As System.Windows.Controls.Button
-    Friend WithEvents AssetsTab As System.Windows.Controls.TabItem
-    Friend WithEvents StopAudioPreviewButton As System.Windows.Controls.Button
-    Friend WithEvents AssetsSearchBox As System.Windows.Controls.TextBox
-    Friend WithEvents NewWorldMaterialButton As System.Windows.Controls.Button
-    Friend WithEvents DeleteItemButton As System.Windows.Controls.Button
-    Friend WithEvents ApplyGameplayButton As System.Windows.Controls.Button
-    Friend WithEvents GameplayInspector As System.Windows.Controls.StackPanel
-    Friend WithEvents PosXBox As System.Windows.Controls.TextBox
-    Friend WithEvents PosYBox As System.Windows.Controls.TextBox
-    Friend WithEvents PosZBox As System.Windows.Controls.TextBox
-    Friend WithEvents RotYBox As System.Windows.Controls.TextBox
-    Friend WithEvents RotXBox As System.Windows.Controls.TextBox
-    Friend WithEvents RotZBox As System.Windows.Controls.TextBox
-    Friend WithEvents ScaleXBox As System.Windows.Controls.TextBox
-    Friend WithEvents ScaleYBox As System.Windows.Controls.TextBox
-    Friend WithEvents ScaleZBox As System.Windows.Controls.TextBox
-    Friend WithEvents TransformHelpText As System.Windows.Controls.TextBlock
-    Friend WithEvents ApplyTransformButton As System.Windows.Controls.Button
-
-    ''' <summary>
-    ''' Set by InitializeComponent so the XAML is loaded only once.
-    ''' </summary>
-    Private _contentLoaded As Boolean
-    
     ' Generic visual tree search for overlay
     Private Function FindVisualChild(Of T As DependencyObject)(parent As DependencyObject) As T
         If parent Is Nothing Then Return Nothing
@@ -138,15 +98,4 @@ Partial Public Class MainWindow
         _overlayWindow.SetTexts(fpsText, statsText)
     End Sub
 
-    <System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "10.0.14.0")>  _
-    Public Sub InitializeComponent() Implements System.Windows.Markup.IComponentConnector.InitializeComponent
-        If _contentLoaded Then
-            Return
-        End If
-        _contentLoaded = True
-        Dim resourceLocater As System.Uri = New System.Uri("/TaldaNex.Editor;component/mainwindow.xaml", System.UriKind.Relative)
-        System.Windows.Application.LoadComponent(Me, resourceLocater)
-    End Sub
-    
 End Class

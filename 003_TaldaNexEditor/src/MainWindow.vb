@@ -22,12 +22,9 @@ Partial Public Class MainWindow
    Dim _projectSession As GameProjectSession
    Private _previewMapWidth As Integer
    Private _previewMapHeight As Integer
-   Private ReadOnly _gameplayFields As Dictionary(Of String, (Control As Control, ComponentName As String, [Property] As PropertyInfo))
    Private _vfs As IVirtualFileSystem
    Private _contentRoot As String
 
-   Friend WithEvents ProjectMapEditor As GridMapEditorHost
-   Friend WithEvents GameplayValidationText As TextBlock
 
    Private Sub OnApplyGameplayClick(sender As Object, e As RoutedEventArgs)
       If Me._selectedEntityId = 0 Then

@@ -201,6 +201,21 @@ Partial Public Class Dx12HwndHost
         End Try
     End Function
 
+    Protected Overrides Sub DestroyWindowCore(hwnd As HandleRef)
+        _bg?.Stop()
+        _device?.Dispose()
+        DestroyWindow(hwnd.Handle)
+    End Sub
+
+    Private Shared Function GetTopLevel(hwnd As IntPtr) As IntPtr
+        Dim parent = GetParent(hwnd)
+        While parent <> IntPtr.Zero
+            hwnd = parent
+            parent = GetParent(hwnd)
+        End While
+        Return hwnd
+    End Function
+
     Private Function FailedPreview(message As String) As HandleRef
         ' The loop is stopped before the device is disposed, so it can no longer draw with a
         ' released device. IsReady is false afterwards.
