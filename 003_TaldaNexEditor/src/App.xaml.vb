@@ -28,7 +28,7 @@ Public Class Application
     Private Sub HandleCrash(ex As Exception)
         Try
             ' Attempt emergency save
-            If TypeOf MainWindow Is Global.MainWindow Then CType(MainWindow, Global.MainWindow).EmergencyCrashSave()
+            If TypeOf MainWindow Is Global.TaldaNex.Editor.MainWindow Then CType(MainWindow, Global.TaldaNex.Editor.MainWindow).EmergencyCrashSave()
         Catch
         End Try
         ' Log

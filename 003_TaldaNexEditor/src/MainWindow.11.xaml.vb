@@ -123,7 +123,7 @@ Partial Public Class MainWindow
             Return
         End If
         Try
-            Dim reply = Await Task.Run(Function() pipe.Request(EditorScriptLink.Encode("exec", source)))
+            Dim reply = Await Task.Run(Function() TaldaNex.Engine.Core.Scripting.DevConsoleServer.Send(pipe, source))
             If Not String.IsNullOrEmpty(reply) Then AppendScriptConsole(reply)
         Catch ex As TimeoutException
             AppendScriptConsole("The game is not responding (it may have closed). Use Play to start it again.")

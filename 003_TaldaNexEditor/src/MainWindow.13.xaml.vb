@@ -179,7 +179,7 @@ Public Class WeaponAnimationWindow
                                                Globalization.CultureInfo.InvariantCulture)
         settings.Sheet.Rows = Integer.Parse(_fields(NameOf(settings.Sheet.Rows)).Text,
                                             Globalization.CultureInfo.InvariantCulture)
-        For Each clip In settings.Sheet.Clips.Where(Function(item) {"idle", "fire", "reload", "equip"}.Contains(item.Name))
+        For Each clip As SpriteClip In settings.Sheet.Clips.Where(Function(item) {"idle", "fire", "reload", "equip"}.Contains(item.Name))
             clip.FirstFrame = Integer.Parse(_fields(clip.Name & ".FirstFrame").Text,
                                             Globalization.CultureInfo.InvariantCulture)
             clip.FrameCount = Integer.Parse(_fields(clip.Name & ".FrameCount").Text,

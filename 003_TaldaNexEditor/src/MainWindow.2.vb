@@ -234,7 +234,7 @@ Partial Public Class MainWindow
         MaterialAssets.ValidatePaths(_vfs, asset.Settings.Paths())
         EditorEvents.SelectedTexturePath = Nothing
         ProjectMapEditor.SetSurfaceMaterial(SelectWorldMaterialItem(materialPath))
-        ProjectMapEditor.SetWorldTool(WorldBrush.Material)
+        ProjectMapEditor.SetWorldTool(WorldBrush.Surface)
         ProjectMapEditor.SetFeedback(
             "Material selected. Paint existing surfaces, or choose a build tool to create geometry with this material.")
     End Sub

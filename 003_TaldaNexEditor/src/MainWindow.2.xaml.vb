@@ -209,7 +209,7 @@ Partial Public Class MainWindow
             .Name = Text.RegularExpressions.Regex.Replace(kind.ToString(), "([a-z])([A-Z])", "$1 $2"),
             .Thumbnail = GameplayThumbnail(kind)
         }).ToArray()
-        GameplayPalette.SelectedValue = GameplayItemKind.Guard
+        GameplayPalette.SelectedValue = GameplayItemKind.Enemy
         AddHandler GameplayPalette.PreviewMouseLeftButtonDown, Sub(sender, e)
                                                                    ' Only clicks on an item container switch to
                                                                    ' placement, not clicks on empty space or the
@@ -286,15 +286,15 @@ Partial Public Class MainWindow
                                                    End Try
                                                End Function)
         ' Undo and Redo are enabled only from the active level's history.
-        CommandBindings.Add(New CommandBinding(ApplicationCommands.Undo, Sub() UndoEditorState(), Sub(s, e) e.CanExecute = HasHistory(_undoLevels)))
-        CommandBindings.Add(New CommandBinding(ApplicationCommands.Redo, Sub() RedoEditorState(), Sub(s, e) e.CanExecute = HasHistory(_redoLevels)))
+        CommandBindings.Add(New CommandBinding(ApplicationCommands.Undo, Sub() RestoreEditorHistory(False), Sub(s, e) e.CanExecute = HasHistory(_undoLevels)))
+        CommandBindings.Add(New CommandBinding(ApplicationCommands.Redo, Sub() RestoreEditorHistory(True), Sub(s, e) e.CanExecute = HasHistory(_redoLevels)))
         ProjectMapEditor.SetItemMode(GridEditMode.SelectItem)
     End Sub
 
     Private Shared Function GameplayThumbnail(kind As GameplayItemKind) As ImageSource
         ' Light kinds are drawn on a 48-unit square: a disc of radius 12 plus eight rays from
         ' radius 16 to 22, 45 degrees apart.
-        If kind = GameplayItemKind.PointLight OrElse kind = GameplayItemKind.SpotLight OrElse kind = GameplayItemKind.AmbientLight Then
+        If kind = GameplayItemKind.PointLight OrElse kind = GameplayItemKind.SpotLight OrElse kind = GameplayItemKind.DirectionalLight Then
             Dim lightDrawing As New DrawingGroup()
             lightDrawing.Children.Add(New GeometryDrawing(Brushes.Gold, New Pen(Brushes.Orange, 2), New EllipseGeometry(New Point(24, 24), 12, 12)))
             For i = 0 To 7
@@ -305,7 +305,7 @@ Partial Public Class MainWindow
             Dim lights As New DrawingImage(lightDrawing) : lights.Freeze() : Return lights
         End If
 
-        If kind = GameplayItemKind.Player Then
+        If kind = GameplayItemKind.PlayerSpawn Then
             Dim playerDrawing As New DrawingGroup()
             playerDrawing.Children.Add(New GeometryDrawing(Brushes.ForestGreen, New Pen(Brushes.LimeGreen, 2), New EllipseGeometry(New Point(24, 24), 22, 22)))
             Dim letter As New FormattedText("P", Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, New Typeface("Segoe UI"), 30, Brushes.White, 1)
@@ -317,28 +317,28 @@ Partial Public Class MainWindow
         ' override this choice.
         Dim sprite = If(kind = GameplayItemKind.Checkpoint, "checkpoint",
             If(kind = GameplayItemKind.Door, "door",
-            If(kind = GameplayItemKind.Key, "key",
-            If(kind = GameplayItemKind.Health, "health",
-            If(kind = GameplayItemKind.Guard, "guard", "exit")))))
-        If kind = GameplayItemKind.Ammo OrElse kind = GameplayItemKind.Bullets Then
+            If(kind = GameplayItemKind.KeyPickup, "key",
+            If(kind = GameplayItemKind.HealthPickup, "health",
+            If(kind = GameplayItemKind.Enemy, "guard", "exit")))))
+        If kind = GameplayItemKind.AmmoPickup OrElse kind = GameplayItemKind.WeaponPickup Then
             sprite = "ammo"
         End If
-        If kind = GameplayItemKind.Crate Then
+        If kind = GameplayItemKind.PhysicsCrate Then
             sprite = "crate"
         End If
-        If kind = GameplayItemKind.Block Then
+        If kind = GameplayItemKind.SolidBlock Then
             sprite = "block"
         End If
-        If kind = GameplayItemKind.Platform Then
+        If kind = GameplayItemKind.MovingPlatform Then
             sprite = "platform"
         End If
-        If kind = GameplayItemKind.PressurePlate OrElse kind = GameplayItemKind.VolumeTrigger OrElse kind = GameplayItemKind.Switch Then
+        If kind = GameplayItemKind.PressurePlate Then
             sprite = "plate"
         End If
-        If kind = GameplayItemKind.RotatingGuard OrElse kind = GameplayItemKind.MovingSlime Then
+        If kind = GameplayItemKind.NPC OrElse kind = GameplayItemKind.Entity Then
             sprite = "guard"
         End If
-        If kind = GameplayItemKind.Armor Then
+        If kind = GameplayItemKind.ArmorPickup Then
             Using stream As New MemoryStream(GameplayAuthoring.StarterArmorSprite())
                 Dim armor As New BitmapImage()
                 armor.BeginInit()
@@ -384,7 +384,7 @@ Partial Public Class MainWindow
         ' An active world-building tool is kept; paint is chosen only when entering from another
         ' mode.
         If ProjectMapEditor.CurrentMode <> GridEditMode.BuildWorld Then
-            ProjectMapEditor.SetWorldTool(WorldBrush.Paint)
+            ProjectMapEditor.SetWorldTool(WorldBrush.Floor)
         End If
         ProjectMapEditor.SetFeedback("Surface selected. Click or drag in the grid to build with it.")
     End Sub

@@ -22,7 +22,6 @@ Partial Public Class MainWindow
 
 #Region "Fields"
 
-    Private ReadOnly _gameplayFields As New Dictionary(Of String, (Control As Control, Component As String, [Property] As Reflection.PropertyInfo))
 
 
     Private Const MountName As String = "proj"
@@ -73,7 +72,7 @@ Partial Public Class MainWindow
         ' The leading empty entry lets a sound field be cleared. Music uses
         ' ProjectSoundPaths(True), and every other field uses the effect list.
         Dim effectPaths = {""}.Concat(ProjectSoundPaths(False)).ToArray()
-        For Each binding In _gameplayFields.Values.Where(Function([field]) [field].Component = NameOf(GameSoundsComponent))
+        For Each binding In _gameplayFields.Values.Where(Function([field]) [field].ComponentName = NameOf(GameSoundsComponent))
             ' The control type follows the property type: String uses a ComboBox, Boolean a
             ' CheckBox, and anything else a TextBox.
             If binding.Property.PropertyType Is GetType(String) Then
@@ -184,7 +183,7 @@ Partial Public Class MainWindow
             If script.TargetDoorId <> 0 Then
                 Dim door = targetScene.Entities.FirstOrDefault(Function(item) item.Id = script.TargetDoorId) : If door Is Nothing Then Throw New InvalidDataException("Choose a script target door in this level.")
                 Dim doorComponent = JsonSerializer.Deserialize(Of DoorComponent)(JsonSerializer.Serialize(door.Components("DoorComponent")), New JsonSerializerOptions With {.PropertyNameCaseInsensitive = True})
-                doorComponent.Activation = DoorActivation.Script : door.Components("DoorComponent") = doorComponent
+                doorComponent.Activation = DoorActivation.Trigger : door.Components("DoorComponent") = doorComponent
             End If
         End If
     End Sub
@@ -221,7 +220,13 @@ Partial Public Class MainWindow
         Dim ownerId = target.Id
         Dim editorWindow As VisualScriptWindow = Nothing
         editorWindow = New VisualScriptWindow(graph, script.GraphAsset, doorItems, script.TargetDoorId,
-            Function(document, id, name) currentSession.SaveVisualScript(_vfs, currentLevel, ownerId, id, document, name), targetItems, script.Bindings, target.Components.ContainsKey("TriggerVolumeComponent"))
+            Function(document, id, name)
+                StashProjectLevel()
+                Dim saved = currentSession.SaveVisualScript(_vfs, currentLevel, ownerId, id, document, name)
+                ' The session's level now holds the assigned script, so the live world is rebuilt from it.
+                CommitGameplayScene(currentSession.Documents(currentLevel).Scene, ownerId)
+                Return saved
+            End Function, targetItems, script.Bindings, target.Components.ContainsKey("TriggerVolumeComponent"))
         Return editorWindow
     End Function
 

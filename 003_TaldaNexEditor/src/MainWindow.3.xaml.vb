@@ -50,7 +50,7 @@ Partial Public Class MainWindow
         End If
         ' Breakable blocks and items resting on a platform may also sit on an Empty cell, not only
         ' a Flat one.
-        ValidatePlacement(x, y, elevation, kind = GameplayItemKind.BreakableBlock OrElse platformTop.HasValue)
+        ValidatePlacement(x, y, elevation, kind = GameplayItemKind.SolidBlock OrElse platformTop.HasValue)
         If GameplayAuthoring.EnsureStarterSprites(_contentRoot) Then PopulateAssetsTree()
 
         ' All edits go to a cloned scene, and nothing changes until CommitGameplayScene runs.
@@ -110,19 +110,19 @@ Partial Public Class MainWindow
             Throw New InvalidDataException("Place items inside the current map.")
         End If
         ' The first layer whose elevation rounds to this value is used.
-        Dim layer = map.Layers.FirstOrDefault(Function(item) CInt(item.Elevation) = elevation)
+        Dim layer = map.Layers.FirstOrDefault(Function(item) CInt(item.Z) = elevation)
         If layer Is Nothing Then
             Throw New InvalidDataException("Choose an existing floor elevation.")
         End If
         Dim cell = layer.GetCell(CInt(Math.Floor(x)), CInt(Math.Floor(y)))
         ' The Solid flag rejects a cell even when its primitive is allowed.
-        If (cell.Primitive <> CellPrimitiveType.Flat AndAlso (Not platform OrElse cell.Primitive <> CellPrimitiveType.Empty)) OrElse (cell.Flags And CellFlags.Solid) <> 0 Then
+        If (cell.Primitive <> CellPrimitiveType.Cube AndAlso (Not platform OrElse cell.Primitive <> CellPrimitiveType.None)) OrElse (cell.Flags And CellFlags.Blocked) <> 0 Then
             Throw New InvalidDataException("Place items on an unblocked flat floor cell. Select the floor's layer, not a wall course.")
         End If
         ' Every higher layer must be Empty and not Solid at this cell.
-        For Each above In map.Layers.Where(Function(item) CInt(item.Elevation) > elevation)
+        For Each above In map.Layers.Where(Function(item) CInt(item.Z) > elevation)
             Dim fine = above.GetCell(CInt(Math.Floor(x)), CInt(Math.Floor(y)))
-            If fine.Primitive <> CellPrimitiveType.Empty OrElse (fine.Flags And CellFlags.Solid) <> 0 Then
+            If fine.Primitive <> CellPrimitiveType.None OrElse (fine.Flags And CellFlags.Blocked) <> 0 Then
                 Throw New InvalidDataException("This floor cell has solid geometry above it. Choose a clear cell.")
             End If
         Next
@@ -289,5 +289,13 @@ Partial Public Class MainWindow
             ProjectMapEditor.SetFeedback(ex.Message)
         End Try
     End Sub
+
+    ''' <summary>True when the entity's transform lies in the grid cell that holds (x, y).</summary>
+    Private Shared Function SameCell(entity As SceneEntity, x As Single, y As Single) As Boolean
+        Dim value As Object = Nothing
+        If Not entity.Components.TryGetValue("TransformComponent", value) Then Return False
+        Dim transform = JsonSerializer.Deserialize(Of TransformComponent)(JsonSerializer.Serialize(value), New JsonSerializerOptions With {.PropertyNameCaseInsensitive = True})
+        Return Math.Floor(transform.Px) = Math.Floor(x) AndAlso Math.Floor(transform.Py) = Math.Floor(y)
+    End Function
 
 End Class

@@ -77,7 +77,7 @@ Partial Public Class MainWindow
         ' ignoring case. For example, existing ["Gate"] plus nodes "gate" and "Coin" gives
         ' ["Gate", "Coin"], because Distinct keeps the first spelling it sees.
         script.ManagedKeys = script.ManagedKeys.Concat(
-            graph.Nodes.Where(Function(node) node.Kind = VisualNodeKind.ToggleValue OrElse node.Kind = VisualNodeKind.RegisterPickup).Select(Function(node) node.Key)).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
+            graph.Nodes.Where(Function(node) node.Kind = VisualNodeKind.GiveKey OrElse node.Kind = VisualNodeKind.TakeKey).Select(Function(node) node.Key)).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
         entity.Components("ScriptComponent") = script
         ' The script state is reset on every save, so state built against the previous graph is
         ' not carried over.
@@ -89,13 +89,13 @@ Partial Public Class MainWindow
             Dim component = JsonSerializer.Deserialize(Of DoorComponent)(JsonSerializer.Serialize(door.Components("DoorComponent")),
                                                                         New JsonSerializerOptions() With {.PropertyNameCaseInsensitive = True})
             ' The door is switched to script activation so that the generated script drives it.
-            component.Activation = DoorActivation.Script
+            component.Activation = DoorActivation.Trigger
             door.Components("DoorComponent") = component
         End If
         ' Nodes with an empty DoorBinding are skipped. Every named binding must resolve to a door
         ' in this level, and a door used by several nodes is rewritten each time with the same
         ' result.
-        For Each node In graph.Nodes.Where(Function(item) (item.Kind = VisualNodeKind.SelectDoor OrElse item.Kind = VisualNodeKind.OpenCloseDoor) AndAlso item.DoorBinding <> "")
+        For Each node In graph.Nodes.Where(Function(item) (item.Kind = VisualNodeKind.OpenDoor OrElse item.Kind = VisualNodeKind.CloseDoor) AndAlso item.DoorBinding <> "")
             Dim id As UInteger = 0UI
             ' A missing binding and one set to 0 are both treated as unassigned.
             If Not script.Bindings.TryGetValue(node.DoorBinding, id) OrElse id = 0UI Then
@@ -105,7 +105,7 @@ Partial Public Class MainWindow
             If target Is Nothing Then Throw New InvalidDataException($"Binding '{node.DoorBinding}' needs a door.")
             Dim component = JsonSerializer.Deserialize(Of DoorComponent)(JsonSerializer.Serialize(target.Components("DoorComponent")),
                                                                         New JsonSerializerOptions() With {.PropertyNameCaseInsensitive = True})
-            component.Activation = DoorActivation.Script
+            component.Activation = DoorActivation.Trigger
             target.Components("DoorComponent") = component
         Next
         ' This World exists only to validate the edited scene. The runtime's active world is not
@@ -373,6 +373,11 @@ Partial Public Class MainWindow
         UpdateProjectActions()
         LoadInspectorFromSelected()
         UpdateTitle()
+    End Sub
+
+    Private Sub OnWindowDeactivated(sender As Object, e As EventArgs)
+        ' Losing focus stops the sound preview, so it does not keep playing behind other windows.
+        StopSoundPreview()
     End Sub
 
     Private Sub OnGizmoTick(sender As Object, e As EventArgs)

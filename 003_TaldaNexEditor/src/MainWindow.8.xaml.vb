@@ -384,6 +384,15 @@ Partial Public Class MainWindow
         Me.Close()
     End Sub
 
+    Private Sub OnOpenLogClick(sender As Object, e As RoutedEventArgs)
+        Dim newest = New DirectoryInfo(Path.Combine(AppContext.BaseDirectory, "Logs")).GetFiles("editor-*.log").OrderBy(Function(file) file.LastWriteTimeUtc).LastOrDefault()
+        If newest IsNot Nothing Then Process.Start(New ProcessStartInfo(newest.FullName) With {.UseShellExecute = True})
+    End Sub
+
+    Private Sub OnShowBuildInfoClick(sender As Object, e As RoutedEventArgs)
+        MessageBox.Show(Me, $"TaldaNex Editor {GetType(MainWindow).Assembly.GetName().Version}", "Build Info")
+    End Sub
+
 
     Private Sub OnAssetTreeRightClick(sender As Object, e As RoutedEventArgs)
         Dim obj As DependencyObject = TryCast(e.OriginalSource, DependencyObject)

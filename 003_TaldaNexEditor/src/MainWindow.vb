@@ -22,6 +22,7 @@ Partial Public Class MainWindow
    Dim _projectSession As GameProjectSession
    Private _previewMapWidth As Integer
    Private _previewMapHeight As Integer
+   Private ReadOnly _gameplayFields As New Dictionary(Of String, (Control As Control, ComponentName As String, [Property] As PropertyInfo))
    Private _vfs As IVirtualFileSystem
    Private _contentRoot As String
 
@@ -143,7 +144,7 @@ Partial Public Class MainWindow
          Me.ApplyScriptSettings(scene, entity)
 
          ' Every apply resets the trigger's runtime state. A linked door must exist in this scene,
-         ' and its activation is forced to DirectOnly.
+         ' and its activation is forced to Trigger.
          Dim trigger As Object = Nothing
          If entity.Components.TryGetValue("TriggerVolumeComponent", trigger) Then
             Dim tc = JsonSerializer.Deserialize(Of TriggerVolumeComponent)(JsonSerializer.Serialize(trigger), New JsonSerializerOptions With {.PropertyNameCaseInsensitive = True})
@@ -152,7 +153,7 @@ Partial Public Class MainWindow
                Dim door = scene.Entities.FirstOrDefault(Function(candidate) candidate.Id = tc.DoorId)
                If door Is Nothing Then Throw New InvalidDataException("Choose a door in this level.")
                Dim dc = JsonSerializer.Deserialize(Of DoorComponent)(JsonSerializer.Serialize(door.Components("DoorComponent")), New JsonSerializerOptions With {.PropertyNameCaseInsensitive = True})
-               dc.Activation = DoorActivation.DirectOnly
+               dc.Activation = DoorActivation.Trigger
                door.Components("DoorComponent") = dc
             End If
          End If
@@ -195,7 +196,7 @@ Partial Public Class MainWindow
             .Radius = 0.25F
          }
          If world.Scene.Entities.Any(Function(item) item.Id = actor.Item1.Id AndAlso
-                                                    item.Name = RuntimeMap.PlayerSpawnName) Then
+                                                    String.Equals(item.Name, "Player Spawn", StringComparison.OrdinalIgnoreCase)) Then
             marker.Letter = "P"
             marker.Color = Media.Brushes.LimeGreen
          End If
@@ -257,8 +258,8 @@ Partial Public Class MainWindow
             marker.RouteLabel = $"Reverb: {reverb.Preset}, wet {reverb.Wet:0.00}"
          ElseIf world.World.TryGetComponent(actor.Item1, rigidBody) Then
             Dim bounds = RigidBodyGeometry.Bounds(actor.Item2, rigidBody)
-            marker.Letter = If(rigidBody.Motion = BodyMotion.Static, "B", "S")
-            marker.Color = If(rigidBody.Motion = BodyMotion.Static, Media.Brushes.Peru, Media.Brushes.SlateGray)
+            marker.Letter = If(rigidBody.Motion = BodyMotion.Fixed, "B", "S")
+            marker.Color = If(rigidBody.Motion = BodyMotion.Fixed, Media.Brushes.Peru, Media.Brushes.SlateGray)
             marker.Width = bounds.Width
             marker.Depth = bounds.Depth
             Dim platform As MovingPlatformComponent = Nothing

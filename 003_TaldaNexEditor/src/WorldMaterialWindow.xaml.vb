@@ -172,9 +172,9 @@ Public Class WorldMaterialWindow : Inherits Window
             Next
         Next
         shapes.SetCell(2, 2, New Cell With {.Primitive = CellPrimitiveType.Cube, .SurfaceMaterialPath = PreviewPath})
-        shapes.SetCell(3, 2, New Cell With {.Primitive = CellPrimitiveType.Sphere, .SurfaceMaterialPath = PreviewPath})
-        shapes.SetCell(2, 3, New Cell With {.Primitive = CellPrimitiveType.Cone, .SurfaceMaterialPath = PreviewPath})
-        shapes.SetCell(3, 3, New Cell With {.Primitive = CellPrimitiveType.Wall, .SurfaceMaterialPath = PreviewPath})
+        shapes.SetCell(3, 2, New Cell With {.Primitive = CellPrimitiveType.Column, .SurfaceMaterialPath = PreviewPath})
+        shapes.SetCell(2, 3, New Cell With {.Primitive = CellPrimitiveType.Wedge, .SurfaceMaterialPath = PreviewPath})
+        shapes.SetCell(3, 3, New Cell With {.Primitive = CellPrimitiveType.AngledWall, .SurfaceMaterialPath = PreviewPath})
         UpdatePreviewCamera()
         AddHandler _view.InitializationFailed, Sub(message) _error.Text = message
         AddHandler _view.PreviewOrbit, Sub(horizontal, vertical)

@@ -209,7 +209,7 @@ Public Class GridCanvas
         End Set
     End Property
 
-    Public Property Primitive As CellPrimitiveType = CellPrimitiveType.Floor
+    Public Property Primitive As CellPrimitiveType = CellPrimitiveType.Cube
 
     Public Property Material As Integer = 1
 
@@ -474,7 +474,7 @@ Public Class GridCanvas
                 Dim cellRect = New Rect(x * _cellSize, y * _cellSize, _cellSize, _cellSize)
                 If info.isWall Then
                     dc.DrawRectangle(Nothing, WallOutline, New Rect(cellRect.X + 2, cellRect.Y + 2, cellRect.Width - 4, cellRect.Height - 4))
-                ElseIf info.filled AndAlso info.primitive <> CellPrimitiveType.Floor Then
+                ElseIf info.filled AndAlso info.primitive <> CellPrimitiveType.Cube Then
                     DrawPrimitiveIndicator(dc, cellRect, info.primitive, info.rotation)
                 End If
                 ' The portal glyph follows the active layer's flag even when the cell shows a wall
@@ -496,13 +496,13 @@ Public Class GridCanvas
         ' Inset example: 3 px at a 32 px cell (0.12 × 32 = 3.84, capped at 3), about 1 px at 8 px.
         Dim inset = Math.Min(3, _cellSize * 0.12)
         Dim innerBounds = New Rect(bounds.X + inset, bounds.Y + inset, bounds.Width - inset * 2, bounds.Height - inset * 2)
-        Dim isWall = cell.Flags.HasFlag(CellFlags.Wall)
+        Dim isWall = cell.Flags.HasFlag(CellFlags.Blocked)
         ' The lower cell is filled only when the active cell above it is empty, or when the lower
         ' cell is a wall.
         dc.DrawRectangle(If(activeFilled AndAlso Not isWall, Nothing, OnionBrush), OnionOutline, innerBounds)
         If isWall Then
             dc.DrawLine(OnionOutline, New Point(innerBounds.Left, innerBounds.Bottom), New Point(innerBounds.Right, innerBounds.Top))
-        ElseIf cell.Primitive <> CellPrimitiveType.None AndAlso cell.Primitive <> CellPrimitiveType.Floor Then
+        ElseIf cell.Primitive <> CellPrimitiveType.None AndAlso cell.Primitive <> CellPrimitiveType.Cube Then
             DrawPrimitiveIndicator(dc, bounds, cell.Primitive, cell.Rotation)
         End If
         If cell.Flags.HasFlag(CellFlags.Portal) Then DrawPortalIndicator(dc, bounds, OnionBrush)
@@ -535,7 +535,7 @@ Public Class GridCanvas
                 ' clockwise 90° step.
                 WorldBuilding.Validate(_map, _map.Layers(ActiveLayer).Z, WorldTool,
                     If(_roomDragging, CInt(_roomStart.X), hx), If(_roomDragging, CInt(_roomStart.Y), hy), hx, hy,
-                    If(WorldTool = WorldBrush.Rotate, 90, BrushRotation))
+                    If(WorldTool = WorldBrush.RotateShape, 90, BrushRotation))
             Catch ex As Exception
                 validation = ex.Message
             End Try
@@ -565,7 +565,7 @@ Public Class GridCanvas
         End If
 
         ' Rotated-wall preview: the cell behind the hover cell and three cells ahead along the rotation.
-        If Not _assetDragging AndAlso _editMode = GridEditMode.BuildWorld AndAlso WorldTool = WorldBrush.RotatedWall Then
+        If Not _assetDragging AndAlso _editMode = GridEditMode.BuildWorld AndAlso WorldTool = WorldBrush.StairFlight Then
             ' CInt rounds the sine and cosine. At 90° dx = 1 and dy = 0, and at 0° dx = 0 and dy =
             ' 1 (down the grid). This matches the +Y convention of DrawDirectionArrow.
             Dim dx = CInt(Math.Sin(BrushRotation * Math.PI / 180))
@@ -650,11 +650,11 @@ Public Class GridCanvas
             End If
             If wall IsNot Nothing Then
                 Dim wallCell = wall.GetCell(x, y)
-                If wallCell.Primitive = CellPrimitiveType.Floor Then
+                If wallCell.Primitive = CellPrimitiveType.Cube Then
                     ' A Floor cell on the layer directly above is shown as a wall on the active
                     ' layer, using that upper cell's own surface. This check runs before the
                     ' overhead pass, so it takes precedence.
-                    Return (True, CellPrimitiveType.Floor, wallCell.Material, SurfaceTexture(wallCell), True, wallCell.Rotation)
+                    Return (True, CellPrimitiveType.Cube, wallCell.Material, SurfaceTexture(wallCell), True, wallCell.Rotation)
                 ElseIf wallCell.Primitive = CellPrimitiveType.AngledWall Then
                     ' The angled wall keeps the active cell's texture, so the floor under the
                     ' diagonal stays visible. BuildCellRow draws that floor and the triangle comes
@@ -664,25 +664,25 @@ Public Class GridCanvas
             End If
             For Each overhead In upperLayers
                 Dim above = overhead.GetCell(x, y)
-                ' The first OverheadObstruction found among the layers up to three levels above
+                ' The first Stair found among the layers up to three levels above
                 ' wins, in layer list order.
-                If above.Primitive = CellPrimitiveType.OverheadObstruction Then _
+                If above.Primitive = CellPrimitiveType.Stair Then _
                     Return (True, above.Primitive, above.Material, SurfaceTexture(above), False, above.Rotation)
             Next
         End If
-        Return ((Not cell.Primitive = CellPrimitiveType.None), cell.Primitive, cell.Material, SurfaceTexture(cell), cell.Flags.HasFlag(CellFlags.Wall), cell.Rotation)
+        Return ((Not cell.Primitive = CellPrimitiveType.None), cell.Primitive, cell.Material, SurfaceTexture(cell), cell.Flags.HasFlag(CellFlags.Blocked), cell.Rotation)
     End Function
 
     ' Solid fill for untextured cells, one colour per primitive type.
     Private Function GetPrimitiveFillBrush(primitiveType As CellPrimitiveType) As Brush
         Select Case primitiveType
-            Case CellPrimitiveType.Floor
+            Case CellPrimitiveType.Cube
                 Return Brushes.SteelBlue
-            Case CellPrimitiveType.Door
+            Case CellPrimitiveType.Wedge
                 Return Brushes.DarkSeaGreen
-            Case CellPrimitiveType.Hazard
+            Case CellPrimitiveType.Column
                 Return Brushes.IndianRed
-            Case CellPrimitiveType.OverheadObstruction
+            Case CellPrimitiveType.Stair
                 Return Brushes.Goldenrod
             Case CellPrimitiveType.AngledWall
                 Return Brushes.SlateGray
@@ -700,11 +700,11 @@ Public Class GridCanvas
         Dim thinPen = ShapeThinOutline
 
         Select Case primitiveType
-            Case CellPrimitiveType.Floor
+            Case CellPrimitiveType.Cube
                 Dim rectSize = symbolSize * 0.5
                 Dim frame = New Rect(centerX - rectSize / 2, centerY - rectSize / 2, rectSize, rectSize)
                 dc.DrawRectangle(Nothing, outlinePen, frame)
-            Case CellPrimitiveType.Door
+            Case CellPrimitiveType.Wedge
                 Dim triSize = symbolSize * 0.4
                 Dim p1 = New Point(centerX - triSize / 2, centerY + triSize * 0.4)
                 Dim p2 = New Point(centerX + triSize / 2, centerY + triSize * 0.4)
@@ -719,11 +719,11 @@ Public Class GridCanvas
                 Dim geometry = New PathGeometry()
                 geometry.Figures.Add(figure)
                 dc.DrawGeometry(Nothing, outlinePen, geometry)
-            Case CellPrimitiveType.Hazard
+            Case CellPrimitiveType.Column
                 Dim circleRadius = symbolSize * 0.25
                 Dim circleCenter = New Point(centerX, centerY)
                 dc.DrawEllipse(Nothing, outlinePen, circleCenter, circleRadius, circleRadius)
-            Case CellPrimitiveType.OverheadObstruction
+            Case CellPrimitiveType.Stair
                 DrawDirectionArrow(dc, New Point(centerX, centerY), rotation, symbolSize * 0.5, outlinePen)
             Case CellPrimitiveType.AngledWall
                 dc.DrawGeometry(Brushes.SlateGray, WallOutline, AngledWallGeometry(cellRect, rotation))
@@ -895,7 +895,7 @@ Public Class GridCanvas
             ' Drag painting applies once per newly entered cell. Room, RotatedWall and Rotate are
             ' excluded, so they act once per click.
             If IsMouseCaptured AndAlso _editMode = GridEditMode.BuildWorld AndAlso Not _roomDragging AndAlso
-               WorldTool <> WorldBrush.RotatedWall AndAlso WorldTool <> WorldBrush.Rotate AndAlso _hoverCell.X >= 0 Then
+               WorldTool <> WorldBrush.StairFlight AndAlso WorldTool <> WorldBrush.RotateShape AndAlso _hoverCell.X >= 0 Then
                 ApplyWorldStroke(CInt(_hoverCell.X), CInt(_hoverCell.Y), e.RightButton = MouseButtonState.Pressed)
             End If
 
@@ -1093,13 +1093,13 @@ Public Class GridCanvas
                 ApplyWorldArea(WorldBrush.Surface, x, y, x, y, isErasing)
                 Return
             End If
-            If WorldTool = WorldBrush.Portal Then
-                ApplyWorldArea(If(isErasing, WorldBrush.RemovePortal, WorldBrush.Portal), x, y, x, y)
+            If WorldTool = WorldBrush.Ladder Then
+                ApplyWorldArea(If(isErasing, WorldBrush.EraseLadder, WorldBrush.Ladder), x, y, x, y)
                 Return
             End If
-            If WorldTool = WorldBrush.Rotate Then
+            If WorldTool = WorldBrush.RotateShape Then
                 ' Right-click turns the shape anticlockwise (270°), left-click clockwise (90°).
-                ApplyWorldArea(WorldBrush.Rotate, x, y, x, y, False, If(isErasing, 270, 90))
+                ApplyWorldArea(WorldBrush.RotateShape, x, y, x, y, False, If(isErasing, 270, 90))
                 Return
             End If
             ' Erasing with the Wall tool replaces the cell with a default Cell. An already empty
@@ -1114,7 +1114,7 @@ Public Class GridCanvas
                 RaiseEvent CellEdited(Me, EventArgs.Empty)
                 InvalidateVisual()
             Else
-                ApplyWorldArea(If(isErasing, WorldBrush.Erase, WorldTool), x, y, x, y)
+                ApplyWorldArea(If(isErasing, WorldBrush.EraseWalls, WorldTool), x, y, x, y)
             End If
         Catch ex As Exception
             RaiseEvent ToolFeedback(ex.Message)

@@ -107,10 +107,10 @@ Namespace GridEditor
                     Dim ToolName = If(MapCanvas.EditMode = GridEditMode.Paint, MapCanvas.Primitive.ToString(), MapCanvas.WorldTool.ToString())
                     ' The erase and ladder tools keep the default title and no image. Every other
                     ' paint or build tool shows the queued surface.
-                    If MapCanvas.EditMode = GridEditMode.BuildWorld AndAlso MapCanvas.WorldTool = WorldBrush.Erase Then
+                    If MapCanvas.EditMode = GridEditMode.BuildWorld AndAlso MapCanvas.WorldTool = WorldBrush.EraseWalls Then
                         Kind = "Erase walls"
                     ElseIf MapCanvas.EditMode = GridEditMode.BuildWorld AndAlso
-                       (MapCanvas.WorldTool = WorldBrush.Ladder OrElse MapCanvas.WorldTool = WorldBrush.LadderHatchOnly) Then
+                       (MapCanvas.WorldTool = WorldBrush.Ladder OrElse MapCanvas.WorldTool = WorldBrush.EraseLadder) Then
                         Title = "Ladder / hatch"
                         Kind = "Ladder tool"
                     Else
@@ -454,7 +454,7 @@ Namespace GridEditor
                 Case WorldBrush.Wall
                     ToolButton = WallToolBtn
                     ToolHelpText.Text = "Drag to build two-unit walls above this floor. Right-click removes walls and keeps the floor."
-                Case WorldBrush.DiagonalWall
+                Case WorldBrush.AngledWall
                     Dim abbreviation = {"top-left", "bottom-left", "bottom-right", "top-right"}
                     ToolButton = AngledWallToolBtn
                     ' The corner follows the quarter turn: 0 gives top-left, 90 bottom-left, 180
@@ -462,7 +462,7 @@ Namespace GridEditor
                     ToolHelpText.Text =
                         $"Drag to build two-unit diagonal walls; the solid half fills the {abbreviation(CInt((MapCanvas.BrushRotation Mod 360) / 90))} corner. " &
                         "R or Rotate ↻ turns it (Shift+R back). Right-click removes walls and keeps the floor."
-                Case WorldBrush.Rotate
+                Case WorldBrush.RotateShape
                     ToolButton = RotateShapeToolBtn
                     ToolHelpText.Text =
                         "Click a stair, wedge or angled wall to turn it 90° clockwise (the floor slice and both wall courses). " &
@@ -478,10 +478,10 @@ Namespace GridEditor
                     ToolHelpText.Text =
                         $"Click for a three-unit stair flight and landing. Uphill: {Directions(CInt((MapCanvas.BrushRotation Mod 360) / 90))}. " &
                         "Gold outlines show the remaining steps/landing; blue marks extra headroom at the approach. Walls must be cleared first."
-                Case WorldBrush.Erase
+                Case WorldBrush.EraseWalls
                     ToolButton = EraseToolBtn
                     ToolHelpText.Text = "Drag to remove walls above the selected floor. The walkable floor stays in place."
-                Case WorldBrush.Ladder, WorldBrush.LadderHatchOnly
+                Case WorldBrush.Ladder, WorldBrush.EraseLadder
                     ToolButton = LadderToolBtn
                     ToolHelpText.Text =
                         "Click a floor cell below an upper floor to add a ladder/hatch link. In game, the stair-up/down keys climb it and " &
@@ -497,7 +497,7 @@ Namespace GridEditor
 
         Private Sub OnWorldToolClick(sender As Object, e As RoutedEventArgs)
             ' Each world tool button's Tag must equal a WorldBrush member name, or Enum.Parse
-            ' throws. The Angled wall button uses the Tag DiagonalWall.
+            ' throws. The Angled wall button uses the Tag AngledWall.
             SetWorldTool([Enum].Parse(Of WorldBrush)(CType(CType(sender, FrameworkElement).Tag, String)))
         End Sub
 
@@ -522,7 +522,7 @@ Namespace GridEditor
             ' stair flight tool, whose help text shows the new direction.
             If MapCanvas.EditMode <> GridEditMode.Paint AndAlso
                (MapCanvas.EditMode <> GridEditMode.BuildWorld OrElse
-                MapCanvas.WorldTool <> WorldBrush.DiagonalWall) Then
+                MapCanvas.WorldTool <> WorldBrush.AngledWall) Then
                 SetWorldTool(WorldBrush.StairFlight)
             End If
             RefreshRotationHelp()
@@ -532,12 +532,17 @@ Namespace GridEditor
         Private Sub RefreshRotationHelp()
             If MapCanvas.EditMode = GridEditMode.BuildWorld AndAlso
                (MapCanvas.WorldTool = WorldBrush.StairFlight OrElse
-                MapCanvas.WorldTool = WorldBrush.DiagonalWall) Then
+                MapCanvas.WorldTool = WorldBrush.AngledWall) Then
                 ' Re-running SetWorldTool rebuilds the help text, which includes the current
                 ' rotation.
                 SetWorldTool(MapCanvas.WorldTool)
             End If
             SetFeedback($"Shape rotation {MapCanvas.BrushRotation}°. R turns clockwise, Shift+R anticlockwise.")
+        End Sub
+
+        Private Sub OnFramePreviewClick(sender As Object, e As RoutedEventArgs)
+            ' The 3D viewport returns from a model preview to this level's grid and camera.
+            PushPreview()
         End Sub
 
         Private Sub OnZoomInClick(sender As Object, e As RoutedEventArgs)
@@ -593,8 +598,8 @@ Namespace GridEditor
         Private Shared Function IsFloor(layer As GridLayer) As Boolean
             ' Newer floors are walkable even before their first tile is drawn;
             ' older projects infer a floor from painted or ground cells.
-            Return layer.Cells.All(Function(cell) cell.Primitive = CellPrimitiveType.Empty AndAlso cell.Flags = CellFlags.None) OrElse
-                   layer.Cells.Any(Function(cell) cell.Primitive = CellPrimitiveType.Floor AndAlso (cell.Flags And CellFlags.Wall) = 0)
+            Return layer.Cells.All(Function(cell) cell.Primitive = CellPrimitiveType.None AndAlso cell.Flags = CellFlags.None) OrElse
+                   layer.Cells.Any(Function(cell) cell.Primitive = CellPrimitiveType.Cube AndAlso (cell.Flags And CellFlags.Blocked) = 0)
         End Function
 
         Private Sub RefreshFloorChoices()

@@ -141,7 +141,7 @@ Public NotInheritable Class AppearancePreview
         Dim floor = _map.AddLayer("Preview floor")
         For z = 0 To _map.Height - 1
             For x = 0 To _map.Width - 1
-                floor.SetCell(x, z, New Cell With {.Primitive = CellPrimitiveType.Floor})
+                floor.SetCell(x, z, New Cell With {.Primitive = CellPrimitiveType.Cube})
             Next
         Next
 

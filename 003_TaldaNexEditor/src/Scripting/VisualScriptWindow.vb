@@ -245,8 +245,8 @@ Partial Public Class VisualScriptWindow
         Edit(Sub()
                  Dim position = FreePosition()
                  Dim node As New VisualScriptNode() With {.Id = identifier, .Kind = kind, .X = position.X, .Y = position.Y}
-                 If kind = VisualNodeKind.WasPressed OrElse kind = VisualNodeKind.GetProperty OrElse kind = VisualNodeKind.Interact Then node.Key = "gold"
-                 If kind = VisualNodeKind.SetFlag OrElse kind = VisualNodeKind.MarkPickup Then node.Key = "activate"
+                 If kind = VisualNodeKind.HasKey OrElse kind = VisualNodeKind.GiveKey OrElse kind = VisualNodeKind.TakeKey Then node.Key = "gold"
+                 If kind = VisualNodeKind.SendSignal OrElse kind = VisualNodeKind.ClearState Then node.Key = "activate"
                  _graph.Nodes.Add(node)
                  _selected = identifier
              End Sub)
@@ -421,7 +421,7 @@ Partial Public Class VisualScriptWindow
         Dim layout As New Windows.Controls.Grid()
         ' The rows total 146 of the card's 150. The header is 34 high, so wires end at Y + 17, its
         ' middle.
-        For Each height In {34.0, 48.0, 64.0} : layout.RowDefinitions.Add(New Windows.Controls.RowDefinition() With {.Height = New Windows.GridLength(height)}) : Next
+        For Each height As Double In {34.0, 48.0, 64.0} : layout.RowDefinitions.Add(New Windows.Controls.RowDefinition() With {.Height = New Windows.GridLength(height)}) : Next
         Dim header As New Windows.Controls.DockPanel() With {.Background = brush}
         If Not VisualScriptGraph.IsEvent(node.Kind) Then
             Dim input = MakeButton("IN", "", Sub()
@@ -488,29 +488,29 @@ Partial Public Class VisualScriptWindow
     End Function
     Private Shared Function Summary(node As VisualScriptNode) As String
         Select Case node.Kind
-            Case VisualNodeKind.AddResource, VisualNodeKind.SubtractResource, VisualNodeKind.CompareResource, VisualNodeKind.SetResource : Return $"{EntityLabel(node)}: {node.Number.ToString(CultureInfo.InvariantCulture)}"
-            Case VisualNodeKind.GetProperty, VisualNodeKind.Interact : Return $"{EntityLabel(node)}: {node.Key}"
-            Case VisualNodeKind.StoreProperty : Return $"{node.Key} <- {EntityLabel(node)}.{VisualScriptCompiler.PropertyName(node.PropertyKind)}"
-            Case VisualNodeKind.Arithmetic : Return $"{node.Key}: {node.Operation} {If(node.OperandKey = "", node.Number.ToString(CultureInfo.InvariantCulture), node.OperandKey)}"
-            Case VisualNodeKind.DoorActivate, VisualNodeKind.DoorDeactivate : Return node.Value
-            Case VisualNodeKind.SetFlag : Return $"{EntityLabel(node)}: {node.Key} = {node.Value}"
-            Case VisualNodeKind.MarkPickup : Return node.Key
-            Case VisualNodeKind.StoreSignalValue : Return $"{node.Key} <- signal value"
-            Case VisualNodeKind.DoorInteract, VisualNodeKind.SendDamage, VisualNodeKind.ApplyPushback, VisualNodeKind.ApplyKnockbackImpulse, VisualNodeKind.PickUpEntity : Return EntityLabel(node)
-            Case VisualNodeKind.SetAnimation : Return $"{node.Cue}: {EntityLabel(node)}"
-            Case VisualNodeKind.SetProperty, VisualNodeKind.CreatePrefab : Return $"{node.Key} = {node.Value}"
-            Case VisualNodeKind.CompareNumber : Return $"{node.Key} >= {node.Number.ToString(CultureInfo.InvariantCulture)}"
-            Case VisualNodeKind.AddCurrency : Return $"{node.Key} + {node.Number.ToString(CultureInfo.InvariantCulture)}{If(node.PerSecond, " per second", "")}"
-            Case VisualNodeKind.HasSignalFlag : Return node.Key
-            Case VisualNodeKind.WasPressed : Return $"{node.Entity}: {node.Key}"
+            Case VisualNodeKind.Heal, VisualNodeKind.Damage, VisualNodeKind.AddAmmo, VisualNodeKind.SizeSprite : Return $"{EntityLabel(node)}: {node.Number.ToString(CultureInfo.InvariantCulture)}"
+            Case VisualNodeKind.GiveKey, VisualNodeKind.TakeKey : Return $"{EntityLabel(node)}: {node.Key}"
+            Case VisualNodeKind.ReadProperty : Return $"{node.Key} <- {EntityLabel(node)}.{VisualScriptCompiler.PropertyName(node.PropertyKind)}"
+            Case VisualNodeKind.CalculateState : Return $"{node.Key}: {node.Operation} {If(node.OperandKey = "", node.Number.ToString(CultureInfo.InvariantCulture), node.OperandKey)}"
+            Case VisualNodeKind.Message, VisualNodeKind.ShowScreen : Return node.Value
+            Case VisualNodeKind.SendSignal : Return $"{EntityLabel(node)}: {node.Key} = {node.Value}"
+            Case VisualNodeKind.ClearState : Return node.Key
+            Case VisualNodeKind.CaptureSignal : Return $"{node.Key} <- signal value"
+            Case VisualNodeKind.ShowSprite, VisualNodeKind.EntityExists, VisualNodeKind.MoveSprite, VisualNodeKind.PositionSprite, VisualNodeKind.HideSprite : Return EntityLabel(node)
+            Case VisualNodeKind.PlaySound : Return $"{node.Cue}: {EntityLabel(node)}"
+            Case VisualNodeKind.SetState, VisualNodeKind.StateEquals : Return $"{node.Key} = {node.Value}"
+            Case VisualNodeKind.StateAtLeast : Return $"{node.Key} >= {node.Number.ToString(CultureInfo.InvariantCulture)}"
+            Case VisualNodeKind.AddToState : Return $"{node.Key} + {node.Number.ToString(CultureInfo.InvariantCulture)}{If(node.PerSecond, " per second", "")}"
+            Case VisualNodeKind.SignalName : Return node.Key
+            Case VisualNodeKind.HasKey : Return $"{node.Entity}: {node.Key}"
             Case VisualNodeKind.HealthBelow : Return $"{node.Entity}: health < {node.Number.ToString(CultureInfo.InvariantCulture)}"
-            Case VisualNodeKind.Gate : Return node.Actor.ToString()
-            Case VisualNodeKind.Travel, VisualNodeKind.LoadNamedRoom : Return If(node.DoorBinding = "", "Uses the default door", "Binding: " & node.DoorBinding)
+            Case VisualNodeKind.ActorKind : Return node.Actor.ToString()
+            Case VisualNodeKind.OpenDoor, VisualNodeKind.CloseDoor : Return If(node.DoorBinding = "", "Uses the default door", "Binding: " & node.DoorBinding)
             Case Else : Return "Start this event's connected flow"
         End Select
     End Function
     Private Shared Function EntityLabel(node As VisualScriptNode) As String
-        Return If(node.Entity <> VisualEntity.Bound, node.Entity.ToString(), "@" & node.BindingName)
+        Return If(node.Entity <> VisualEntity.Binding, node.Entity.ToString(), "@" & node.BindingName)
     End Function
     Private Sub OnDrag(sender As Object, e As Windows.Input.MouseEventArgs)
         If _dragNode Is Nothing OrElse e.LeftButton <> Windows.Input.MouseButtonState.Pressed Then Return
@@ -590,6 +590,42 @@ Partial Public Class VisualScriptWindow
                                                                                                                                   End Sub))
         End If
     End Sub
+    ''' <summary>Rebuilds the inspector with the fields the selected node's kind uses.</summary>
+    Private Sub LoadProperties()
+        _properties.Children.Clear() : _fields.Clear()
+        Dim node = _graph.Nodes.FirstOrDefault(Function(item) item.Id = _selected)
+        If node Is Nothing Then _properties.Children.Add(New Windows.Controls.TextBlock() With {.Text = "Select a node to edit it."}) : Return
+        Dim kind = node.Kind, names = _bindings.Values.Keys.ToArray()
+        _properties.Children.Add(New Windows.Controls.TextBlock() With {.Text = $"{node.Id}  {VisualScriptGraph.Title(kind)}", .FontWeight = Windows.FontWeights.Bold})
+        If VisualScriptGraph.UsesEntity(kind) Then
+            ChoiceField("Entity", "Entity", [Enum].GetValues(GetType(VisualEntity)), node.Entity)
+            AddField("BindingName", "Binding (Entity = Binding)", New Windows.Controls.ComboBox() With {.IsEditable = True, .ItemsSource = names, .Text = node.BindingName})
+        End If
+        If kind = VisualNodeKind.OpenDoor OrElse kind = VisualNodeKind.CloseDoor Then AddField("DoorBinding", "Door binding (blank = default door)", New Windows.Controls.ComboBox() With {.IsEditable = True, .ItemsSource = names, .Text = node.DoorBinding})
+        If VisualScriptGraph.UsesState(kind) OrElse {VisualNodeKind.HasKey, VisualNodeKind.GiveKey, VisualNodeKind.TakeKey, VisualNodeKind.SignalName, VisualNodeKind.SendSignal, VisualNodeKind.PlayAnimation}.Contains(kind) Then TextField("Key", "Key", node.Key)
+        If {VisualNodeKind.StateEquals, VisualNodeKind.SetState, VisualNodeKind.SendSignal}.Contains(kind) Then ChoiceField("ValueKind", "Value type", [Enum].GetValues(GetType(VisualValueKind)), node.ValueKind)
+        If {VisualNodeKind.StateEquals, VisualNodeKind.SetState, VisualNodeKind.SendSignal, VisualNodeKind.Message, VisualNodeKind.ShowScreen}.Contains(kind) Then TextField("Value", "Value", node.Value)
+        If {VisualNodeKind.StateAtLeast, VisualNodeKind.AddToState, VisualNodeKind.HealthBelow, VisualNodeKind.CalculateState, VisualNodeKind.Damage, VisualNodeKind.Heal, VisualNodeKind.AddAmmo, VisualNodeKind.SizeSprite, VisualNodeKind.PlayAnimation}.Contains(kind) Then TextField("Number", "Number", node.Number.ToString(CultureInfo.InvariantCulture))
+        If kind = VisualNodeKind.MoveSprite OrElse kind = VisualNodeKind.PositionSprite Then
+            TextField("OffsetX", "X", node.OffsetX.ToString(CultureInfo.InvariantCulture)) : TextField("OffsetY", "Y", node.OffsetY.ToString(CultureInfo.InvariantCulture)) : TextField("OffsetZ", "Z", node.OffsetZ.ToString(CultureInfo.InvariantCulture))
+        End If
+        If kind = VisualNodeKind.AddToState OrElse kind = VisualNodeKind.MoveSprite Then CheckField("PerSecond", "Per second", node.PerSecond)
+        If kind = VisualNodeKind.PlayAnimation Then CheckField("AnimationLoop", "Loop", node.AnimationLoop)
+        If kind = VisualNodeKind.ReadProperty Then ChoiceField("PropertyKind", "Property", [Enum].GetValues(GetType(VisualProperty)), node.PropertyKind)
+        If kind = VisualNodeKind.CalculateState Then ChoiceField("Operation", "Operation", [Enum].GetValues(GetType(VisualMath)), node.Operation) : TextField("OperandKey", "Operand key (blank = Number)", node.OperandKey)
+        If kind = VisualNodeKind.PlaySound Then ChoiceField("Cue", "Sound cue", [Enum].GetValues(GetType(GameSoundCue)), node.Cue)
+        If kind = VisualNodeKind.ActorKind Then ChoiceField("Actor", "Actor", [Enum].GetValues(GetType(VisualActor)), node.Actor)
+        ' Outputs pick another action or condition node, or End (0).
+        Dim targets = {New KeyValuePair(Of Integer, String)(0, "End")}.Concat(_graph.Nodes.Where(Function(item) item.Id <> node.Id AndAlso Not VisualScriptGraph.IsEvent(item.Kind)).Select(Function(item) New KeyValuePair(Of Integer, String)(item.Id, $"{item.Id}  {VisualScriptGraph.Title(item.Kind)}"))).ToArray()
+        For Each port In If(VisualScriptGraph.IsBranch(kind), {("Yes", node.TrueId), ("No", node.FalseId)}, {("Next", node.NextId)})
+            AddField(port.Item1, port.Item1, New Windows.Controls.ComboBox() With {.ItemsSource = targets, .DisplayMemberPath = "Value", .SelectedValuePath = "Key", .SelectedValue = port.Item2})
+        Next
+    End Sub
+    Private Sub CheckField(key As String, label As String, value As Boolean)
+        Dim control As New Windows.Controls.CheckBox() With {.IsChecked = value, .Tag = key}
+        AddHandler control.Click, Sub() PropertiesChanged()
+        AddField(key, label, control)
+    End Sub
     Private Sub ApplyProperties()
         If Not _propertyDirty Then Return
         ' Fields are written into a copy and validated there. A parse or validation failure
@@ -639,7 +675,7 @@ Partial Public Class VisualScriptWindow
             _preview.Text = VisualScriptCompiler.Compile(_graph)
             ' Compile failures and owner validation failures both land in the catch, which
             ' replaces the preview with a placeholder.
-            VisualScriptAssets.ValidateOwner(_graph, _hasTrigger, CUInt(If(_target.SelectedValue, 0UI)), _bindings.Values, _graph.Nodes.Where(Function(node) node.Kind = VisualNodeKind.GetProperty OrElse node.Kind = VisualNodeKind.Interact).[Select](Function(node) node.Key), Nothing)
+            VisualScriptAssets.ValidateOwner(_graph, _hasTrigger, CUInt(If(_target.SelectedValue, 0UI)), _bindings.Values, _graph.Nodes.Where(Function(node) node.Kind = VisualNodeKind.GiveKey OrElse node.Kind = VisualNodeKind.TakeKey).[Select](Function(node) node.Key), Nothing)
             _validation.Foreground = Windows.Media.Brushes.DarkGreen
             _validation.Text = "Graph is valid. Generate & assign saves the graph and its Lua script to the project."
         Catch exception As Exception
