@@ -222,7 +222,7 @@ Partial Public Class MainWindow
         editorWindow = New VisualScriptWindow(graph, script.GraphAsset, doorItems, script.TargetDoorId,
             Function(document, id, name)
                 StashProjectLevel()
-                Dim saved = currentSession.SaveVisualScript(_vfs, currentLevel, ownerId, id, document, name)
+                Dim saved = currentSession.SaveVisualScript(_vfs, currentLevel, ownerId, id, document, name, editorWindow.EntityBindings)
                 ' The session's level now holds the assigned script, so the live world is rebuilt from it.
                 CommitGameplayScene(currentSession.Documents(currentLevel).Scene, ownerId)
                 Return saved

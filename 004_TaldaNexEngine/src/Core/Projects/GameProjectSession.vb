@@ -245,7 +245,7 @@ Namespace Core.Projects
         ''' that vfs does not hold yet. The level's scene is replaced only after every check passes.
         ''' Returns the graph path.
         ''' </summary>
-        Public Function SaveVisualScript(vfs As IVirtualFileSystem, levelId As String, ownerId As UInteger, doorId As UInteger, graph As VisualScriptGraph, name As String) As String
+        Public Function SaveVisualScript(vfs As IVirtualFileSystem, levelId As String, ownerId As UInteger, doorId As UInteger, graph As VisualScriptGraph, name As String, Optional bindings As Dictionary(Of String, UInteger) = Nothing) As String
             Dim graphPath = name, index = 1
             While String.IsNullOrEmpty(graphPath) OrElse String.IsNullOrEmpty(name) AndAlso vfs.Exists(graphPath)
                 graphPath = $"proj:/scripts/{levelId}_{ownerId}_{index}.crgraph" : index += 1
@@ -254,6 +254,7 @@ Namespace Core.Projects
             Dim owner = scene.Entities.Single(Function(item) item.Id = ownerId)
             Dim script = If(owner.Components.ContainsKey(NameOf(ScriptComponent)), JsonSerializer.Deserialize(Of ScriptComponent)(JsonSerializer.Serialize(owner.Components(NameOf(ScriptComponent))), Options), New ScriptComponent())
             script.GraphAsset = graphPath : script.Asset = VisualScriptAssets.LuaPath(graphPath) : script.TargetDoorId = doorId : script.Enabled = True
+            If bindings IsNot Nothing Then script.Bindings = New Dictionary(Of String, UInteger)(bindings, StringComparer.Ordinal)
             script.ManagedKeys = script.ManagedKeys.Concat(graph.Nodes.Where(Function(node) node.Kind = VisualNodeKind.GiveKey OrElse node.Kind = VisualNodeKind.TakeKey).Select(Function(node) node.Key)).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
             owner.Components(NameOf(ScriptComponent)) = script : owner.Components(NameOf(ScriptStateComponent)) = New ScriptStateComponent()
             If doorId <> 0UI Then
