@@ -41,8 +41,6 @@ Partial Public Class MainWindow
     Private _soundPreview As GameAudioPlayer
     Private _soundPreviewTimer As DispatcherTimer
 
-    Friend WithEvents WorldMaterialList As ComboBox
-    Friend WithEvents TextureList As ListBox
 
 
     Private Sub OnAppearanceClick(sender As Object, e As Windows.RoutedEventArgs)
@@ -236,7 +234,7 @@ Partial Public Class MainWindow
         MaterialAssets.ValidatePaths(_vfs, asset.Settings.Paths())
         EditorEvents.SelectedTexturePath = Nothing
         ProjectMapEditor.SetSurfaceMaterial(SelectWorldMaterialItem(materialPath))
-        ProjectMapEditor.SetWorldTool(WorldBrush.Material)
+        ProjectMapEditor.SetWorldTool(WorldBrush.Surface)
         ProjectMapEditor.SetFeedback(
             "Material selected. Paint existing surfaces, or choose a build tool to create geometry with this material.")
     End Sub

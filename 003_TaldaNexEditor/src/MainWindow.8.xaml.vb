@@ -24,15 +24,7 @@ Imports TaldaNex.Engine.Core.Projects
 Partial Public Class MainWindow
     Inherits Window
 
-    '''<summary>
-    '''AssetTree name field.
-    '''</summary>
-    Friend WithEvents AssetTree As Global.System.Windows.Controls.TreeView
 
-    '''<summary>
-    '''OutlinerList name field.
-    '''</summary>
-    Friend WithEvents OutlinerList As Global.System.Windows.Controls.ListBox
 
     Private Sub ImportTextureFromDialog()
         Dim dlg As New OpenFileDialog()
@@ -390,6 +382,15 @@ Partial Public Class MainWindow
     Private Sub OnExitClick(sender As Object, e As RoutedEventArgs)
         ' Close the application
         Me.Close()
+    End Sub
+
+    Private Sub OnOpenLogClick(sender As Object, e As RoutedEventArgs)
+        Dim newest = New DirectoryInfo(Path.Combine(AppContext.BaseDirectory, "Logs")).GetFiles("editor-*.log").OrderBy(Function(file) file.LastWriteTimeUtc).LastOrDefault()
+        If newest IsNot Nothing Then Process.Start(New ProcessStartInfo(newest.FullName) With {.UseShellExecute = True})
+    End Sub
+
+    Private Sub OnShowBuildInfoClick(sender As Object, e As RoutedEventArgs)
+        MessageBox.Show(Me, $"TaldaNex Editor {GetType(MainWindow).Assembly.GetName().Version}", "Build Info")
     End Sub
 
 
