@@ -1,6 +1,8 @@
 Public Class CheckTests
-    <Fact>
-    Public Sub AmbientSoundsCheckPasses()
-        Assert.Equal(0, Cli.Run("check-ambient"))
+    <Theory>
+    <InlineData("check-ambient")>
+    <InlineData("check-ui")>
+    Public Sub CheckPasses(command As String)
+        Assert.Equal(0, Cli.Run(command))
     End Sub
 End Class
