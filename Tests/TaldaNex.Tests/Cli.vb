@@ -15,12 +15,28 @@ Public Module Cli
     End Function
 
     Public Function Run(ParamArray args As String()) As Integer
-        Environment.CurrentDirectory = Root
+        Return RunIn(Root, args)
+    End Function
+
+    Public Function RunIn(folder As String, ParamArray args As String()) As Integer
+        Environment.CurrentDirectory = folder
         Environment.ExitCode = 0
         Try
             Return ContentPipeline.CLI.Program.Main(args)
         Finally
             Environment.ExitCode = 0
+            Environment.CurrentDirectory = Root
+        End Try
+    End Function
+
+    ''' <summary>Runs the CLI and returns its exit code with what it printed to stdout and stderr.</summary>
+    Public Function Capture(ParamArray args As String()) As (Code As Integer, Text As String)
+        Dim out As New StringWriter(), oldOut = Console.Out, oldErr = Console.Error
+        Console.SetOut(out) : Console.SetError(out)
+        Try
+            Return (Run(args), out.ToString())
+        Finally
+            Console.SetOut(oldOut) : Console.SetError(oldErr)
         End Try
     End Function
 End Module

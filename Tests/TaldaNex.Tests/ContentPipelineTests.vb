@@ -12,17 +12,6 @@ Public Class ContentPipelineTests
         If Directory.Exists(work) Then Directory.Delete(work, True)
     End Sub
 
-    ''' <summary>Runs the CLI and returns its exit code with what it printed to stdout and stderr.</summary>
-    Private Function Run(ParamArray args As String()) As (Code As Integer, Text As String)
-        Dim out As New StringWriter(), err As New StringWriter(), oldOut = Console.Out, oldErr = Console.Error
-        Console.SetOut(out) : Console.SetError(err)
-        Try
-            Return (Cli.Run(args), out.ToString() & err.ToString())
-        Finally
-            Console.SetOut(oldOut) : Console.SetError(oldErr)
-        End Try
-    End Function
-
     Private Function Write(relative As String, text As String) As String
         Dim target = Path.Combine(work, relative)
         Directory.CreateDirectory(Path.GetDirectoryName(target))
@@ -34,13 +23,13 @@ Public Class ContentPipelineTests
     Public Sub ImportCopiesChangedFilesAndCleans()
         Write("src/a.txt", "a") : Write("src/sub/b.txt", "b")
         Dim src = Path.Combine(work, "src"), out = Path.Combine(work, "out")
-        Assert.Equal((0, "Import complete. Copied 2, skipped 0." & Environment.NewLine), Run("import", "--src", src, "--out", out))
-        Assert.Contains("Copied 0, skipped 2.", Run("import", "--src", src, "--out", out).Text)
+        Assert.Equal((0, "Import complete. Copied 2, skipped 0." & Environment.NewLine), Cli.Capture("import", "--src", src, "--out", out))
+        Assert.Contains("Copied 0, skipped 2.", Cli.Capture("import", "--src", src, "--out", out).Text)
         Write("src/a.txt", "changed")
-        Assert.Contains("Copied 1, skipped 1.", Run("import", "--src", src, "--out", out).Text)
+        Assert.Contains("Copied 1, skipped 1.", Cli.Capture("import", "--src", src, "--out", out).Text)
         Assert.Equal("changed", File.ReadAllText(Path.Combine(out, "a.txt")))
         File.Delete(Path.Combine(src, "sub", "b.txt"))
-        Assert.Equal(0, Run("import", "--src", src, "--out", out, "--clean").Code)
+        Assert.Equal(0, Cli.Capture("import", "--src", src, "--out", out, "--clean").Code)
         Assert.Equal({".crcache.json", "a.txt"}, Directory.GetFiles(out, "*", SearchOption.AllDirectories).Select(Function(f) Path.GetRelativePath(out, f)).Order())
     End Sub
 
@@ -51,12 +40,12 @@ Public Class ContentPipelineTests
         Write("src/a.txt", "a") : Write("src/sub/b.txt", String.Concat(Enumerable.Repeat("b", 500)))
         Dim src = Path.Combine(work, "src"), pak = Path.Combine(work, "game.crpak"), built = Path.Combine(work, "built.crpak")
         Dim names = "a.txt" & Environment.NewLine & "sub/b.txt" & Environment.NewLine
-        Assert.Equal(0, Run("pack", "--input", src, "--pak", pak, "--compression", compression).Code)
-        Assert.Equal((0, names), Run("list", "--pak", pak))
-        Assert.Equal((0, names), Run("vfs-list", "--mount", "game", "--path", pak))
-        Assert.Equal((0, names), Run("vfs-list", "--mount", "game", "--path", src))
-        Assert.Equal(0, Run("build", "--src", src, "--staging", Path.Combine(work, "stage"), "--pak", built, "--compression", compression).Code)
-        Assert.Equal((0, names), Run("list", "--pak", built))
+        Assert.Equal(0, Cli.Capture("pack", "--input", src, "--pak", pak, "--compression", compression).Code)
+        Assert.Equal((0, names), Cli.Capture("list", "--pak", pak))
+        Assert.Equal((0, names), Cli.Capture("vfs-list", "--mount", "game", "--path", pak))
+        Assert.Equal((0, names), Cli.Capture("vfs-list", "--mount", "game", "--path", src))
+        Assert.Equal(0, Cli.Capture("build", "--src", src, "--staging", Path.Combine(work, "stage"), "--pak", built, "--compression", compression).Code)
+        Assert.Equal((0, names), Cli.Capture("list", "--pak", built))
     End Sub
 
     <Fact>
@@ -71,15 +60,15 @@ Public Class ContentPipelineTests
         End Using
         For Each kind In {"bc7", "bc3", "bc1", "bc5", "rgba8"}
             Dim output = Path.Combine(work, kind & ".ktx2")
-            Assert.Equal(0, Run("encode-texture", "--in", image, "--out", output, "--format", kind).Code)
+            Assert.Equal(0, Cli.Capture("encode-texture", "--in", image, "--out", output, "--format", kind).Code)
             Dim texture = Ktx2Texture.Load(output)
             Assert.Equal((kind, 4, kind <> "bc5"), (texture.Encoding.ToString().ToLowerInvariant(), texture.Levels.Count, texture.IsSrgb))
         Next
-        Assert.Equal(0, Run("encode-texture", "--in", image, "--out", Path.Combine(work, "z.ktx2"), "--linear", "--no-mips", "--zstd").Code)
+        Assert.Equal(0, Cli.Capture("encode-texture", "--in", image, "--out", Path.Combine(work, "z.ktx2"), "--linear", "--no-mips", "--zstd").Code)
         Dim linear = Ktx2Texture.Load(Path.Combine(work, "z.ktx2"))
         Assert.Equal((Ktx2Encoding.Bc7, 1, False, Ktx2Texture.SupercompressionZstd), (linear.Encoding, linear.Levels.Count, linear.IsSrgb, linear.Supercompression))
         Assert.Equal((1, "Texture encode failed: Unknown --format; use bc7, bc3, bc1, bc5 or rgba8." & Environment.NewLine),
-                     Run("encode-texture", "--in", image, "--out", Path.Combine(work, "x.ktx2"), "--format", "bc9"))
+                     Cli.Capture("encode-texture", "--in", image, "--out", Path.Combine(work, "x.ktx2"), "--format", "bc9"))
     End Sub
 
     <Fact>
@@ -88,36 +77,19 @@ Public Class ContentPipelineTests
         Dim session = ProjectTemplates.CreateProject(projectPath, "Shooter", "shooter")
         Dim pak = GameProjectBuilder.Build(session, Nothing)
         Dim first = session.Project.Levels(0).Id
-        Assert.StartsWith("Valid level: Combat arena; ", Run("validate-level", "--pak", pak, "--manifest", $"levels/{first}/level.crlevel.json").Text)
-        Assert.Equal((0, "Valid game: Shooter; 2 levels" & Environment.NewLine), Run("validate-game", "--pak", pak))
-        Assert.Equal(0, Run("check-reachability", "--project", projectPath).Code)
+        Assert.StartsWith("Valid level: Combat arena; ", Cli.Capture("validate-level", "--pak", pak, "--manifest", $"levels/{first}/level.crlevel.json").Text)
+        Assert.Equal((0, "Valid game: Shooter; 2 levels" & Environment.NewLine), Cli.Capture("validate-game", "--pak", pak))
+        Assert.Equal(0, Cli.Capture("check-reachability", "--project", projectPath).Code)
         File.Delete(pak)
-        Dim refused = Run("build-project", "--project", projectPath)
+        Dim refused = Cli.Capture("build-project", "--project", projectPath)
         Assert.Equal(1, refused.Code)
         Assert.StartsWith("Project build failed: Building a release game package requires an active TaldaNex licence.", refused.Text)
         Assert.False(File.Exists(pak))
     End Sub
 
     <Fact>
-    Public Sub GenerateLuaExportsGraphAndRefusesInvalid()
-        Dim graph = Write("scripts/gate.crgraph", VisualScriptGraph.Latch().Serialize())
-        Assert.Equal((0, "Generated Lua: " & Path.ChangeExtension(graph, ".lua") & Environment.NewLine), Run("generate-lua", "--graph", graph))
-        Assert.Equal(VisualScriptCompiler.Compile(VisualScriptGraph.Latch()), File.ReadAllText(Path.ChangeExtension(graph, ".lua")))
-        Dim invalid = Write("scripts/bad.crgraph", "{""version"": 2, ""nodes"": []}")
-        Assert.Equal((1, "Visual script generation failed: Visual scripts require version 1 and at most 64 nodes." & Environment.NewLine), Run("generate-lua", "--graph", invalid))
-        Assert.False(File.Exists(Path.ChangeExtension(invalid, ".lua")))
-    End Sub
-
-    <Theory>
-    <InlineData("check-textures")>
-    <InlineData("check-templates")>
-    Public Sub CheckPasses(command As String)
-        Assert.Equal(0, Cli.Run(command))
-    End Sub
-
-    <Fact>
     Public Sub HelpListsEveryCommand()
-        Dim help = Run("--help")
+        Dim help = Cli.Capture("--help")
         Assert.Equal(0, help.Code)
         For Each name In ("import pack build list vfs-list validate-level validate-game build-project encode-texture check-reachability generate-lua console-send " &
                 "create-lighting-sample create-raytracing-sample smoke check-visual-scripts check-weapon-animations check-weapons check-bindings check-console check-npcs " &

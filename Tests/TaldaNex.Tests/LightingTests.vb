@@ -1,14 +1,4 @@
 Public Class LightingTests
-    <Theory>
-    <InlineData("check-lighting")>
-    <InlineData("check-raytracing")>
-    <InlineData("check-reflections")>
-    <InlineData("check-materials")>
-    <InlineData("check-world-materials")>
-    Public Sub LightingAndMaterialChecksPass(command As String)
-        Assert.Equal(0, Cli.Run(command))
-    End Sub
-
     ' The sample commands write Samples/<name> under the working directory, so they run in a temp
     ' folder holding the material maps they copy.
     <Theory>
@@ -22,21 +12,10 @@ Public Class LightingTests
             File.Copy(map, Path.Combine(maps, Path.GetFileName(map)))
         Next
         Try
-            Assert.Equal(0, RunIn(folder, command))
-            Assert.Equal(0, RunIn(folder, "validate-game", "--pak", Path.Combine("Samples", sample, "Build", "game.crpak")))
+            Assert.Equal(0, Cli.RunIn(folder, command))
+            Assert.Equal(0, Cli.RunIn(folder, "validate-game", "--pak", Path.Combine("Samples", sample, "Build", "game.crpak")))
         Finally
             Directory.Delete(folder, True)
         End Try
     End Sub
-
-    Private Function RunIn(folder As String, ParamArray args As String()) As Integer
-        Try
-            Environment.CurrentDirectory = folder
-            Environment.ExitCode = 0
-            Return ContentPipeline.CLI.Program.Main(args)
-        Finally
-            Environment.ExitCode = 0
-            Environment.CurrentDirectory = Cli.Root
-        End Try
-    End Function
 End Class

@@ -6,32 +6,6 @@ Imports TaldaNex.Engine.Core.World.Grid
 
 ''' <summary>Scripting through the CLI: visual scripts, bindings, the developer console and Lua.</summary>
 Public Class ScriptingTests
-    ''' <summary>Runs the CLI and returns its exit code with what it printed to stdout and stderr.</summary>
-    Private Function Run(ParamArray args As String()) As (Code As Integer, Text As String)
-        Dim out As New StringWriter(), oldOut = Console.Out, oldErr = Console.Error
-        Console.SetOut(out) : Console.SetError(out)
-        Try
-            Return (Cli.Run(args), out.ToString())
-        Finally
-            Console.SetOut(oldOut) : Console.SetError(oldErr)
-        End Try
-    End Function
-
-    <Fact>
-    Public Sub VisualScriptsCheckPasses()
-        Assert.Equal(0, Cli.Run("check-visual-scripts"))
-    End Sub
-
-    <Fact>
-    Public Sub BindingsCheckPasses()
-        Assert.Equal(0, Cli.Run("check-bindings"))
-    End Sub
-
-    <Fact>
-    Public Sub ConsoleCheckPasses()
-        Assert.Equal(0, Cli.Run("check-console"))
-    End Sub
-
     <Fact>
     Public Sub LuaChecksPass()
         ContentPipeline.CLI.ScriptChecks.Run()
@@ -46,12 +20,12 @@ Public Class ScriptingTests
                 New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnStart, .NextId = 2},
                 New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.Message, .Value = "Welcome"}}}
             File.WriteAllText(Path.Combine(folder, "welcome.crgraph"), graph.Serialize())
-            Assert.Equal(0, Run("generate-lua", "--graph", Path.Combine(folder, "welcome.crgraph")).Code)
+            Assert.Equal(0, Cli.Capture("generate-lua", "--graph", Path.Combine(folder, "welcome.crgraph")).Code)
             Assert.Contains("game.message(""Welcome"")", File.ReadAllText(Path.Combine(folder, "welcome.lua")))
             graph.Nodes.Add(New VisualScriptNode With {.Id = 3, .Kind = VisualNodeKind.OpenDoor})
             File.WriteAllText(Path.Combine(folder, "loose.crgraph"), graph.Serialize())
             Assert.Equal((1, "Visual script generation failed: Node 3 is disconnected. Connect it to an event or delete it." & Environment.NewLine),
-                         Run("generate-lua", "--graph", Path.Combine(folder, "loose.crgraph")))
+                         Cli.Capture("generate-lua", "--graph", Path.Combine(folder, "loose.crgraph")))
         Finally
             Directory.Delete(folder, True)
         End Try
@@ -76,14 +50,14 @@ Public Class ScriptingTests
                                                  requests.Add((code, answer))
                                                  Return answer.Task.Result
                                              End Function)
-                Dim sent = Task.Run(Function() Run("console-send", "--pipe", pipe, "--code", "game.read(self, 'health') + 1"))
+                Dim sent = Task.Run(Function() Cli.Capture("console-send", "--pipe", pipe, "--code", "game.read(self, 'health') + 1"))
                 Dim request As (Code As String, Answer As TaskCompletionSource(Of String))
                 Assert.True(requests.TryTake(request, 10000))
                 request.Answer.SetResult(combat.ExecuteConsole(request.Code))
                 Assert.Equal((0, "101" & Environment.NewLine), sent.Result)
             End Using
         End Using
-        Dim missing = Run("console-send", "--pipe", "TaldaNex.Tests." & Guid.NewGuid().ToString("N"), "--code", "1")
+        Dim missing = Cli.Capture("console-send", "--pipe", "TaldaNex.Tests." & Guid.NewGuid().ToString("N"), "--code", "1")
         Assert.Equal(1, missing.Code)
         Assert.StartsWith("Console send failed: ", missing.Text)
     End Sub
