@@ -154,7 +154,7 @@ Friend Module ArmorChecks
             SceneEcsBridge.Instantiate(armorWorld, levelScene)
             Dim spawnTransform = armorWorld.GetComponent(Of TransformComponent)(
                 New Entity(spawn.Id))
-            ' The armor pickup and key sit on the spawn, so the first frame collects them.
+            ' The armor pickup and checkpoint sit on the spawn, so the first frame takes both.
             levelScene.Entities.Add(GameplayAuthoring.CreateItem(
                 GameplayItemKind.ArmorPickup, 80UI, spawnTransform.Px, spawnTransform.Py, 0))
             levelScene.Entities.Add(GameplayAuthoring.CreateItem(

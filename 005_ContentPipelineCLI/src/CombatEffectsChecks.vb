@@ -45,7 +45,7 @@ Friend Module CombatEffectsChecks
         If Not session.TryFire() Then Throw New Exception("Effects fixture could not fire")
         Dim visible = session.CapturePresentation()
         ' The first hit must not count as a kill, and it must leave exactly two world effects, one
-        ' of them of kind Hit.
+        ' of them of kind EnemyImpact.
         If visible.MuzzleFlash <> 1F OrElse visible.HitMarker <> 1F OrElse visible.KillMarker OrElse
             visible.WorldEffects.Count <> 2 OrElse
             Not visible.WorldEffects.Any(Function(effect) effect.Kind = CombatEffectKind.EnemyImpact) Then Throw New Exception(

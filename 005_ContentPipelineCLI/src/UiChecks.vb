@@ -239,7 +239,7 @@ Friend Module UiChecks
                 Require(If(shouldError, emitted.Count = 0 AndAlso runtime.Diagnostics.Length = 1, emitted.Count = 1 AndAlso emitted(0).UiScreen = "Intro"), "Screen command bypassed script transaction/rollback")
             End Using
         Next
-        ' NextId links OnStart to the ShowUiScreen node. Without it the action would not be
+        ' NextId links OnStart to the ShowScreen node. Without it the action would not be
         ' reached.
         Dim compiled = VisualScriptCompiler.Compile(New VisualScriptGraph With {.Nodes = New List(Of VisualScriptNode) From {New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnStart, .NextId = 2}, New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.ShowScreen, .Value = "Intro"}}})
         Require(compiled.Contains("game.show_screen(""Intro"")"), "Visual screen action did not compile")
