@@ -111,6 +111,17 @@ Partial Public Class GameViewportHost
         Return True
     End Function
 
+    Protected Overrides Sub OnRenderSizeChanged(sizeInfo As SizeChangedInfo)
+        MyBase.OnRenderSizeChanged(sizeInfo)
+        If _windowHandle = IntPtr.Zero Then Return
+        ' The viewport window and the swap chain follow the host's size, never below the 320 by 240
+        ' that BuildWindowCore starts with. 6 is SWP_NOMOVE or SWP_NOZORDER.
+        Dim width = Math.Max(320, CInt(sizeInfo.NewSize.Width)), height = Math.Max(240, CInt(sizeInfo.NewSize.Height))
+        SetWindowPos(_windowHandle, IntPtr.Zero, 0, 0, width, height, 6)
+        _device?.Resize(width, height)
+        _renderer?.SignalActivity()
+    End Sub
+
     Protected Overrides Function WndProc(hwnd As IntPtr, msg As Integer, wParam As IntPtr,
                                          lParam As IntPtr, ByRef handled As Boolean) As IntPtr
         Const WM_MOUSEMOVE = &H200

@@ -1,7 +1,7 @@
 // Stand-in for the Vortice.Direct3D12 package, written for this project: the debug layer and info
-// queue the device host asks for. D3D12GetDebugInterface refuses (see D3D12.cs), so none exists.
+// queue the device host asks for. The stand-in device has neither: D3D12GetDebugInterface refuses
+// (see D3D12.cs) and the device is no info queue, so these are never obtained.
 using SharpGen.Runtime;
-using static Vortice.Direct3D12.D3D12;
 
 namespace Vortice.Direct3D12.Debug;
 
@@ -17,11 +17,11 @@ public struct Message
 
 public class ID3D12Debug(IntPtr nativePtr) : ComObject(nativePtr)
 {
-    public void EnableDebugLayer() => throw NoDevice();
+    public void EnableDebugLayer() => throw new NotSupportedException();
 }
 
 public class ID3D12InfoQueue(IntPtr nativePtr) : ComObject(nativePtr)
 {
-    public ulong NumStoredMessages => throw NoDevice();
-    public Message GetMessage(ulong messageIndex) => throw NoDevice();
+    public ulong NumStoredMessages => throw new NotSupportedException();
+    public Message GetMessage(ulong messageIndex) => throw new NotSupportedException();
 }

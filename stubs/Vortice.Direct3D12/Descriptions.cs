@@ -1,6 +1,6 @@
 // Stand-in for the Vortice.Direct3D12 package, written for this project: the plain description
-// structures and enums the renderer fills in (same names and values as Direct3D 12). They only
-// carry data; nothing consumes them without a device.
+// structures and enums the renderer fills in (same names and values as Direct3D 12), which the
+// stand-in device (see D3D12.cs) creates its objects from.
 using Vortice.Direct3D;
 using Vortice.DXGI;
 

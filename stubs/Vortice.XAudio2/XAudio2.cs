@@ -70,14 +70,12 @@ namespace Vortice.XAudio2
 
     public struct VoiceState
     {
-        public IntPtr CurrentBufferContext;
         public uint BuffersQueued;
         public ulong SamplesPlayed;
     }
 
     public struct VoiceSendDescriptor
     {
-        public uint Flags;
         public IXAudio2Voice OutputVoice;
     }
 
