@@ -407,17 +407,17 @@ Friend Module WeaponChecks
                 bindings.Gamepad.Buttons.Remove(action)
             Next
             bindings.Keys(GameAction.StairUp) = 219
-            bindings.Gamepad.Buttons(GameAction.Fire) = GamepadControl.A
+            bindings.Gamepad.Buttons(GameAction.Fire) = GamepadControl.LeftShoulder
             Dim options As New JsonSerializerOptions()
             ' Enums are written by name, as the bindings file stores them.
             options.Converters.Add(New JsonStringEnumConverter())
             File.WriteAllText(bindingPath, JsonSerializer.Serialize(bindings, options))
             Dim loaded = GameInputBindings.Load(bindingPath)
-            ' Migration to version 6 keeps the user's key 219 and gamepad A. The new
-            ' PreviousWeapon action must not take key 219, and its gamepad slot stays unbound
-            ' (0).
+            ' Migration to version 6 keeps the user's key 219 and gamepad LeftShoulder. The new
+            ' PreviousWeapon action must not take key 219, and as its default LeftShoulder is
+            ' taken, its gamepad slot stays unbound (0).
             Require(loaded.Version = 6 AndAlso loaded.Keys(GameAction.StairUp) = 219 AndAlso
-                loaded.Keys(GameAction.PreviousWeapon) <> 219 AndAlso loaded.Gamepad.Buttons(GameAction.Fire) = GamepadControl.A AndAlso
+                loaded.Keys(GameAction.PreviousWeapon) <> 219 AndAlso loaded.Gamepad.Buttons(GameAction.Fire) = GamepadControl.LeftShoulder AndAlso
                 loaded.Gamepad.Buttons(GameAction.PreviousWeapon) = CType(0, GamepadControl), "Weapon controls migration overwrote existing bindings.")
             loaded.Validate()
         Finally

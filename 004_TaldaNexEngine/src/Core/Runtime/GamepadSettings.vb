@@ -21,7 +21,7 @@ Namespace Core.Runtime
             Dim defaults = [Enum].GetValues(Of GameAction)().ToDictionary(Function(action) action, Function(action) GamepadControl.None)
             defaults(GameAction.Fire) = GamepadControl.RightTrigger
             defaults(GameAction.Reload) = GamepadControl.X
-            defaults(GameAction.PreviousWeapon) = GamepadControl.A
+            defaults(GameAction.PreviousWeapon) = GamepadControl.LeftShoulder
             defaults(GameAction.NextWeapon) = GamepadControl.RightShoulder
             defaults(GameAction.StairUp) = GamepadControl.DPadUp
             defaults(GameAction.StairDown) = GamepadControl.DPadDown
