@@ -213,19 +213,20 @@ Partial Public Class MainWindow
         Dim doorItems = activeScene.Entities.Where(Function(item) item.Components.ContainsKey("DoorComponent")).OrderBy(Function(item) item.Id) _
 .Select(Function(item) New KeyValuePair(Of UInteger, String)(item.Id, $"{item.Name} ({item.Id})")).ToArray()
         Dim targetItems = activeScene.Entities.OrderBy(Function(item) item.Id).Select(Function(item) New KeyValuePair(Of UInteger, String)(item.Id, $"{item.Name} ({item.Id})")).ToArray()
-        ' These values are copied into locals so the save callback uses the session, level and
-        ' owner that were current when the editor opened.
-        Dim currentSession = _projectSession
+        ' These values are copied into locals so the save callback uses the level and owner
+        ' that were current when the editor opened.
         Dim currentLevel = _activeProjectLevel
         Dim ownerId = target.Id
         Dim editorWindow As VisualScriptWindow = Nothing
         editorWindow = New VisualScriptWindow(graph, script.GraphAsset, doorItems, script.TargetDoorId,
             Function(document, id, name)
-                StashProjectLevel()
-                Dim saved = currentSession.SaveVisualScript(_vfs, currentLevel, ownerId, id, document, name, editorWindow.EntityBindings)
-                ' The session's level now holds the assigned script, so the live world is rebuilt from it.
-                CommitGameplayScene(currentSession.Documents(currentLevel).Scene, ownerId)
-                Return saved
+                ' A blank name (a new graph or Save as) takes the first scripts/ path not in use.
+                Dim graphPath = name, index = 1
+                While String.IsNullOrEmpty(graphPath) OrElse String.IsNullOrEmpty(name) AndAlso _vfs.Exists(graphPath)
+                    graphPath = $"{MountName}:/scripts/{currentLevel}_{ownerId}_{index}.crgraph" : index += 1
+                End While
+                SaveVisualScript(ownerId, document, graphPath, id, editorWindow.EntityBindings)
+                Return graphPath
             End Function, targetItems, script.Bindings, target.Components.ContainsKey("TriggerVolumeComponent"))
         Return editorWindow
     End Function

@@ -320,7 +320,7 @@ Partial Public Class MainWindow
         ' The default name counts existing levels, for example 3 levels gives "Level 4". It
         ' may duplicate an existing name.
         Dim levelName = AskLevelName("Add level", $"Level {_projectSession.Project.Levels.Count + 1}")
-        If levelName Is Nothing Then Return
+        If String.IsNullOrEmpty(levelName) Then Return
         Dim template = TemplateWizardWindow.ChooseLevelTemplate(Me)
         If template Is Nothing Then Return
         Dim level = ProjectTemplates.AddLevelFromTemplate(_projectSession, levelName, template)
@@ -337,7 +337,7 @@ Partial Public Class MainWindow
         ' Single requires the active id to appear exactly once in the level list.
         Dim current = _projectSession.Project.Levels.Single(Function(item) item.Id = _activeProjectLevel)
         Dim levelName = AskLevelName("Rename level", current.Name)
-        If levelName Is Nothing Then Return
+        If String.IsNullOrEmpty(levelName) Then Return
         _projectSession.RenameLevel(current.Id, levelName)
         RefreshProjectLevels()
         LoadInspectorFromSelected()
@@ -348,7 +348,7 @@ Partial Public Class MainWindow
         If _activeProjectLevel Is Nothing Then Return
         Dim source = _projectSession.Project.Levels.Single(Function(item) item.Id = _activeProjectLevel)
         Dim levelName = AskLevelName("Duplicate level", source.Name & " copy")
-        If levelName Is Nothing Then Return
+        If String.IsNullOrEmpty(levelName) Then Return
         ' Stashing happens after the name prompt and before DuplicateLevel, so the copy
         ' includes unsaved viewport edits of the source level.
         StashProjectLevel()

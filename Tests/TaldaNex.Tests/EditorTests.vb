@@ -103,20 +103,34 @@ Public Class EditorTests
     End Sub
 
     <Fact>
-    Public Sub VisualScriptSavedThroughTheSessionGeneratesLua()
+    Public Sub VisualScriptWithABoundDoorSavesAndSwitchesTheDoorToTrigger()
+        ' The engine calls of the editor's MainWindow.SaveVisualScript, in its order.
         Dim session = NewProject()
-        Dim level = session.Project.Levels(0).Id
+        Dim document = session.Documents.Values.Single()
+        document.Scene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.Door, 2, 3.5F, 3.5F, 0))
         Dim graph As New VisualScriptGraph()
         graph.Nodes.Add(New VisualScriptNode With {.Id = 1, .Kind = VisualNodeKind.OnStart, .NextId = 2})
-        graph.Nodes.Add(New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.Message, .Value = "Hello"})
-        Dim saved = session.SaveVisualScript(ProjectVfs(session), level, 1, 0, graph, "")
-        Dim lua = Path.Combine(session.ContentRoot, VisualScriptAssets.LuaPath(saved).Substring("proj:/".Length))
-        Assert.Contains("Hello", File.ReadAllText(lua))
-        Dim script = CType(session.Documents(level).Scene.Entities.Single(Function(item) item.Id = 1UI).Components(NameOf(ScriptComponent)), ScriptComponent)
-        Assert.Equal(saved, script.GraphAsset)
-        ' A door action with no door is refused before anything is written.
-        Assert.Throws(Of InvalidDataException)(Sub() session.SaveVisualScript(ProjectVfs(session), level, 1, 0, VisualScriptGraph.Latch(), "proj:/scripts/latch.crgraph"))
-        Assert.False(File.Exists(Path.Combine(session.ContentRoot, "scripts", "latch.crgraph")))
+        graph.Nodes.Add(New VisualScriptNode With {.Id = 2, .Kind = VisualNodeKind.OpenDoor, .DoorBinding = "gate"})
+        VisualScriptCompiler.Compile(graph)
+        Dim graphPath = "proj:/scripts/gate.crgraph"
+        Dim script As New ScriptComponent With {.Asset = VisualScriptAssets.LuaPath(graphPath), .GraphAsset = graphPath, .Enabled = True, .Bindings = New Dictionary(Of String, UInteger)(StringComparer.Ordinal) From {{"gate", 2UI}}}
+        document.Scene.Entities.Single(Function(item) item.Id = 1UI).Components(NameOf(ScriptComponent)) = script
+        Dim world As New World()
+        SceneEcsBridge.Instantiate(world, document.Scene)
+        ' Switching only the default door (none here) leaves the bound door refused.
+        Assert.Contains("'gate' must be a Trigger door", Assert.Throws(Of InvalidDataException)(Sub() VisualScriptAssets.ValidateOwner(graph, False, 0, script.Bindings, script.ManagedKeys, world)).Message)
+        For Each node In graph.Nodes.Where(Function(item) item.Kind = VisualNodeKind.OpenDoor AndAlso item.DoorBinding <> "")
+            Dim door = document.Scene.Entities.Single(Function(item) item.Id = script.Bindings(node.DoorBinding))
+            Dim component = JsonSerializer.Deserialize(Of DoorComponent)(JsonSerializer.Serialize(door.Components(NameOf(DoorComponent))), New JsonSerializerOptions With {.PropertyNameCaseInsensitive = True})
+            component.Activation = DoorActivation.Trigger : door.Components(NameOf(DoorComponent)) = component
+        Next
+        world = New World()
+        SceneEcsBridge.Instantiate(world, document.Scene)
+        VisualScriptAssets.ValidateOwner(graph, False, 0, script.Bindings, script.ManagedKeys, world)
+        GameplayPlacement.ValidateActors(document.Map, document.Scene, world, 1)
+        VisualScriptAssets.Save(session.ContentRoot, graphPath, graph)
+        Assert.True(File.Exists(Path.Combine(session.ContentRoot, "scripts", "gate.lua")))
+        Assert.Equal(DoorActivation.Trigger, world.GetComponent(Of DoorComponent)(New Entity(2)).Activation)
     End Sub
 
     <Fact>

@@ -3,7 +3,6 @@ Imports System.Text.Json
 Imports TaldaNex.Engine.Core.Components
 Imports TaldaNex.Engine.Core.Runtime
 Imports TaldaNex.Engine.Core.Scene
-Imports TaldaNex.Engine.Core.Scripting
 Imports TaldaNex.Engine.Core.UI
 Imports TaldaNex.Engine.Core.VFS
 Imports TaldaNex.Engine.Core.World.Grid
@@ -237,37 +236,6 @@ Namespace Core.Projects
             If Project.Ui.Screens.Any(Function(screen) screen.Widgets.Any(Function(widget) widget.Image <> "" AndAlso String.Equals(widget.Image, vfsPath, StringComparison.OrdinalIgnoreCase))) _
                 Then result.Add("Game UI")
             Return result.ToArray()
-        End Function
-
-        ''' <summary>
-        ''' Saves the graph and its generated Lua and assigns them to the owner's script in the level,
-        ''' switching the default door to Trigger activation. A blank name picks a new scripts/ path
-        ''' that vfs does not hold yet. The level's scene is replaced only after every check passes.
-        ''' Returns the graph path.
-        ''' </summary>
-        Public Function SaveVisualScript(vfs As IVirtualFileSystem, levelId As String, ownerId As UInteger, doorId As UInteger, graph As VisualScriptGraph, name As String, Optional bindings As Dictionary(Of String, UInteger) = Nothing) As String
-            Dim graphPath = name, index = 1
-            While String.IsNullOrEmpty(graphPath) OrElse String.IsNullOrEmpty(name) AndAlso vfs.Exists(graphPath)
-                graphPath = $"proj:/scripts/{levelId}_{ownerId}_{index}.crgraph" : index += 1
-            End While
-            Dim scene = SceneSerializer.Deserialize(JsonSerializer.Serialize(Documents(levelId).Scene))
-            Dim owner = scene.Entities.Single(Function(item) item.Id = ownerId)
-            Dim script = If(owner.Components.ContainsKey(NameOf(ScriptComponent)), JsonSerializer.Deserialize(Of ScriptComponent)(JsonSerializer.Serialize(owner.Components(NameOf(ScriptComponent))), Options), New ScriptComponent())
-            script.GraphAsset = graphPath : script.Asset = VisualScriptAssets.LuaPath(graphPath) : script.TargetDoorId = doorId : script.Enabled = True
-            If bindings IsNot Nothing Then script.Bindings = New Dictionary(Of String, UInteger)(bindings, StringComparer.Ordinal)
-            script.ManagedKeys = script.ManagedKeys.Concat(graph.Nodes.Where(Function(node) node.Kind = VisualNodeKind.GiveKey OrElse node.Kind = VisualNodeKind.TakeKey).Select(Function(node) node.Key)).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
-            owner.Components(NameOf(ScriptComponent)) = script : owner.Components(NameOf(ScriptStateComponent)) = New ScriptStateComponent()
-            If doorId <> 0UI Then
-                Dim door = scene.Entities.Single(Function(item) item.Id = doorId)
-                Dim component = JsonSerializer.Deserialize(Of DoorComponent)(JsonSerializer.Serialize(door.Components(NameOf(DoorComponent))), Options)
-                component.Activation = DoorActivation.Trigger : door.Components(NameOf(DoorComponent)) = component
-            End If
-            Dim world As New ECS.World()
-            SceneEcsBridge.Instantiate(world, scene)
-            VisualScriptAssets.ValidateOwner(graph, owner.Components.ContainsKey(NameOf(TriggerVolumeComponent)), doorId, script.Bindings, script.ManagedKeys, world)
-            VisualScriptAssets.Save(ContentRoot, graphPath, graph)
-            Documents(levelId).Scene = scene
-            Return graphPath
         End Function
 
         ''' <summary>
