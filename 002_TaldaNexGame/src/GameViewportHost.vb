@@ -265,6 +265,7 @@ Partial Public Class GameViewportHost
             _inputTimer?.Stop()
             _renderer?.Stop()
             _device?.Dispose()
+            _device = Nothing
             _audio.Dispose()
             DestroyWindow(_windowHandle)
             _windowHandle = IntPtr.Zero
