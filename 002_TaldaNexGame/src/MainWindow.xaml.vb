@@ -118,6 +118,7 @@ Partial Public Class MainWindow
     Public Sub LoadPackage(path As String, Optional startingLevel As String = Nothing)
         Dim vfs = New SimpleVfs()
         Dim openedCampaign As GameCampaign = Nothing
+        Dim previousVfs As SimpleVfs = Nothing, previousCampaign As GameCampaign = Nothing
         Try
             vfs.Mount(PackageMount, path)
             ' optional startingLevel lets tooling/dev jump into a specific level
@@ -137,7 +138,7 @@ Partial Public Class MainWindow
             ' Detach first so late progress events from the outgoing campaign cannot queue saves
             ' against the new save path.
             If _campaign IsNot Nothing Then RemoveHandler _campaign.ProgressChanged, AddressOf OnProgressChanged
-            Dim previousVfs = _vfs, previousCampaign = _campaign
+            previousVfs = _vfs : previousCampaign = _campaign
             _vfs = vfs
             _campaign = openedCampaign
             ' Called after _campaign is replaced, because the save path and ProgressChanged
@@ -150,16 +151,20 @@ Partial Public Class MainWindow
             ' reference the previous run and its assets.
             InstallCurrentRun()
             previousCampaign?.Dispose()
+            previousCampaign = Nothing
             ConfigureGameUi(startingLevel)
             OfferSavedProgress()
             ' Lets a screen request already set on the new run's combat state take effect.
             OnGameUiCombatChanged(_viewport.Combat)
             previousVfs?.Unmount(PackageMount)
         Catch ex As Exception
-            ' The catch releases only what has not been adopted. Once _campaign or _vfs points at
-            ' the new objects, they belong to the window and are released on close.
+            ' The catch releases new objects that have not been adopted, and previous objects that
+            ' were replaced. Once _campaign or _vfs points at the new objects, they belong to the
+            ' window and are released on close.
             If _campaign IsNot openedCampaign AndAlso openedCampaign IsNot Nothing Then openedCampaign.Dispose()
             If _vfs IsNot vfs Then vfs.Unmount(PackageMount)
+            If _campaign Is openedCampaign Then previousCampaign?.Dispose()
+            If _vfs Is vfs Then previousVfs?.Unmount(PackageMount)
             StatusText.Text = $"Unable to load package: {ex.Message}"
             MessageBox.Show(StatusText.Text, "TaldaNex Game", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
