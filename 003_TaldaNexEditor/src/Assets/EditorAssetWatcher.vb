@@ -60,7 +60,8 @@ Namespace Assets
 
                 Logging.EditorLog.Append($"Unloaded: {oldVfs} -> {newVfs}")
                 RaiseEvent AssetRenamed(oldVfs, newVfs)
-            Catch
+            Catch ex As Exception
+                Logging.EditorLog.Append($"Rename failed: {e.OldFullPath} -> {e.FullPath}: {ex.Message}")
             End Try
         End Sub
 
