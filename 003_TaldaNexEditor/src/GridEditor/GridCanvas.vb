@@ -872,7 +872,7 @@ Public Class GridCanvas
         _hoverCell = New Point(Math.Floor(pos.X / _cellSize), Math.Floor(pos.Y / _cellSize))
         If _map IsNot Nothing Then
             If _hoverCell.X < 0 OrElse _hoverCell.Y < 0 OrElse _hoverCell.X >= _map.Width OrElse _hoverCell.Y >= _map.Height Then
-                _hoverCell = New Point(-1, -1)
+                _hoverCell = If(_roomDragging, previous, New Point(-1, -1))
             End If
         End If
 
