@@ -437,14 +437,14 @@ Partial Public Class MainWindow
             Where(Function(path)
                       If music Then
                           ' Music includes every .wav, .ogg and .mp3 anywhere under Content.
-                          ' Extension tests here are case-sensitive.
-                          Return IO.Path.GetExtension(path) = ".wav" OrElse
-                                 IO.Path.GetExtension(path) = ".ogg" OrElse
-                                 IO.Path.GetExtension(path) = ".mp3"
+                          ' Extension tests here ignore case.
+                          Return String.Equals(IO.Path.GetExtension(path), ".wav", StringComparison.OrdinalIgnoreCase) OrElse
+                                 String.Equals(IO.Path.GetExtension(path), ".ogg", StringComparison.OrdinalIgnoreCase) OrElse
+                                 String.Equals(IO.Path.GetExtension(path), ".mp3", StringComparison.OrdinalIgnoreCase)
                       End If
                       ' Effects are .wav files whose immediate parent folder is not named "music"
                       ' in any case.
-                      Return IO.Path.GetExtension(path) = ".wav" AndAlso
+                      Return String.Equals(IO.Path.GetExtension(path), ".wav", StringComparison.OrdinalIgnoreCase) AndAlso
                              Not String.Equals(IO.Path.GetFileName(IO.Path.GetDirectoryName(path)), "music", StringComparison.OrdinalIgnoreCase)
                   End Function).
             Select(Function(path) ToVfs(path)).
