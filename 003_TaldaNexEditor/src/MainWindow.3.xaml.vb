@@ -30,7 +30,7 @@ Partial Public Class MainWindow
         x = CSng(Math.Floor(x) + 0.5)
         y = CSng(Math.Floor(y) + 0.5)
         Dim platformTop As Single? = Nothing
-        If kind = GameplayItemKind.MovingPlatform Then
+        If kind <> GameplayItemKind.MovingPlatform Then
             For Each platform In _runtime.Worlds.ActiveWorld.World.Query(Of MovingPlatformComponent)()
                 Dim transform = _runtime.Worlds.ActiveWorld.World.GetComponent(Of TransformComponent)(platform.Item1)
                 Dim bounds = RigidBodyGeometry.Bounds(
