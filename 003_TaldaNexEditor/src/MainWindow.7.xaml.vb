@@ -151,7 +151,8 @@ Partial Public Class MainWindow
                     End Try
                 Next
             End If
-        Catch
+        Catch ex As Exception
+            EditorLog.Append($"Autosave failed: {ex.Message}")
         End Try
     End Sub
 
@@ -344,7 +345,7 @@ Partial Public Class MainWindow
                 If(hasSprite, "Sprites turn toward the player automatically. Rotation does not change their facing.", "")))
         End If
         Dim t As Engine.Core.Components.TransformComponent = Nothing
-        ' Without a TransformComponent the boxes keep whatever text they held before.
+        ' Without a TransformComponent the boxes are cleared.
         If world.World.TryGetComponent(ent, t) Then
             PosXBox.Text = t.Px.ToString()
             PosYBox.Text = t.Py.ToString()
@@ -355,6 +356,10 @@ Partial Public Class MainWindow
             ScaleXBox.Text = t.Sx.ToString()
             ScaleYBox.Text = t.Sy.ToString()
             ScaleZBox.Text = t.Sz.ToString()
+        Else
+            PosXBox.Text = "" : PosYBox.Text = "" : PosZBox.Text = ""
+            RotXBox.Text = "" : RotYBox.Text = "" : RotZBox.Text = ""
+            ScaleXBox.Text = "" : ScaleYBox.Text = "" : ScaleZBox.Text = ""
         End If
     End Sub
 
