@@ -285,8 +285,8 @@ Public NotInheritable Class AppearancePreview
     ''' <returns>True when the new appearance could instantiate and render a pose.</returns>
     Public Function LoadAppearance(data As EntityAppearance, Optional preservePlayback As Boolean = True) As Boolean
         If _disposed Then Return False
+        Dim previous = _session
         Try
-            Dim previous = _session
             Dim [next] As New AppearancePreviewSession(data, _vfs, _transform, _enemy)
             ' The clip is restored only if it still exists by ordinal name. Seek comes after
             ' SelectClip so the time applies to that clip. Looping is copied only when both clips
@@ -315,10 +315,12 @@ Public NotInheritable Class AppearancePreview
             SynchronizeTransport()
             FramePreview()
             RenderPose()
+            If _sourceError IsNot Nothing Then Throw New InvalidOperationException(_sourceError)
             Return True
         Catch ex As Exception
             ' Reload validates generation, VFS access, renderer upload and posing before exposing a new session. A failure
             ' therefore retains the old preview source while still preventing a malformed domain from being presented.
+            _session = previous
             ShowError(ex.Message)
             Return False
         End Try
