@@ -185,10 +185,10 @@ Partial Public Class Dx12HwndHost
 
             MessageBox.Show("Graphics driver crash detected. Please update your NVIDIA drivers and restart the application." & Environment.NewLine & Environment.NewLine & "Error: " & ex.Message,
                     "Graphics Driver Error", MessageBoxButton.OK, MessageBoxImage.Error)
-            ' Exit code 1 marks a failed start. The zero handle returned afterwards is never used
-            ' as a window.
+            ' Exit code 1 marks a failed start. The created window is still returned so the host
+            ' stays valid and destroys it.
             Application.Current.Shutdown(1)
-            Return New HandleRef(Me, IntPtr.Zero)
+            Return New HandleRef(Me, _hwnd)
         Catch ex As Exception
             If _standalone Then
                 Return FailedPreview(ex.Message)
@@ -197,7 +197,7 @@ Partial Public Class Dx12HwndHost
             MessageBox.Show("Failed to initialize DirectX 12 viewport. Please ensure your graphics drivers are up to date and DirectX 12 is supported." & Environment.NewLine & Environment.NewLine & "Error: " & ex.Message,
                         "DirectX 12 Initialization Error", MessageBoxButton.OK, MessageBoxImage.Error)
             Application.Current.Shutdown(1)
-            Return New HandleRef(Me, IntPtr.Zero)
+            Return New HandleRef(Me, _hwnd)
         End Try
     End Function
 
@@ -242,7 +242,7 @@ Partial Public Class Dx12HwndHost
             Return
         End If
 
-        Dim standaloneWindow = TryCast(Application.Current.MainWindow, MainWindow)
+        Dim standaloneWindow = Application.Current.Windows.OfType(Of MainWindow)().FirstOrDefault()
         If standaloneWindow IsNot Nothing AndAlso standaloneWindow.AssetRegistry IsNot Nothing Then
             standaloneWindow.AssetRegistry.Add(path, New Engine.Core.Assets.TextureAsset(path))
         End If
