@@ -80,6 +80,10 @@ Public Class ViewportHost
         ' Track movement to keep overlay aligned
         AddHandler LayoutUpdated, AddressOf OnLayoutUpdated
         AddHandler SizeChanged, AddressOf OnSizeChanged
+        If _overlay IsNot Nothing Then
+            _overlay.Visibility = If(_overlayVisible, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+            UpdateOverlayBounds()
+        End If
     End Sub
 
     Private Sub OnUnloaded(sender As Object, e As Windows.RoutedEventArgs)
@@ -89,6 +93,9 @@ Public Class ViewportHost
         RemoveHandler EditorEvents.OverlayToggleRequested, AddressOf OnOverlayToggle
         RemoveHandler LayoutUpdated, AddressOf OnLayoutUpdated
         RemoveHandler SizeChanged, AddressOf OnSizeChanged
+        If _overlay IsNot Nothing Then
+            _overlay.Visibility = Windows.Visibility.Hidden
+        End If
     End Sub
 
     Private Sub OnOverlayToggle()
