@@ -118,8 +118,13 @@ Namespace Assets
                 Dim baseTexture As Texture = If(channel.HasValue, channel.Value.Texture, Nothing)
                 If channel.HasValue AndAlso (channel.Value.TextureCoordinate <> 0 OrElse channel.Value.TextureTransform IsNot Nothing) Then Throw New InvalidDataException("Entity models currently use untransformed TEXCOORD_0 base-color textures.")
                 Dim bytes() As Byte = If(baseTexture Is Nothing, WhiteTexture(), baseTexture.PrimaryImage.Content.Content.ToArray())
-                ' Decoded only to check dimensions; the stored bytes are the original encoded
-                ' image.
+                ' Header dimensions are checked before decoding; the stored bytes are the original
+                ' encoded image.
+                Dim header As ImageInfo?
+                Using headerStream As MemoryStream = New MemoryStream(bytes, False)
+                    header = ImageInfo.FromStream(headerStream)
+                End Using
+                If header.HasValue AndAlso (header.Value.Width > 4096 OrElse header.Value.Height > 4096) Then Throw New InvalidDataException("Model textures are limited to 4096 pixels per axis.")
                 Dim image As ImageResult = ImageResult.FromMemory(bytes, ColorComponents.RedGreenBlueAlpha)
                 If image.Width > 4096 OrElse image.Height > 4096 Then Throw New InvalidDataException("Model textures are limited to 4096 pixels per axis.")
                 ' The base-color factor is kept here and multiplied into every vertex color in
