@@ -303,8 +303,8 @@ Public NotInheritable Class GameAudioPlayer
             ' A stereo source splits each side's level over both source channels, halved so the
             ' sum matches the mono level.
             matrix = If(voiceSlot.Channels = 1, {pan.Item1 * pan.Item3, pan.Item2 * pan.Item3},
-                {pan.Item1 * pan.Item3 / 2.0F, pan.Item2 * pan.Item3 / 2.0F,
-                 pan.Item1 * pan.Item3 / 2.0F, pan.Item2 * pan.Item3 / 2.0F})
+                {pan.Item1 * pan.Item3 / 2.0F, pan.Item1 * pan.Item3 / 2.0F,
+                 pan.Item2 * pan.Item3 / 2.0F, pan.Item2 * pan.Item3 / 2.0F})
         Else
             matrix = If(voiceSlot.Channels = 1, {1.0F, 1.0F}, {1.0F, 0.0F, 0.0F, 1.0F})
         End If
@@ -376,7 +376,9 @@ Public NotInheritable Class GameAudioPlayer
         ' While paused, only PlayerDeath and LevelComplete play, and only when SetPaused allowed
         ' completion.
         If _paused AndAlso Not (exempt AndAlso _allowCompletion) Then Return
-        PlayClip(_clips(_paths(cue)), cue, False, position)
+        Dim clip As CachedClip = Nothing
+        If Not _clips.TryGetValue(_paths(cue), clip) Then Return
+        PlayClip(clip, cue, False, position)
     End Sub
 
     ''' <summary> Preview decoded audio on demand without replacing the active profile. </summary>
