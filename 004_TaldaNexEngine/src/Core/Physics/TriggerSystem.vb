@@ -42,6 +42,13 @@ Namespace Core.Physics
                 ' first Advance.
                 _previousVolumes(pair.Item1.Id) = TriggerGeometry.Bounds(
                     world.GetComponent(Of TransformComponent)(pair.Item1), pair.Item2)
+                Dim baselineFilter As PhysicsActorKind = TriggerGeometry.Filter(pair.Item2.Actors)
+                For Each actor In _actors
+                    If (baselineFilter And actor.Kind) <> 0 AndAlso
+                       TriggerGeometry.Overlaps(_previousVolumes(pair.Item1.Id), actor.Body) Then
+                        _contacts((pair.Item1.Id, actor.Entity.Id)) = actor.Kind
+                    End If
+                Next
             Next
         End Sub
 
