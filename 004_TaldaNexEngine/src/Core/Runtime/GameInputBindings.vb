@@ -51,8 +51,14 @@ Namespace Core.Runtime
             ' The upgrades run in order and each one bumps Version, so a version 1 file climbs to
             ' 6 in one Load. First throws if every candidate key is taken. For example, Fire gets
             ' 32 unless it is in use, otherwise the first free code of the nine starting at &H70.
-            If value.Version = 1 AndAlso value.Keys IsNot Nothing AndAlso Not value.Keys.ContainsKey(GameAction.Fire) Then value.Keys(GameAction.Fire) = {32}.Concat(Enumerable.Range(&H70, 9)).First(Function(key) Not value.Keys.ContainsValue(key)) : value.Version = 2
-            If value.Version = 2 AndAlso value.Keys IsNot Nothing AndAlso Not value.Keys.ContainsKey(GameAction.Reload) Then value.Keys(GameAction.Reload) = {CInt(ConsoleKey.R)}.Concat(Enumerable.Range(&H70, 9)).First(Function(key) Not value.Keys.ContainsValue(key)) : value.Version = 3
+            If value.Version = 1 AndAlso value.Keys IsNot Nothing Then
+                If Not value.Keys.ContainsKey(GameAction.Fire) Then value.Keys(GameAction.Fire) = {32}.Concat(Enumerable.Range(&H70, 9)).First(Function(key) Not value.Keys.ContainsValue(key))
+                value.Version = 2
+            End If
+            If value.Version = 2 AndAlso value.Keys IsNot Nothing Then
+                If Not value.Keys.ContainsKey(GameAction.Reload) Then value.Keys(GameAction.Reload) = {CInt(ConsoleKey.R)}.Concat(Enumerable.Range(&H70, 9)).First(Function(key) Not value.Keys.ContainsValue(key))
+                value.Version = 3
+            End If
             ' Version 3 files drop any saved gamepad section and take the defaults.
             If value.Version = 3 Then value.Gamepad = New GamepadSettings() : value.Version = 4
             ' If Keys or Buttons is null, Version stays at 4 and Validate below rejects the file.
