@@ -45,6 +45,8 @@ Public Module LevelReachability
             addKey(key)
         Next
         For Each pair In world.Query(Of InventoryComponent)()
+            Dim owner As NpcComponent = Nothing
+            If world.TryGetComponent(Of NpcComponent)(pair.Item1, owner) AndAlso owner.DropInventoryOnDefeat Then Continue For
             For Each key In pair.Item2.Keys
                 addKey(key)
             Next
