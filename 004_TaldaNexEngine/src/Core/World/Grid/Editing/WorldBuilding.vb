@@ -174,12 +174,15 @@ Public Module WorldBuilding
             For Each layer In map.Layers.Where(Function(item) item.Z >= elevation AndAlso item.Z <= elevation + 2)
                 Dim cell = layer.GetCell(x0, y0)
                 If IsRotatable(cell) Then
-                    beforeChange?.Invoke()
                     ' VB Mod keeps the sign of the dividend, so 90 − 180 gives −90, which the next
                     ' line turns into 270.
-                    cell.Rotation = (cell.Rotation + rotation) Mod 360
-                    If cell.Rotation < 0 Then cell.Rotation += 360
-                    layer.SetCell(x0, y0, cell) : changed = True
+                    Dim newRotation = (cell.Rotation + rotation) Mod 360
+                    If newRotation < 0 Then newRotation += 360
+                    If newRotation <> cell.Rotation Then
+                        beforeChange?.Invoke()
+                        cell.Rotation = newRotation
+                        layer.SetCell(x0, y0, cell) : changed = True
+                    End If
                 End If
             Next
             Return changed
