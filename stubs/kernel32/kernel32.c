@@ -1,6 +1,6 @@
-/* Stand-in for the four Windows kernel32 calls that the engine's device host and the Direct3D 12
-   and DXGI stand-ins make (CreateEventW, SetEvent, WaitForSingleObject, WaitForSingleObjectEx),
-   written for this project. Windows has the real kernel32; elsewhere the test project builds this
+/* Stand-in for the five Windows kernel32 calls that the engine's device host and the Direct3D 12
+   and DXGI stand-ins make (CreateEventW, SetEvent, WaitForSingleObject, WaitForSingleObjectEx,
+   CloseHandle), written for this project. Windows has the real kernel32; elsewhere the test project builds this
    file as kernel32.dll.so beside its output, where .NET looks for "kernel32.dll". An event is set
    or not; a wait takes it when it is set (an auto-reset event clears again) and otherwise polls
    until the timeout. Nothing here queues APCs, so alertable waits behave as plain ones. */
@@ -15,6 +15,12 @@ void *CreateEventW(void *attributes, int manual_reset, int initial_state, const 
     event_t *event = calloc(1, sizeof *event);
     if (event) { event->manual_reset = manual_reset; event->set = initial_state != 0; }
     return event;
+}
+
+int CloseHandle(void *handle)
+{
+    free(handle);
+    return 1;
 }
 
 int SetEvent(void *handle)

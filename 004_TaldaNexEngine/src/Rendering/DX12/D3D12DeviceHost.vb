@@ -52,6 +52,10 @@ Namespace Rendering.DX12
         Private Shared Function WaitForSingleObject(hHandle As IntPtr, dwMilliseconds As UInteger) As UInteger
         End Function
 
+        <DllImport("kernel32.dll", SetLastError:=True)>
+        Private Shared Function CloseHandle(hObject As IntPtr) As Boolean
+        End Function
+
         Public Property AssetVfs As Engine.Core.VFS.IVirtualFileSystem
         ''' <summary>
         ''' VSync is shared by every host and is on unless TALDANEX_VSYNC is exactly "0".
@@ -327,16 +331,13 @@ Namespace Rendering.DX12
                 _depth.Dispose()
                 _depth = Nothing
             End If
-            ' If creation fails, _depth stays Nothing and no new depth view is written.
+            ' If creation fails, _depth stays Nothing, no new depth view is written and the error
+            ' reaches the caller.
             Dim depthDesc = ResourceDescription.Texture2D(Format.R32_Typeless, CUInt(Math.Max(1, width)), CUInt(Math.Max(1, height)), 1, 0)
             depthDesc.Flags = ResourceFlags.AllowDepthStencil
             Dim depthClear = New ClearValue(Format.D32_Float, 1.0F, 0)
-            Try
-                Dim heapProps = New HeapProperties(HeapType.Default)
-                _depth = Device.CreateCommittedResource(heapProps, HeapFlags.None, depthDesc, ResourceStates.DepthWrite, depthClear)
-            Catch ex As Exception
-                Return
-            End Try
+            Dim heapProps = New HeapProperties(HeapType.Default)
+            _depth = Device.CreateCommittedResource(heapProps, HeapFlags.None, depthDesc, ResourceStates.DepthWrite, depthClear)
             Dim dsvHandle = _dsvHeap.GetCPUDescriptorHandleForHeapStart()
             Dim dsvDesc As New DepthStencilViewDescription()
             dsvDesc.Format = Format.D32_Float
@@ -441,8 +442,9 @@ Namespace Rendering.DX12
             If data Is Nothing OrElse data.Length = 0 Then Return Nothing
             Try
                 Dim defaultBuffer = Device.CreateCommittedResource(New HeapProperties(HeapType.Default), HeapFlags.None, ResourceDescription.Buffer(CULng(data.Length)), ResourceStates.CopyDest)
-                Dim uploadBuffer = Device.CreateCommittedResource(New HeapProperties(HeapType.Upload), HeapFlags.None, ResourceDescription.Buffer(CULng(data.Length)), ResourceStates.GenericRead)
+                Dim uploadBuffer As ID3D12Resource = Nothing
                 Try
+                    uploadBuffer = Device.CreateCommittedResource(New HeapProperties(HeapType.Upload), HeapFlags.None, ResourceDescription.Buffer(CULng(data.Length)), ResourceStates.GenericRead)
                     Dim mapped = uploadBuffer.Map(Of Byte)(0, data.Length)
                     data.AsSpan().CopyTo(mapped)
                     uploadBuffer.Unmap(0)
@@ -454,6 +456,9 @@ Namespace Rendering.DX12
                     CmdQueue.ExecuteCommandList(_commandList)
                     WaitForGpu()
                     Return defaultBuffer
+                Catch
+                    defaultBuffer.Dispose()
+                    Throw
                 Finally
                     ' The staging buffer is released only after WaitForGpu, once the copy has read
                     ' it.
@@ -545,30 +550,32 @@ Namespace Rendering.DX12
                     Next
                     upload.Unmap(0)
 
-                    _commandAllocators(_frameIndex).Reset()
-                    _commandList.Reset(_commandAllocators(_frameIndex), Nothing)
-                    Dim src = New TextureCopyLocation(upload, fp(0))
-                    Dim dst = New TextureCopyLocation(texture, 0)
-                    _commandList.CopyTextureRegion(dst, 0, 0, 0, src, Nothing)
-                    _commandList.ResourceBarrierTransition(texture, beforeState, afterState)
-                    _commandList.Close()
-                    CmdQueue.ExecuteCommandList(_commandList)
-                    WaitForGpu()
-                    upload.Dispose()
+                    SyncLock _renderLock
+                        _commandAllocators(_frameIndex).Reset()
+                        _commandList.Reset(_commandAllocators(_frameIndex), Nothing)
+                        Dim src = New TextureCopyLocation(upload, fp(0))
+                        Dim dst = New TextureCopyLocation(texture, 0)
+                        _commandList.CopyTextureRegion(dst, 0, 0, 0, src, Nothing)
+                        _commandList.ResourceBarrierTransition(texture, beforeState, afterState)
+                        _commandList.Close()
+                        CmdQueue.ExecuteCommandList(_commandList)
+                        WaitForGpu()
+                        upload.Dispose()
 
-                    ' The old texture is released only after WaitForGpu above, once no submitted
-                    ' work reads it.
-                    If _spriteTexture IsNot Nothing Then _spriteTexture.Dispose()
-                    _spriteTexture = texture
-                    If _srvHeap IsNot Nothing Then
-                        Dim srv = New ShaderResourceViewDescription With {
-                .Format = Format.R8G8B8A8_UNorm,
-                .ViewDimension = ShaderResourceViewDimension.Texture2D,
-                .Shader4ComponentMapping = ShaderComponentMapping.Default,
-                .Texture2D = New Texture2DShaderResourceView With {.MipLevels = 1}
-            }
-                        Device.CreateShaderResourceView(_spriteTexture, srv, _srvHeap.GetCPUDescriptorHandleForHeapStart())
-                    End If
+                        ' The old texture is released only after WaitForGpu above, once no submitted
+                        ' work reads it.
+                        If _spriteTexture IsNot Nothing Then _spriteTexture.Dispose()
+                        _spriteTexture = texture
+                        If _srvHeap IsNot Nothing Then
+                            Dim srv = New ShaderResourceViewDescription With {
+                    .Format = Format.R8G8B8A8_UNorm,
+                    .ViewDimension = ShaderResourceViewDimension.Texture2D,
+                    .Shader4ComponentMapping = ShaderComponentMapping.Default,
+                    .Texture2D = New Texture2DShaderResourceView With {.MipLevels = 1}
+                }
+                            Device.CreateShaderResourceView(_spriteTexture, srv, _srvHeap.GetCPUDescriptorHandleForHeapStart())
+                        End If
+                    End SyncLock
                 End Using
 
                 Return True
@@ -1720,6 +1727,10 @@ Namespace Rendering.DX12
             _depth?.Dispose()
             _dsvHeap?.Dispose()
             _fence?.Dispose()
+            If _fenceEvent <> IntPtr.Zero Then
+                CloseHandle(_fenceEvent)
+                _fenceEvent = IntPtr.Zero
+            End If
             _upload?.Dispose()
             For Each allocator In _commandAllocators
                 allocator?.Dispose()
@@ -1731,6 +1742,8 @@ Namespace Rendering.DX12
             _rtvHeap?.Dispose()
             ' The swap chain, queue, device, adapter and factory are released last, after
             ' everything created from them.
+            Dim waitable = Interlocked.Exchange(_scWaitable, IntPtr.Zero)
+            If waitable <> IntPtr.Zero Then CloseHandle(waitable)
             SwapChain?.Dispose()
             CmdQueue?.Dispose()
             Device?.Dispose()
