@@ -87,7 +87,7 @@ Public NotInheritable Class GpuMarkers
         End SyncLock
 
         ' Close any unbalanced events too — better to keep recording than to wedge.
-        While _depth > 0
+        While commandList IsNot Nothing AndAlso _depth > 0
             [End](commandList)
         End While
 
