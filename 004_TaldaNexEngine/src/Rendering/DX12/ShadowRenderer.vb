@@ -116,7 +116,7 @@ Namespace Rendering.DX12
                 Dim x = (view Mod 4) * Resolution, y = (view \ 4) * Resolution
                 commandList.RSSetViewport(New Viewport(CSng(x), CSng(y), CSng(Resolution), CSng(Resolution)))
                 ' The scissor keeps each view's depth writes inside its own tile.
-                commandList.RSSetScissorRect(New RectI(x, y, x + Resolution, y + Resolution))
+                commandList.RSSetScissorRect(New RectI(x, y, Resolution, Resolution))
                 Dim matrix = plan.Matrices(view)
                 ' Only floats 0-18 are written; the rest of the 64-float block stays zero.
                 _data(0) = matrix.M11 : _data(1) = matrix.M12 : _data(2) = matrix.M13 : _data(3) = matrix.M14
