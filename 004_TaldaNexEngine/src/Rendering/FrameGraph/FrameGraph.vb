@@ -57,8 +57,9 @@ Namespace Rendering.FrameGraph
                 Try
                     pass.Record(ctx)
                 Catch ex As Exception
-                    ' Swallow per-pass recorder exceptions so one misbehaving
+                    ' Log per-pass recorder exceptions and continue so one misbehaving
                     ' pass can't fail the whole frame.
+                    Core.Logging.Log.Logger.[Error]($"FrameGraph pass '{label}' failed while recording.", ex)
                 End Try
                 ' End sits outside the Try, so every Begin is paired even when Record throws.
                 DX12.GpuMarkers.End(cmd)
