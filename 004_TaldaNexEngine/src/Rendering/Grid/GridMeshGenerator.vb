@@ -431,10 +431,10 @@ Namespace Rendering.Grid
 
             ' Back face
             AppendQuad(verts, indices,
-                      New Vector3(-cellSize / 2, -l / 2, l / 2),
                       New Vector3(cellSize / 2, -l / 2, l / 2),
-                      New Vector3(cellSize / 2, l / 2, l / 2),
+                      New Vector3(-cellSize / 2, -l / 2, l / 2),
                       New Vector3(-cellSize / 2, l / 2, l / 2),
+                      New Vector3(cellSize / 2, l / 2, l / 2),
                       Vector3.UnitZ)
 
             ' Bottom face
@@ -469,11 +469,11 @@ Namespace Rendering.Grid
             idx.Add(CType(b + 3, UShort))
         End Sub
 
-        ' Compute normal from 3 points (right-hand rule)
+        ' Compute normal from 3 points (opposite of the right-hand rule, matching the face winding)
         Private Function ComputeNormal(a As Vector3, b As Vector3, c As Vector3) As Vector3
             Dim ab = b - a
             Dim ac = c - a
-            Dim n = Vector3.Cross(ab, ac)
+            Dim n = Vector3.Cross(ac, ab)
             ' Degenerate corners yield a zero normal instead of the NaN that normalizing a zero
             ' vector would give.
             If n.LengthSquared() > 0 Then n = Vector3.Normalize(n)
@@ -482,8 +482,8 @@ Namespace Rendering.Grid
 
         ' Auto-normal AppendQuad: computes normal from first three vertices
         Private Sub AppendQuadAuto(ByRef verts As List(Of P3N3T2), ByRef idx As List(Of UShort), p0 As Vector3, p1 As Vector3, p2 As Vector3, p3 As Vector3)
-            ' The normal follows the right-hand rule over p0, p1 and p2, so reordering the corners
-            ' flips it.
+            ' The normal is the opposite of the right-hand rule over p0, p1 and p2, so reordering
+            ' the corners flips it.
             Dim n = ComputeNormal(p0, p1, p2)
             AppendQuad(verts, idx, p0, p1, p2, p3, n)
         End Sub
