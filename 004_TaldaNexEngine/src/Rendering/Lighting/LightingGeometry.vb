@@ -90,30 +90,39 @@ Namespace Rendering.Lighting
                 ' An empty path keeps the white base colour, so an untextured surface takes its
                 ' colour from the material tint alone.
                 If path <> "" AndAlso Not flatColor.TryGetValue(path, baseColor) Then
-                    Using stream = If(batch.TextureBytes Is Nothing,
-                            vfs.OpenRead(path),
-                            New MemoryStream(batch.TextureBytes, False))
-                        Dim image = ImageResult.FromStream(
-                            stream, ColorComponents.RedGreenBlueAlpha)
-                        ' the mean texture colour as linear RGB: a downsampled
-                        ' texel average, modulated below by the surface
-                        ' material's tint
-                        Dim [step] = Math.Max(1, image.Width * image.Height \ 1024)
-                        Dim colorSum = Vector3.Zero
-                        Dim texels = 0
-                        For texel = 0 To image.Width * image.Height - 1 Step [step]
-                            ' Raising to 2.2 approximates the sRGB-to-linear conversion.
-                            colorSum += New Vector3(
-                                MathF.Pow(image.Data(texel * 4) / 255.0F, 2.2F),
-                                MathF.Pow(image.Data(texel * 4 + 1) / 255.0F, 2.2F),
-                                MathF.Pow(image.Data(texel * 4 + 2) / 255.0F, 2.2F))
-                            texels += 1
-                        Next
-                        baseColor = colorSum / texels
-                        ' The cache holds the untinted mean, so batches that share a texture but
-                        ' differ in material tint each apply their own tint below.
+                    Try
+                        Using stream = If(batch.TextureBytes Is Nothing,
+                                vfs.OpenRead(path),
+                                New MemoryStream(batch.TextureBytes, False))
+                            Dim image = ImageResult.FromStream(
+                                stream, ColorComponents.RedGreenBlueAlpha)
+                            ' the mean texture colour as linear RGB: a downsampled
+                            ' texel average, modulated below by the surface
+                            ' material's tint
+                            Dim [step] = Math.Max(1, image.Width * image.Height \ 1024)
+                            Dim colorSum = Vector3.Zero
+                            Dim texels = 0
+                            For texel = 0 To image.Width * image.Height - 1 Step [step]
+                                ' Raising to 2.2 approximates the sRGB-to-linear conversion.
+                                colorSum += New Vector3(
+                                    MathF.Pow(image.Data(texel * 4) / 255.0F, 2.2F),
+                                    MathF.Pow(image.Data(texel * 4 + 1) / 255.0F, 2.2F),
+                                    MathF.Pow(image.Data(texel * 4 + 2) / 255.0F, 2.2F))
+                                texels += 1
+                            Next
+                            baseColor = colorSum / texels
+                            ' The cache holds the untinted mean, so batches that share a texture but
+                            ' differ in material tint each apply their own tint below.
+                            flatColor(path) = baseColor
+                        End Using
+                    Catch ex As Exception When TypeOf ex Is IOException OrElse
+                                               TypeOf ex Is InvalidOperationException OrElse
+                                               TypeOf ex Is ArgumentException
+                        ' An unreadable texture keeps the white base colour, cached so it is
+                        ' tried only once.
+                        baseColor = Vector3.One
                         flatColor(path) = baseColor
-                    End Using
+                    End Try
                 End If
                 Dim materialTint = If(batch.Material Is Nothing, Vector3.One,
                     New Vector3(batch.Material.Red, batch.Material.Green, batch.Material.Blue))
