@@ -1,5 +1,9 @@
+Imports TaldaNex.Engine.Core.Components
+Imports TaldaNex.Engine.Core.ECS
 Imports TaldaNex.Engine.Core.Physics
+Imports TaldaNex.Engine.Core.Projects
 Imports TaldaNex.Engine.Core.Runtime
+Imports TaldaNex.Engine.Core.Scene
 Imports TaldaNex.Engine.Core.World.Grid
 
 Public Class PhysicsTests
@@ -32,6 +36,39 @@ Public Class PhysicsTests
             Next
             Assert.True(player.Y > 3.0F AndAlso player.IsGrounded)
             Assert.Equal(0.5F, player.FeetHeight, 3)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OpenOncePlateUnderTheStartingPlayerStaysUnlatched()
+        ' The player starts on the plate: the first step sees a stay, not an enter, so the
+        ' open-once door stays shut.
+        Dim map As New GridMap(6, 8)
+        map.AddLayer("Floor")
+        For y = 0 To 7
+            For x = 0 To 5
+                map.Layers(0).SetCell(x, y, New Cell With {.Primitive = CellPrimitiveType.Cube})
+            Next
+        Next
+        Dim level As New Scene("Start on a plate")
+        level.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1UI, 2.5F, 2.5F, 0))
+        Dim plate = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 2UI, 2.5F, 2.5F, 0)
+        DirectCast(plate.Components, Dictionary(Of String, Object))("TriggerVolumeComponent") = New TriggerVolumeComponent With {.DoorId = 3UI, .Mode = TriggerMode.OpenOnce}
+        level.Entities.Add(plate)
+        Dim door = GameplayAuthoring.CreateItem(GameplayItemKind.Door, 3UI, 2.5F, 5.25F, 0)
+        DirectCast(door.Components, Dictionary(Of String, Object))("DoorComponent") = New DoorComponent With {.Activation = DoorActivation.Trigger}
+        level.Entities.Add(door)
+        Dim engine As New EngineRuntime()
+        engine.CreateAndActivateWorld("Plate", level)
+        Dim player As New GridPlayerController(map, 2.5F, 2.5F, 0, 0F, 0F, Nothing, Nothing)
+        Using run As New GameLevelRun(New PackagedLevel(level, map, Nothing, Nothing), engine, player, New CombatSession(engine, map, player, Nothing, Nothing))
+            Dim world = engine.Worlds.ActiveWorld.World
+            Dim phases As New List(Of TriggerPhase)()
+            Using world.Events.Subscribe(Of TriggerOverlapEvent)(Sub(evt As TriggerOverlapEvent) phases.Add(evt.Phase))
+                run.Combat.Advance(0.05F)
+            End Using
+            Assert.Equal({TriggerPhase.Stay}, phases)
+            Assert.False(world.GetComponent(Of DoorComponent)(New Entity(3UI)).IsOpen)
         End Using
     End Sub
 End Class
