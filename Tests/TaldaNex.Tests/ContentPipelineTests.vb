@@ -1,6 +1,11 @@
 Imports TaldaNex.Engine.Core.Assets
+Imports TaldaNex.Engine.Core.Components
 Imports TaldaNex.Engine.Core.Projects
+Imports TaldaNex.Engine.Core.Runtime
+Imports TaldaNex.Engine.Core.Scene
 Imports TaldaNex.Engine.Core.Scripting
+Imports TaldaNex.Engine.Core.World.Grid
+Imports TaldaNex.Engine.Core.World.Grid.Editing
 
 ''' <summary>The content pipeline CLI's jobs, each on data made in a temp folder.</summary>
 Public Class ContentPipelineTests
@@ -85,6 +90,27 @@ Public Class ContentPipelineTests
         Assert.Equal(1, refused.Code)
         Assert.StartsWith("Project build failed: Building a release game package requires an active TaldaNex licence.", refused.Text)
         Assert.False(File.Exists(pak))
+    End Sub
+
+    <Fact>
+    Public Sub ReachabilityLeavesAKeyWithAnNpcBehindItsDoor()
+        ' A wall at x = 5 with a "gold" door; the only gold is carried by an NPC east of it.
+        Dim map As New GridMap(10, 10)
+        map.AddLayer("Floor")
+        WorldBuilding.Apply(map, 0, WorldBrush.Floor, 0, 0, 9, 9, Nothing, 0, Nothing, Nothing)
+        WorldBuilding.Apply(map, 0, WorldBrush.Wall, 5, 0, 5, 9, Nothing, 0, Nothing, Nothing)
+        WorldBuilding.Apply(map, 0, WorldBrush.EraseWalls, 5, 5, 5, 5, Nothing, 0, Nothing, Nothing)
+        Dim level As New Scene("Keys")
+        level.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1UI, 1.5F, 1.5F, 0))
+        Dim door = GameplayAuthoring.CreateItem(GameplayItemKind.Door, 2UI, 5.5F, 5.5F, 0)
+        CType(door.Components("TransformComponent"), Dictionary(Of String, Object))("ry") = 90.0F
+        level.Entities.Add(door)
+        Dim npc = GameplayAuthoring.CreateItem(GameplayItemKind.NPC, 3UI, 8.5F, 2.5F, 0)
+        CType(npc.Components("InventoryComponent"), InventoryComponent).Keys.Add("gold")
+        level.Entities.Add(npc)
+        level.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.HealthPickup, 4UI, 8.5F, 8.5F, 0))
+        Dim report = LevelReachability.Analyze(level, map, Nothing)
+        Assert.Equal({4UI, 2UI}, report.Issues.Select(Function(issue) issue.EntityId))
     End Sub
 
     <Fact>
