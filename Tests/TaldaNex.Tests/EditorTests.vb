@@ -98,6 +98,10 @@ Public Class EditorTests
         Dim world As New World()
         SceneEcsBridge.Instantiate(world, document.Scene)
         Assert.True(SceneLighting.Capture(world, document.Map.Width, document.Map.Height).Settings.IndirectLighting)
+        ' A floor texture that is missing from the project bakes with the flat colour.
+        Dim floor = document.Map.Layers(0).GetCell(2, 2)
+        floor.TexturePath = "proj:/textures/missing.png"
+        document.Map.Layers(0).SetCell(2, 2, floor)
         Dim probes = ProbeBaker.Bake(document.Map, world, ProjectVfs(session))
         Assert.True(probes.CountX * probes.CountY * probes.CountZ > 0)
     End Sub
