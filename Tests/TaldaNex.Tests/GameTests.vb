@@ -145,6 +145,9 @@ Public Class GameTests
         Dim loaded = GameInputBindings.Load(Path.Combine(folder, "input.bindings.json"))
         Assert.Equal(84, loaded.Keys(GameAction.StairUp))
         Assert.Equal(0.5F, loaded.MouseSensitivity)
+        ' A version 1 file without a key section takes today's default keys and climbs to 6.
+        File.WriteAllText(Path.Combine(folder, "old.bindings.json"), "{""Version"": 1, ""MouseSensitivity"": 0.3}")
+        Assert.Equal(6, GameInputBindings.Load(Path.Combine(folder, "old.bindings.json")).Version)
         Assert.False(GameInputBindings.IsBindableKey(27))
         loaded.Keys(GameAction.Fire) = 27
         Assert.Throws(Of InvalidDataException)(Sub() loaded.Save(Path.Combine(folder, "input.bindings.json")))
