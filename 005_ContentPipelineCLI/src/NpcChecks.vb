@@ -47,7 +47,7 @@ Friend Module NpcChecks
             Dim npc = GameplayAuthoring.CreateItem(GameplayItemKind.Npc, 90UI, 6.5F, 6.5F, 0)
             ' The settings are changed on the object held in the item's component dictionary,
             ' before the item joins the scene and before the package is built.
-            Dim npcData = CType(DirectCast(npc.Components, Dictionary(Of String, Object))("NpcComponent"), NpcComponent)
+            Dim npcData = CType(npc.Components("NpcComponent"), NpcComponent)
             npcData.IdleMin = 0.2F
             npcData.IdleMax = 0.4F
             npcData.NoticeRange = 0.5F
@@ -120,13 +120,13 @@ Friend Module NpcChecks
         npcScene.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1UI, playerX, playerY, 0))
 
         Dim npc = GameplayAuthoring.CreateItem(GameplayItemKind.Npc, 2UI, 7.5F, 7.5F, 0)
-        Dim component = CType(DirectCast(npc.Components, Dictionary(Of String, Object))("NpcComponent"), NpcComponent)
+        Dim component = CType(npc.Components("NpcComponent"), NpcComponent)
         component.IdleMin = 0.3F                         ' short timers keep the test fast
         component.IdleMax = 0.6F
         ' Runs after the default timers, so a caller can override them too.
         configure?.Invoke(component)
         ' Give the fallen NPC a loot stack to drop.
-        Dim inventory = CType(DirectCast(npc.Components, Dictionary(Of String, Object))("InventoryComponent"), InventoryComponent)
+        Dim inventory = CType(npc.Components("InventoryComponent"), InventoryComponent)
         ' "silver" is the key the drop and reachability checks look for.
         inventory.Keys.Add("silver")
         npcScene.Entities.Add(npc)
@@ -281,7 +281,7 @@ Friend Module NpcChecks
         ' ---- The NPC's loot counts as reachable: using the key it carries. ----
         Dim analysisScene = MakeScene(1.5F, 1.5F)
         Dim exitItem = GameplayAuthoring.CreateItem(GameplayItemKind.ExitTrigger, 3UI, 11.5F, 11.5F, 0)
-        DirectCast(exitItem.Components, Dictionary(Of String, Object))("ExitComponent") = New ExitComponent() With
+        exitItem.Components("ExitComponent") = New ExitComponent() With
             {.RequiredKey = "silver", .RequireEnemiesDefeated = False}
         analysisScene.Entities.Add(exitItem)
         ' Static analysis only: the exit needs "silver", which only the NPC carries, so this

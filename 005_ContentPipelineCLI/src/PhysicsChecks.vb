@@ -103,11 +103,11 @@ Friend Module PhysicsChecks
         Dim crate = GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 2, 4.5F, 3.5F, 0)
         ' The 2.0 height override makes the crate tall enough to stand in the line of fire between
         ' the player and the enemy.
-        DirectCast(crate.Components, Dictionary(Of String, Object))("RigidBodyComponent") = New RigidBodyComponent With {.Height = 2.0F}
+        crate.Components("RigidBodyComponent") = New RigidBodyComponent With {.Height = 2.0F}
         testScene.Entities.Add(crate)
         Dim enemy = GameplayAuthoring.CreateItem(GameplayItemKind.Enemy, 3, 4.5F, 5.5F, 0)
         ' Range 0.1 is far below the enemy's 3-unit distance from the player at 2.5.
-        DirectCast(enemy.Components, Dictionary(Of String, Object))("EnemyComponent") = New EnemyComponent With {.AttackRange = 0.1F}
+        enemy.Components("EnemyComponent") = New EnemyComponent With {.AttackRange = 0.1F}
         testScene.Entities.Add(enemy)
         Using run = Start(grid, testScene)
             Dim gameWorld = run.Runtime.Worlds.ActiveWorld.World
@@ -158,7 +158,7 @@ Friend Module PhysicsChecks
             ' direction. For example, 90° gives (3.14, 4.5) and 0° gives (3.5, 4.14). It is
             ' dropped from layer 2.
             Dim crate = GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 2, 3.5F - CSng(Math.Sin(radians)) * 0.36F, 4.5F - CSng(Math.Cos(radians)) * 0.36F, 2)
-            DirectCast(crate.Components, Dictionary(Of String, Object))("RigidBodyComponent") = New RigidBodyComponent With {.Width = 0.25F, .Depth = 0.25F, .Height = 0.5F}
+            crate.Components("RigidBodyComponent") = New RigidBodyComponent With {.Width = 0.25F, .Depth = 0.25F, .Height = 0.5F}
             testScene.Entities.Add(crate)
             Using run = Start(grid, testScene)
                 For i = 1 To 180 : run.Combat.Advance(1F / 60F) : Next

@@ -74,10 +74,10 @@ Friend Module ScriptChecks
         Dim result As New Scene("Lua checks")
         result.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1UI, 2.5F, 1.5F, 0))
         Dim observer = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 2UI, 2.5F, 3.5F, 0)
-        DirectCast(observer.Components, Dictionary(Of String, Object))("ScriptComponent") = New ScriptComponent With {.Asset = Asset, .TargetDoorId = 3UI}
+        observer.Components("ScriptComponent") = New ScriptComponent With {.Asset = Asset, .TargetDoorId = 3UI}
         result.Entities.Add(observer)
         Dim door = GameplayAuthoring.CreateItem(GameplayItemKind.Door, 3UI, 2.5F, 4.25F, 0)
-        DirectCast(door.Components, Dictionary(Of String, Object))("DoorComponent") = New DoorComponent With {.Activation = DoorActivation.Trigger}
+        door.Components("DoorComponent") = New DoorComponent With {.Activation = DoorActivation.Trigger}
         result.Entities.Add(door)
         Return result
     End Function
@@ -202,7 +202,7 @@ Friend Module ScriptChecks
 
         Dim failureScene = Scene()
         Dim second = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 4UI, 5.5F, 3.5F, 0)
-        DirectCast(second.Components, Dictionary(Of String, Object))("ScriptComponent") = New ScriptComponent With {.Asset = Asset, .TargetDoorId = 3UI}
+        second.Components("ScriptComponent") = New ScriptComponent With {.Asset = Asset, .TargetDoorId = 3UI}
         failureScene.Entities.Add(second)
         ' self equals the entity id, so only instance 2 loops; instance 4 must still run and
         ' record good.

@@ -59,10 +59,10 @@ Friend Module TriggerChecks
         Dim s As New Scene("Trigger checks")
         s.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1UI, 2.5F, 1.5F, 0))
         Dim plate = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 2UI, 2.5F, 3.5F, 0)
-        DirectCast(plate.Components, Dictionary(Of String, Object))("TriggerVolumeComponent") = New TriggerVolumeComponent With {.DoorId = 3UI, .Mode = mode}
+        plate.Components("TriggerVolumeComponent") = New TriggerVolumeComponent With {.DoorId = 3UI, .Mode = mode}
         s.Entities.Add(plate)
         Dim door = GameplayAuthoring.CreateItem(GameplayItemKind.Door, 3UI, 2.5F, 4.25F, 0)
-        DirectCast(door.Components, Dictionary(Of String, Object))("DoorComponent") = New DoorComponent With {.Activation = DoorActivation.Trigger}
+        door.Components("DoorComponent") = New DoorComponent With {.Activation = DoorActivation.Trigger}
         s.Entities.Add(door)
         Return s
     End Function
@@ -198,16 +198,16 @@ Friend Module TriggerChecks
     Private Sub TestFiltersAndRemoval()
         Dim layout = Scene()
         Dim itemPlate = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 4UI, 5.5F, 3.5F, 0)
-        DirectCast(itemPlate.Components, Dictionary(Of String, Object))("TriggerVolumeComponent") = New TriggerVolumeComponent With {.DoorId = 3UI, .Actors = TriggerActors.Crates}
+        itemPlate.Components("TriggerVolumeComponent") = New TriggerVolumeComponent With {.DoorId = 3UI, .Actors = TriggerActors.Crates}
         layout.Entities.Add(itemPlate)
         layout.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PhysicsCrate, 5UI, 5.5F, 3.5F, 0))
         ' The slime cannot move and sits on plate 7, which accepts items and enemies and links no
         ' door.
         Dim sentry = GameplayAuthoring.CreateItem(GameplayItemKind.Enemy, 6UI, 7.5F, 3.5F, 0)
-        DirectCast(sentry.Components, Dictionary(Of String, Object))("EnemyComponent") = New EnemyComponent With {.CanMove = False, .AttackRange = 0.5F}
+        sentry.Components("EnemyComponent") = New EnemyComponent With {.CanMove = False, .AttackRange = 0.5F}
         layout.Entities.Add(sentry)
         Dim mobPlate = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 7UI, 7.5F, 3.5F, 0)
-        DirectCast(mobPlate.Components, Dictionary(Of String, Object))("TriggerVolumeComponent") = New TriggerVolumeComponent With {.Actors = TriggerActors.AnyActor}
+        mobPlate.Components("TriggerVolumeComponent") = New TriggerVolumeComponent With {.Actors = TriggerActors.AnyActor}
         layout.Entities.Add(mobPlate)
 
         Using levelRun = Start(layout)

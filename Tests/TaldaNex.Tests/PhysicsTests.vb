@@ -53,10 +53,10 @@ Public Class PhysicsTests
         Dim level As New Scene("Start on a plate")
         level.Entities.Add(GameplayAuthoring.CreateItem(GameplayItemKind.PlayerSpawn, 1UI, 2.5F, 2.5F, 0))
         Dim plate = GameplayAuthoring.CreateItem(GameplayItemKind.PressurePlate, 2UI, 2.5F, 2.5F, 0)
-        DirectCast(plate.Components, Dictionary(Of String, Object))("TriggerVolumeComponent") = New TriggerVolumeComponent With {.DoorId = 3UI, .Mode = TriggerMode.OpenOnce}
+        plate.Components("TriggerVolumeComponent") = New TriggerVolumeComponent With {.DoorId = 3UI, .Mode = TriggerMode.OpenOnce}
         level.Entities.Add(plate)
         Dim door = GameplayAuthoring.CreateItem(GameplayItemKind.Door, 3UI, 2.5F, 5.25F, 0)
-        DirectCast(door.Components, Dictionary(Of String, Object))("DoorComponent") = New DoorComponent With {.Activation = DoorActivation.Trigger}
+        door.Components("DoorComponent") = New DoorComponent With {.Activation = DoorActivation.Trigger}
         level.Entities.Add(door)
         Dim engine As New EngineRuntime()
         engine.CreateAndActivateWorld("Plate", level)
