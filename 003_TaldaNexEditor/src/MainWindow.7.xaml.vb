@@ -414,8 +414,7 @@ Partial Public Class MainWindow
                 Next
             Next
             world.Scene.Entities.RemoveAt(id)
-            Dim ent2 = New Engine.Core.ECS.Entity(_selectedEntityId)
-            world.World.RemoveEntity(ent2)
+            world.World.RemoveEntity(New Engine.Core.ECS.Entity(_selectedEntityId))
             _selectedEntityId = 0
             RefreshOutliner()
             LoadInspectorFromSelected()
