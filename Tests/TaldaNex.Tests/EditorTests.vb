@@ -39,6 +39,8 @@ Public Class EditorTests
             Dim reopened = GameProjectSession.Open(session.ManifestPath)
             Assert.Equal(template.Levels.Length, reopened.Project.Levels.Count)
             Assert.Equal(session.Project.StartingLevel, reopened.Project.StartingLevel)
+            ' Component keys read back from the scene file still ignore case.
+            Assert.True(reopened.Documents(reopened.Project.StartingLevel).Scene.Entities(0).Components.ContainsKey("transformcomponent"))
         Next
     End Sub
 
