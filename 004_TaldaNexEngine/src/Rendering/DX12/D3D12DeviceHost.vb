@@ -1025,7 +1025,7 @@ Namespace Rendering.DX12
                 _frameGraph.Add(New SceneResolvePass(AddressOf ResolveSceneLighting))
 
                 If _srvHeap IsNot Nothing AndAlso _samplerHeap IsNot Nothing AndAlso _spriteVB IsNot Nothing Then
-                    _gizmoPass = New GizmoPass(_spriteRootSignature, _spritePso, _srvHeap, _samplerHeap, _spriteVBView, _spriteIBView, _gizmoCB)
+                    _gizmoPass = New GizmoPass(_spriteRootSignature, _spritePso, _srvHeap, _samplerHeap, _spriteVBView, _spriteIBView, _gizmoCB, Device)
                     _frameGraph.Add(_gizmoPass)
                 End If
 

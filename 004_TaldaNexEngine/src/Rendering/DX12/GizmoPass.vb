@@ -7,8 +7,9 @@ Imports TaldaNex.Engine.Rendering.FrameGraph
 Namespace Rendering.DX12
 
     ' Draws a list of quads at specific 2D positions, one indexed draw per
-    ' instance. Each instance's position and size are written to the shared
-    ' constant buffer before its draw.
+    ' instance. Each instance's position and size are written to its own
+    ' 256-byte slot of the constant buffer, as the GPU reads them only when
+    ' the command list runs.
     Public Class GizmoPass
         Implements IRenderPass
 
@@ -28,7 +29,8 @@ Namespace Rendering.DX12
         Private ReadOnly _samplerHeap As ID3D12DescriptorHeap
         Private ReadOnly _vbView As VertexBufferView
         Private ReadOnly _ibView As IndexBufferView
-        Private ReadOnly _cb As ID3D12Resource         ' single shared CB
+        Private _cb As ID3D12Resource         ' one 256-byte slot per instance; grown when too small
+        Private ReadOnly _device As ID3D12Device
         Private _instances As List(Of GizmoInstance)
 
         Public Sub New(
@@ -38,7 +40,8 @@ Namespace Rendering.DX12
             samplerHeap As ID3D12DescriptorHeap,
             vbView As VertexBufferView,
             ibView As IndexBufferView,
-            constants As ID3D12Resource)
+            constants As ID3D12Resource,
+            device As ID3D12Device)
             _rootSig = rootSig
             _pso = pso
             _srvHeap = srvHeap
@@ -46,6 +49,7 @@ Namespace Rendering.DX12
             _vbView = vbView
             _ibView = ibView
             _cb = constants
+            _device = device
             _instances = New List(Of GizmoInstance)()
         End Sub
 
@@ -96,16 +100,23 @@ Namespace Rendering.DX12
             cmd.IASetVertexBuffers(0, _vbView)
             cmd.IASetIndexBuffer(_ibView)
 
-            For Each inst In _instances
+            If _cb.Description.Width < CULng(_instances.Count * 256) Then
+                ' A frame in flight may still read the old buffer, so it is not disposed; doubling
+                ' keeps the buffers left behind small.
+                _cb = _device.CreateCommittedResource(New HeapProperties(HeapType.Upload), HeapFlags.None, ResourceDescription.Buffer(Math.Max(CULng(_instances.Count * 256), _cb.Description.Width * 2UL)), ResourceStates.GenericRead)
+            End If
+            Dim span = _cb.Map(Of Single)(0, _instances.Count * 64)
+            For index = 0 To _instances.Count - 1
                 ' Per-instance constant write. CB layout:
                 '   PosX, PosY, Size, _pad
-                Dim span = _cb.Map(Of Single)(0, 64)
-                span(0) = inst.X
-                span(1) = inst.Y
-                span(2) = inst.Size
-                span(3) = 0.0F
-                _cb.Unmap(0, Nothing)
-                cmd.SetGraphicsRootConstantBufferView(CUInt(2), _cb.GPUVirtualAddress)
+                span(index * 64) = _instances(index).X
+                span(index * 64 + 1) = _instances(index).Y
+                span(index * 64 + 2) = _instances(index).Size
+                span(index * 64 + 3) = 0.0F
+            Next
+            _cb.Unmap(0, Nothing)
+            For index = 0 To _instances.Count - 1
+                cmd.SetGraphicsRootConstantBufferView(CUInt(2), _cb.GPUVirtualAddress + CULng(index * 256))
                 ' Six indices make two triangles for one quad, so _ibView must hold at least six.
                 cmd.DrawIndexedInstanced(6, 1, 0, 0, 0)
                 ' Counts one draw per instance, so four gizmos add 4.
