@@ -26,9 +26,10 @@ Public Class Application
     ''' Each step has its own Try so a failing save or log cannot prevent the steps after it.
     ''' </summary>
     Private Sub HandleCrash(ex As Exception)
+        Dim saved = False
         Try
             ' Attempt emergency save
-            If TypeOf MainWindow Is Global.TaldaNex.Editor.MainWindow Then CType(MainWindow, Global.TaldaNex.Editor.MainWindow).EmergencyCrashSave()
+            If TypeOf MainWindow Is Global.TaldaNex.Editor.MainWindow Then saved = CType(MainWindow, Global.TaldaNex.Editor.MainWindow).EmergencyCrashSave()
         Catch
         End Try
         ' Log
@@ -38,7 +39,8 @@ Public Class Application
         End Try
         ' Show a dialog
         Try
-            MessageBox.Show("The editor encountered a fatal error. A recovery copy of your scene was saved to %APPDATA%/TaldaNexEditor/Crashes.",
+            MessageBox.Show(If(saved, "The editor encountered a fatal error. A recovery copy of your scene was saved to %APPDATA%/TaldaNexEditor/Crashes.",
+                               "The editor encountered a fatal error. No recovery copy could be saved."),
                         "TaldaNex Editor Crash", MessageBoxButton.OK, MessageBoxImage.Error)
         Catch
         End Try

@@ -518,11 +518,11 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' Every exception is swallowed so a failing recovery save cannot throw out of the crash path.
     ''' </summary>
-    Public Sub EmergencyCrashSave()
+    Public Function EmergencyCrashSave() As Boolean
         Try
             Dim activeWorld = _runtime.Worlds.ActiveWorld
             ' Nothing is saved when there is no active world or it has no scene.
-            If activeWorld?.Scene Is Nothing Then Return
+            If activeWorld?.Scene Is Nothing Then Return False
             ' Crash saves go to a dedicated folder with timestamped file names.
             Dim crashDir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData),
                                         "TaldaNexEditor", "Crashes")
@@ -531,16 +531,17 @@ Partial Public Class MainWindow
             If _projectSession IsNot Nothing Then
                 ' Project sessions write a project recovery file instead of a single scene.
                 SaveProjectRecovery(Path.Combine(crashDir, "project_CRASH_" & DateTime.UtcNow.ToString("yyyyMMdd_HHmmss_fff") & ".crrecovery"))
-                Return
+                Return True
             End If
             Directory.CreateDirectory(crashDir)
             Dim sceneIdHex = activeWorld.Scene.Id.ToString("N")
             Dim timestamp = DateTime.Now.ToString("yyyyMMdd_HHmmss")
             Dim crashPath = Path.Combine(crashDir, $"{sceneIdHex}_CRASH_{timestamp}.json")
-            _runtime.SaveActiveSceneToJson(crashPath)
+            Return _runtime.SaveActiveSceneToJson(crashPath)
         Catch
+            Return False
         End Try
-    End Sub
+    End Function
 
     Private Sub OnGlobalKeyDown(sender As Object, e As Input.KeyEventArgs)
         If e.Key = Input.Key.F9 Then
